@@ -1,0 +1,2 @@
+Namespace StubPlaceholder27698
+End Namespace

@@ -1,0 +1,2 @@
+Namespace StubPlaceholder5727
+End Namespace

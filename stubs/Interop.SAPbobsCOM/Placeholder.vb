@@ -1,0 +1,2 @@
+Namespace StubPlaceholder6463
+End Namespace

@@ -1,0 +1,78 @@
+' STAND-IN SUPPORT, not part of the product: the one place where the stand-ins of the ERP client's
+' data API (Interop.SAPbobsCOM) and of ADODB/ADOX open the MariaDB server that keeps their data,
+' and where SQL Server's T-SQL that MariaDB refuses, even in sql_mode MSSQL, is turned into MariaDB's.
+Imports System.Text.RegularExpressions
+Imports MySqlConnector
+
+Namespace MariaDbBridge
+    Public Module Db
+
+        ''' <summary>A stand-in setting: the environment variable of that name, else the default.</summary>
+        Public Function Setting(name As String, defaultValue As String) As String
+            Dim v = Environment.GetEnvironmentVariable(name)
+            Return If(String.IsNullOrEmpty(v), defaultValue, v)
+        End Function
+
+        ''' <summary>The server the stand-ins use when the caller names none (SBO_DB_SERVER).</summary>
+        Public ReadOnly Property DefaultServer As String
+            Get
+                Return Setting("SBO_DB_SERVER", "127.0.0.1")
+            End Get
+        End Property
+
+        ''' <summary>Opens a connection to that server and database (created from schema.sql when missing),
+        ''' in sql_mode MSSQL. Empty user or password take the stand-ins' own login (SBO_DB_USER, SBO_DB_PASSWORD).</summary>
+        Public Function Open(server As String, database As String, Optional user As String = "", Optional password As String = "") As MySqlConnection
+            Dim b As New MySqlConnectionStringBuilder()
+            b.Server = If(String.IsNullOrEmpty(server), DefaultServer, server)
+            b.Port = CUInt(Setting("SBO_DB_PORT", "3306"))
+            b.UserID = If(String.IsNullOrEmpty(user), Setting("SBO_DB_USER", "sbo"), user)
+            b.Password = If(String.IsNullOrEmpty(password), Setting("SBO_DB_PASSWORD", "sbo"), password)
+            b.AllowUserVariables = True
+            b.AllowZeroDateTime = True
+            b.ConvertZeroDateTime = True
+            b.Pooling = False
+            Dim cn As New MySqlConnection(b.ConnectionString)
+            cn.Open()
+            Execute(cn, "SET SESSION sql_mode='MSSQL'")
+            If Not String.IsNullOrEmpty(database) Then
+                EnsureDatabase(cn, database)
+                cn.ChangeDatabase(database)
+            End If
+            Return cn
+        End Function
+
+        Private Sub EnsureDatabase(cn As MySqlConnection, database As String)
+            Using c As New MySqlCommand("SELECT COUNT(*) FROM information_schema.SCHEMATA WHERE SCHEMA_NAME = @n", cn)
+                c.Parameters.AddWithValue("@n", database)
+                If CLng(c.ExecuteScalar()) > 0 Then Return
+            End Using
+            Execute(cn, "CREATE DATABASE `" & database.Replace("`", "``") & "`")
+            cn.ChangeDatabase(database)
+            Using s = GetType(Db).Assembly.GetManifestResourceStream("schema.sql")
+                Using r As New IO.StreamReader(s)
+                    For Each stmt In r.ReadToEnd().Split({";" & vbLf}, StringSplitOptions.RemoveEmptyEntries)
+                        If stmt.Trim() <> "" Then Execute(cn, stmt)
+                    Next
+                End Using
+            End Using
+        End Sub
+
+        Public Function Execute(cn As MySqlConnection, sql As String, Optional tx As MySqlTransaction = Nothing) As Integer
+            Using c As New MySqlCommand(sql, cn, tx)
+                Return c.ExecuteNonQuery()
+            End Using
+        End Function
+
+        ''' <summary>Turns what MariaDB refuses of SQL Server's T-SQL into MariaDB's; what it takes passes unchanged.</summary>
+        Public Function Rewrite(sql As String) As String
+            If sql Is Nothing Then Return sql
+            ' ISNULL(a, b): MariaDB's ISNULL takes one argument.
+            sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
+            ' GetDate()
+            sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "NOW()", RegexOptions.IgnoreCase)
+            Return sql
+        End Function
+
+    End Module
+End Namespace

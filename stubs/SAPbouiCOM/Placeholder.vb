@@ -1,0 +1,2 @@
+Namespace StubPlaceholder5996
+End Namespace

@@ -20,6 +20,20 @@ Namespace MariaDbBridge
             End Get
         End Property
 
+        ''' <summary>The company database the client stand-in logs on to (SBO_COMPANY_DB).</summary>
+        Public ReadOnly Property DefaultCompanyDB As String
+            Get
+                Return Setting("SBO_COMPANY_DB", "SBO_STANDIN")
+            End Get
+        End Property
+
+        ''' <summary>The client user the client stand-in logs on as (SBO_USER).</summary>
+        Public ReadOnly Property DefaultUserName As String
+            Get
+                Return Setting("SBO_USER", "manager")
+            End Get
+        End Property
+
         ''' <summary>Opens a connection to that server and database (created from schema.sql when missing),
         ''' in sql_mode MSSQL. Empty user or password take the stand-ins' own login (SBO_DB_USER, SBO_DB_PASSWORD).</summary>
         Public Function Open(server As String, database As String, Optional user As String = "", Optional password As String = "") As MySqlConnection

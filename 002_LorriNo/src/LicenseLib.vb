@@ -294,7 +294,7 @@ Public Class LicenseLib
         _Statut = enLicenseStatut.Valid
 
 ExitFn:
-        If Not Rec Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(Rec)
+        If Not Rec Is Nothing Then Marshal.ReleaseComObject(Rec)
 
         Return _Statut
 
@@ -370,7 +370,7 @@ ExitFn:
             UDT.TableDescription = "Licences add-ons ZalteRen"
             UDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             Err = UDT.Add : If Err <> 0 Then Throw New Exception("Impossible de créer la table IXVINOR_Lic : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(UDT)
+            Marshal.ReleaseComObject(UDT)
             Modif = True
         End If
 
@@ -382,7 +382,7 @@ ExitFn:
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             UDF.Size = 30
             Err = UDF.Add : If Err <> 0 Then Throw New Exception("Impossible de créer le champ 'InstallNr' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(UDF)
+            Marshal.ReleaseComObject(UDF)
             Modif = True
         End If
 
@@ -394,7 +394,7 @@ ExitFn:
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
             UDF.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
             Err = UDF.Add : If Err <> 0 Then Throw New Exception("Impossible de créer le champ 'NbUsers' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(UDF)
+            Marshal.ReleaseComObject(UDF)
             Modif = True
         End If
 
@@ -405,7 +405,7 @@ ExitFn:
             UDF.Description = "Date d'expiration"
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Date
             Err = UDF.Add : If Err <> 0 Then Throw New Exception("Impossible de créer le champ 'Expire' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(UDF)
+            Marshal.ReleaseComObject(UDF)
             Modif = True
         End If
 
@@ -416,7 +416,7 @@ ExitFn:
             UDF.Description = "Options"
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             Err = UDF.Add : If Err <> 0 Then Throw New Exception("Impossible de créer le champ 'Options' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(UDF)
+            Marshal.ReleaseComObject(UDF)
             Modif = True
         End If
 
@@ -427,7 +427,7 @@ ExitFn:
             UDF.Description = "Signature"
             UDF.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             Err = UDF.Add : If Err <> 0 Then Throw New Exception("Impossible de créer le champ 'Signature' pour la table 'IXVINOR_Lic' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(UDF)
+            Marshal.ReleaseComObject(UDF)
             Modif = True
         End If
 
@@ -444,7 +444,7 @@ ExitFn:
             UDF.ValidValues.Value = "N"
             UDF.ValidValues.Description = "Non activée"
             Err = UDF.Add : If Err <> 0 Then Throw New Exception("Impossible de créer le champ '" & _ZUName_sans_U & "' pour la table 'OUSR' : " & oCompany.GetLastErrorDescription)
-            Runtime.InteropServices.Marshal.ReleaseComObject(UDF)
+            Marshal.ReleaseComObject(UDF)
             Modif = True
         End If
     End Sub

@@ -7,7 +7,6 @@ Imports ObsaTix
 
 Partial Public Class SBOTools
 
-    Public Shared Property SBOcomp As SAPbobsCOM.Company
 
     ''' <summary>
     ''' Restores the lines of a contract from the backup stored under its ID string. It returns True
@@ -34,8 +33,8 @@ Partial Public Class SBOTools
                 LastErrorNum = -1
                 LastErrorString = "Contrat N°" & pContractID.ToString & " introuvable ou inaccessible"
                 LastErrorSource = "ReLinkServiceContract"
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDIRset)
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+                Marshal.ReleaseComObject(oDIRset)
+                Marshal.ReleaseComObject(oDocument)
                 Return False
             End If
             ' Relinking applies only while the contract is still of the item-group type. Any other
@@ -94,14 +93,14 @@ Partial Public Class SBOTools
             If SBOcomp.GetLastErrorCode() = 0 Then
                 colBackupLinkServiceContract.Remove(pContractID)
                 AddLog("SBOTools:ReLinkServiceContract(" & pContractID.ToString & ") Ok", 4)
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDIRset)
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+                Marshal.ReleaseComObject(oDIRset)
+                Marshal.ReleaseComObject(oDocument)
                 Return True
             Else
                 SBOcomp.GetLastError(LastErrorNum, LastErrorString)
                 LastErrorSource = "ReLinkServiceContract"
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDIRset)
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+                Marshal.ReleaseComObject(oDIRset)
+                Marshal.ReleaseComObject(oDocument)
                 Return False
             End If
         Catch ez As Exception
@@ -109,8 +108,8 @@ Partial Public Class SBOTools
             LastErrorString = ez.Message
             LastErrorSource = "ReLinkServiceContract"
             AddLog("SBOTools:ReLinkServiceContract(" & pContractID.ToString & ") FAILED : " & ez.Message, 0)
-            If oDIRset IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oDIRset)
-            If oDocument IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+            If oDIRset IsNot Nothing Then Marshal.ReleaseComObject(oDIRset)
+            If oDocument IsNot Nothing Then Marshal.ReleaseComObject(oDocument)
             Return False
         End Try
     End Function
@@ -159,16 +158,16 @@ Partial Public Class SBOTools
             colBackupLinkCustomerEquipmentCard.Add(oBackupLinkCustomerEquipmentCard, pInsID.ToString)
 
             AddLog("SBOTools:UnLinkCustomerEquipmentCard(" & pInsID.ToString & ") Ok", 5)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIRset)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+            Marshal.ReleaseComObject(oDIRset)
+            Marshal.ReleaseComObject(oDocument)
             Return True
         Catch ez As Exception
             LastErrorNum = Err.Number
             LastErrorString = ez.Message
             LastErrorSource = "UnLinkServiceContract"
             AddLog("SBOTools:UnLinkCustomerEquipmentCard(" & pInsID.ToString & ") FAILED : " & ez.Message, 0)
-            If oDIRset IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oDIRset)
-            If oDocument IsNot Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oDocument)
+            If oDIRset IsNot Nothing Then Marshal.ReleaseComObject(oDIRset)
+            If oDocument IsNot Nothing Then Marshal.ReleaseComObject(oDocument)
             Return False
         End Try
     End Function
@@ -274,13 +273,13 @@ Partial Public Class SBOTools
                 End If
                 If oDIobject.Update <> 0 Then
                     SBOcomp.GetLastError(LastErrorNum, LastErrorString)
-                    Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
-                    Runtime.InteropServices.Marshal.ReleaseComObject(oDIdocument)
+                    Marshal.ReleaseComObject(oDIobject)
+                    Marshal.ReleaseComObject(oDIdocument)
                     Return ""
                 End If
             End If
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIdocument)
+            Marshal.ReleaseComObject(oDIobject)
+            Marshal.ReleaseComObject(oDIdocument)
             Return pDocEntry
         End If
 
@@ -384,16 +383,16 @@ Partial Public Class SBOTools
             oDIdocument.TaxDate = Now
         End If
         If oDIdocument.Add = 0 Then
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIdocument)
+            Marshal.ReleaseComObject(oDIobject)
+            Marshal.ReleaseComObject(oDIdocument)
             ' GetNewObjectKey returns the DocEntry of the quotation just added.
             Return SBOcomp.GetNewObjectKey()
         Else
             SBOcomp.GetLastError(LastErrorNum, LastErrorString)
             oXDoc.Save("c:\dbg_qut_xml.xml")
         End If
-        Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
-        Runtime.InteropServices.Marshal.ReleaseComObject(oDIdocument)
+        Marshal.ReleaseComObject(oDIobject)
+        Marshal.ReleaseComObject(oDIdocument)
         Return ""
     End Function
 
@@ -426,12 +425,12 @@ Partial Public Class SBOTools
             LastErrorSource = "QuotationSuperUpdate(pDocNum=" & pDocNum & ", " & pNewCardCode & ", " & pShipTo & ")"
             LastErrorString = "Devis N°" & pDocNum & " introuvable."
             LastErrorNum = -1
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
+            Marshal.ReleaseComObject(oDIobject)
             Return ""
         Else
             DocEntry = QuotationSuperUpdate(oDIobject.Fields.Item("DocEntry").Value.ToString, pNewCardCode, True, True, pShipTo, pUDFname, pUDFvalue, pNewSouche, pInitDate, pForceNouveauDevis, pUDF2name, pUDF2value)
             If DocEntry = "" Then
-                Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
+                Marshal.ReleaseComObject(oDIobject)
                 Return ""
             End If
         End If
@@ -442,11 +441,11 @@ Partial Public Class SBOTools
             LastErrorSource = "QuotationSuperUpdate(pDocNum=" & pDocNum & ", " & pNewCardCode & ", " & pShipTo & ")"
             LastErrorString = "Nouvau devis DocEntry=" & DocEntry & " introuvable."
             LastErrorNum = -1
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
+            Marshal.ReleaseComObject(oDIobject)
             Return ""
         Else
             DocNum = CStr(oDIobject.Fields.Item("DocNum").Value)
-            Runtime.InteropServices.Marshal.ReleaseComObject(oDIobject)
+            Marshal.ReleaseComObject(oDIobject)
             Return DocNum
         End If
     End Function

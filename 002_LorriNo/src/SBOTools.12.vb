@@ -89,8 +89,8 @@ Partial Public Class SBOTools
       vNewKey = ""
     End If
 
-    Runtime.InteropServices.Marshal.ReleaseComObject(oSourceDoc)
-    Runtime.InteropServices.Marshal.ReleaseComObject(oTargetDoc)
+    Marshal.ReleaseComObject(oSourceDoc)
+    Marshal.ReleaseComObject(oTargetDoc)
 
     Return vNewKey
 
@@ -118,7 +118,7 @@ Partial Public Class SBOTools
       LastErrorSource = "DuplicateClosedQuotations(pDocNum=" & pDocNum & ")"
       LastErrorString = "Devis N°" & pDocNum & " introuvable."
       LastErrorNum = -1
-      Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+      Marshal.ReleaseComObject(oRS)
       Return ""
     End If
 
@@ -127,7 +127,7 @@ Partial Public Class SBOTools
     vDocEntry = DuplicateClosedQuotations(vDocEntry, pNewSouche, pInitDate)
 
     If vDocEntry = "" Then
-      Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+      Marshal.ReleaseComObject(oRS)
       Return ""
     End If
 
@@ -137,13 +137,13 @@ Partial Public Class SBOTools
       LastErrorSource = "DuplicateClosedQuotations(pDocNum=" & pDocNum & ")"
       LastErrorString = "Nouvau devis DocEntry=" & vDocEntry & " introuvable."
       LastErrorNum = -1
-      Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+      Marshal.ReleaseComObject(oRS)
       Return ""
     End If
 
     vDocNum = oRS.Fields.Item("DocNum").Value
 
-    Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+    Marshal.ReleaseComObject(oRS)
 
     Return vDocNum
 
@@ -168,7 +168,7 @@ Partial Public Class SBOTools
 
       oRS.DoQuery("UPDATE ""ONNM"" SET ""AutoKey""=(SELECT MAX(""ContractID"")+1 FROM ""OCTR"") WHERE ""ObjectCode""='190'")
 
-      Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+      Marshal.ReleaseComObject(oRS)
 
       Return True
 
@@ -177,7 +177,7 @@ Partial Public Class SBOTools
       LastErrorSource = "CorrectServiceContractNextKey()"
       LastErrorString = "Echec à la correction du prochain numéro de contrat : " & ex.Message
 
-      If Not oRS Is Nothing Then Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+      If Not oRS Is Nothing Then Marshal.ReleaseComObject(oRS)
 
       Return False
     End Try
@@ -448,7 +448,7 @@ Partial Public Class SBOTools
     ' A bank code of "-1" is cleared.
     If oBP.DefaultBankCode.Trim = "-1" Then oBP.DefaultBankCode = Nothing
 
-    Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+    Marshal.ReleaseComObject(oRS)
 
   End Sub
 
@@ -473,7 +473,7 @@ Partial Public Class SBOTools
         If oRS.Fields(0).Value.ToString() = "Y" Then vIsSuperUser = True
       End If
 
-      Runtime.InteropServices.Marshal.ReleaseComObject(oRS)
+      Marshal.ReleaseComObject(oRS)
 
       Return vIsSuperUser
 

@@ -6,8 +6,6 @@ Imports SAPbobsCOM
 
 Partial Public Class SBOTools
 
-    Private Const _K As String = "<ENCRYPTION_KEY>"
-    Public Shared Property SBOcomp As SAPbobsCOM.Company
     Public Shared Property SQLLogin() As String
         Get
             Select Case SQLSaveMode
@@ -285,7 +283,7 @@ Partial Public Class SBOTools
         Dim oTable As SAPbobsCOM.UserTablesMD
         Dim oField As SAPbobsCOM.UserFieldsMD
 
-        Dim sTable As String = "IXVINOR_B1A_PARAMS"
+        Dim sTable As String = "IXVINOR_SBO_READPARAMS"
 
         Dim lRet As Integer
         ' Fields are only added when the table itself is missing. An existing table is not checked
@@ -299,7 +297,7 @@ Partial Public Class SBOTools
             lRet = oTable.Add()
             ' The DI API expects a metadata object to be released before another one is created,
             ' so keep this release after each Add.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oTable)
+            Marshal.ReleaseComObject(oTable)
             ' A failed Add returns False at once, leaving the table and any fields already created
             ' in place.
             If lRet <> 0 Then Return False
@@ -311,7 +309,7 @@ Partial Public Class SBOTools
             oField.Type = BoFieldTypes.db_Alpha
             oField.EditSize = 1
             lRet = oField.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            Marshal.ReleaseComObject(oField)
             If lRet <> 0 Then Return False
 
             oField = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -321,7 +319,7 @@ Partial Public Class SBOTools
             oField.Type = BoFieldTypes.db_Alpha
             oField.EditSize = 250
             lRet = oField.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            Marshal.ReleaseComObject(oField)
             If lRet <> 0 Then Return False
 
             oField = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -331,7 +329,7 @@ Partial Public Class SBOTools
             oField.Type = BoFieldTypes.db_Alpha
             oField.EditSize = 250
             lRet = oField.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            Marshal.ReleaseComObject(oField)
             If lRet <> 0 Then Return False
 
             oField = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -341,7 +339,7 @@ Partial Public Class SBOTools
             oField.Type = BoFieldTypes.db_Alpha
             oField.EditSize = 250
             lRet = oField.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            Marshal.ReleaseComObject(oField)
             If lRet <> 0 Then Return False
             oField = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
             oField.TableName = sTable
@@ -350,7 +348,7 @@ Partial Public Class SBOTools
             oField.Type = BoFieldTypes.db_Alpha
             oField.EditSize = 250
             lRet = oField.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oField)
+            Marshal.ReleaseComObject(oField)
             If lRet <> 0 Then Return False
 
         End If

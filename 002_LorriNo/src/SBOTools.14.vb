@@ -200,7 +200,7 @@ Partial Public Class SBOTools
                 SBOrs.MoveNext()
             End While
             'Libération du recordset
-            Runtime.InteropServices.Marshal.ReleaseComObject(SBOrs)
+            Marshal.ReleaseComObject(SBOrs)
         End If
 
     End Sub
@@ -223,12 +223,12 @@ Partial Public Class SBOTools
             End If
 
             'Libération du recordset
-            Runtime.InteropServices.Marshal.ReleaseComObject(SBOrs)
+            Marshal.ReleaseComObject(SBOrs)
 
         Catch ex As Exception
             ' The recordset is released on both paths. Errors go to the status bar and are not
             ' rethrown.
-            Runtime.InteropServices.Marshal.ReleaseComObject(SBOrs)
+            Marshal.ReleaseComObject(SBOrs)
             SetStatusBarMessage("SBOTools : CLBLoadZU : " & ex.Message, 20, True)
         End Try
 
@@ -249,7 +249,7 @@ Partial Public Class SBOTools
                 SBOrs.MoveNext()
             End While
             'Libération du recordset
-            Runtime.InteropServices.Marshal.ReleaseComObject(SBOrs)
+            Marshal.ReleaseComObject(SBOrs)
         End If
 
     End Sub
@@ -417,7 +417,7 @@ Partial Public Class SBOTools
 
     End Function
 
-    Private Shared Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+    Private Shared Sub SBOapp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.ItemEvent
 
         Try
 

@@ -5,11 +5,15 @@ Imports ObsaTix
 
 Partial Public Class SBOTools
 
+    Private Shared Sub SBOapp_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean) Handles SBOapp.MenuEvent
+        UI.SBOApp_MenuEvent(pVal, BubbleEvent)
+    End Sub
+
     Partial Public Class UI
 
 #Region "SBOApp Events Handlers"
 
-        Private Shared Sub SBOApp_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
+        Friend Shared Sub SBOApp_MenuEvent(ByRef pVal As SAPbouiCOM.MenuEvent, ByRef BubbleEvent As Boolean)
 
             Try
                 ' The inner handler reports errors on the status bar. The outer one catches

@@ -6,7 +6,6 @@ Imports ObsaTix
 Partial Public Class SBOTools
     Partial Public Class UI
         Partial Public Class DataTable
-            Dim datatable As SAPbouiCOM.DataTable
 
 
 #Region "Intéroperabilité avec une datatable .Net (ADO)"
@@ -17,7 +16,7 @@ Partial Public Class SBOTools
                 Dim _dataTableXml As New System.Text.StringBuilder
                 ' Entete DataTable
                 _dataTableXml.Append("<?xml version=""1.0"" encoding=""UTF-16"" ?>")
-                _dataTableXml.Append("<DataTable Uid=""" & datatable.UniqueID & """>")
+                _dataTableXml.Append("<DataTable Uid=""" & oDataTable.UniqueID & """>")
 
                 ' This is keyed by column name so the row loop can pick each cell's format. Column
                 ' names in a .NET DataTable are unique, so Add never meets a duplicate here.
@@ -117,7 +116,7 @@ Partial Public Class SBOTools
                 ' The "&apos;" entities are turned back into plain apostrophes before loading.
                 ' Columns and rows are loaded together, so every ColumnUid in the cells must match
                 ' a Uid declared in the header.
-                datatable.LoadSerializedXML(BoDataTableXmlSelect.dxs_All, _dataTableXml.ToString.Replace("&apos;", "'"))
+                oDataTable.LoadSerializedXML(BoDataTableXmlSelect.dxs_All, _dataTableXml.ToString.Replace("&apos;", "'"))
             End Sub
             Public Sub CopyFrom(ByVal pSrc As SAPbouiCOM.DataTable)
 
@@ -129,7 +128,7 @@ Partial Public Class SBOTools
 
                 ' Entete DataTable
                 _dataTableXml.Append("<?xml version=""1.0"" encoding=""UTF-16"" ?>")
-                _dataTableXml.Append("<DataTable Uid=""" & datatable.UniqueID & """>")
+                _dataTableXml.Append("<DataTable Uid=""" & oDataTable.UniqueID & """>")
 
                 ' The source is serialized once, and both the Columns and Rows nodes are read from
                 ' this document.
@@ -170,7 +169,7 @@ Partial Public Class SBOTools
                     _dataTableXml.Append("</Rows></DataTable>")
                 End If
 
-                datatable.LoadSerializedXML(BoDataTableXmlSelect.dxs_All, _dataTableXml.ToString.Replace("&apos;", "'"))
+                oDataTable.LoadSerializedXML(BoDataTableXmlSelect.dxs_All, _dataTableXml.ToString.Replace("&apos;", "'"))
             End Sub
 #End Region
 
@@ -196,7 +195,7 @@ Partial Public Class SBOTools
                 'Vérification de la présence de la requete utilisateur 
                 rs.DoQuery("SELECT IntrnalKey FROM OUQR WHERE QName='" & Objets.StrClean(QueryName) & "'")
                 If rs.EoF = True Then
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                    Marshal.ReleaseComObject(rs)
                     Return -1
                 End If
                 Dim QueryKey As Integer = rs.Fields.Item("IntrnalKey").Value
@@ -228,7 +227,7 @@ Partial Public Class SBOTools
                     End If
 
                     'Mise à jour de la recherche
-                    FrmtSrch.Action = SAPbobsCOM.BoFormattedSearchActionEnum.bofsa_Query
+                    FrmtSrch.Action = SAPbobsCOM.BoFormattedSearchActionEnum.bofsaQuery
                     FrmtSrch.FormID = Form
                     FrmtSrch.ItemID = Item
                     If Col IsNot Nothing Then FrmtSrch.ColumnID = Col
@@ -249,14 +248,14 @@ Partial Public Class SBOTools
                     End If
                     ' On failure both COM objects are released before returning -1.
                     If res <> 0 Then
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(FrmtSrch)
-                        System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                        Marshal.ReleaseComObject(FrmtSrch)
+                        Marshal.ReleaseComObject(rs)
                         Return -1
                     End If
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(FrmtSrch)
+                    Marshal.ReleaseComObject(FrmtSrch)
                 End If
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(rs)
+                Marshal.ReleaseComObject(rs)
                 Return 0
             End Function
 

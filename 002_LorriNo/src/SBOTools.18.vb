@@ -236,7 +236,7 @@ Partial Public Class SBOTools
 
                 Next
 
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(aRst)
+                Marshal.ReleaseComObject(aRst)
                 aRst = Nothing
 
                 ' False means the database already matches the definitions and no confirmation is

@@ -86,7 +86,7 @@ Partial Public Class SBOTools
                     ' Each metadata object is released before the next one is created. The DI API
                     ' does not accept a new metadata object while a previous one is still
                     ' referenced.
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(newTable)
+                    Marshal.ReleaseComObject(newTable)
 
                     vCurVal += 1
                     If DoSboUIActions AndAlso pUseB1ProgressBar Then
@@ -216,7 +216,7 @@ Partial Public Class SBOTools
                     If ret Then
                         Throw New Exception("Impossible de créer le champ " & uFieldName & " : " & SBOcomp.GetLastErrorDescription)
                     End If
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(newUField)
+                    Marshal.ReleaseComObject(newUField)
 
                     vCurVal += 1
                     If DoSboUIActions AndAlso pUseB1ProgressBar Then
@@ -269,7 +269,7 @@ Partial Public Class SBOTools
                     If ret Then
                         Throw New Exception("Impossible de créer l'index " & uKeyName & " : " & SBOcomp.GetLastErrorDescription)
                     End If
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserKeysMD)
+                    Marshal.ReleaseComObject(oUserKeysMD)
 
                     vCurVal += 1
                     If DoSboUIActions AndAlso pUseB1ProgressBar Then
@@ -285,7 +285,7 @@ Partial Public Class SBOTools
                     ' The bar is stopped before release so the status bar does not keep showing
                     ' it.
                     B1ProgressBar.Stop()
-                    System.Runtime.InteropServices.Marshal.ReleaseComObject(B1ProgressBar)
+                    Marshal.ReleaseComObject(B1ProgressBar)
                 End If
                 If DoSboUIActions Then
                     ' If auto refresh was off on entry, it is left off here.

@@ -38,6 +38,15 @@ Partial Public Class SBOTools
         LogAll = 3
     End Enum
 
+    ''' <summary>
+    ''' Levels passed to AddLog(String, Integer): a lower value is more important.
+    ''' </summary>
+    Public Enum BoLogsSeverity As Integer
+        logCritic = 0
+        logMidinf = 5
+        logHighDev = 9
+    End Enum
+
     Enum SupportedServerType
         HANA
         MSSQL

@@ -8,7 +8,6 @@ Imports ObsaTix.Objets
 
 
 Partial Public Class SBOTools
-    Public Shared WithEvents SBOcomp As SAPbobsCOM.Company
 
 #Region "Connexion"
     ''' <summary>

@@ -12,11 +12,6 @@ Partial Public Class SBOTools
 
 #Region "Declaration des variables"
 
-    ''' <summary>
-    ''' Every helper here goes through these shared fields, so SBOcomp and SBOforms must be set
-    ''' before the first call. There is one connection per process.
-    ''' </summary>
-    Public Shared Property SBOcomp As SAPbobsCOM.Company
 
 #End Region
 

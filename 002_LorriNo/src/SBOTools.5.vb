@@ -13,8 +13,8 @@ Partial Public Class SBOTools
 
         GetItemPrice = Rs.Fields.Item(0).Value
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOBob)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(SBOBob)
+        Marshal.ReleaseComObject(Rs)
     End Function
     Public Shared Function GetItemDevise(ByVal pItemCode As String, Optional ByVal pCardCode As String = "", Optional ByVal pQte As Double = 0, Optional ByVal pDateTransaction As Date = Nothing) As Object
 
@@ -26,8 +26,8 @@ Partial Public Class SBOTools
 
         GetItemDevise = Rs.Fields.Item(1).Value
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOBob)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(SBOBob)
+        Marshal.ReleaseComObject(Rs)
     End Function
 #End Region
 
@@ -40,7 +40,7 @@ Partial Public Class SBOTools
         Else
             GetInstallLocationContrat = Rs.Fields.Item(0).Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(Rs)
     End Function
 
     Public Function GetCardName(ByVal pCardCode As String) As String
@@ -51,7 +51,7 @@ Partial Public Class SBOTools
         Else
             GetCardName = Rs.Fields.Item(0).Value
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(Rs)
     End Function
 
 #End Region
@@ -78,13 +78,13 @@ Partial Public Class SBOTools
         Else
             GetSelect = Rs.Fields.Item(0).Value.ToString
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(Rs)
     End Function
     Public Shared Sub SQLExec(ByVal pReqSql As String)
         Dim Rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
 
         Rs.DoQuery(pReqSql)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(Rs)
     End Sub
 
 #End Region
@@ -176,7 +176,7 @@ Partial Public Class SBOTools
         Else
             CheckAuth = 0
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOupt)
+        Marshal.ReleaseComObject(SBOupt)
     End Function
 
     Public Shared Function CheckFormatedSearch(ByVal CatName As String, ByVal QueryName As String, ByVal Query As String, Optional ByVal Form As String = Nothing, Optional ByVal Item As String = Nothing, Optional ByVal Col As String = "-1", Optional ByVal OnUpdatedItem As String = Nothing, Optional ByVal OverwriteQuery As Boolean = False) As Integer
@@ -196,17 +196,17 @@ Partial Public Class SBOTools
             CurrentPN = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQueryCategories)
             CurrentPN.Name = CatName
             If CurrentPN.Add <> 0 Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(CurrentPN)
+                Marshal.ReleaseComObject(Rs)
+                Marshal.ReleaseComObject(CurrentPN)
                 Return -1
             End If
             Rs.DoQuery("SELECT ""CategoryId"" FROM ""OQCN"" WHERE ""CatName""='" + StrClean(CatName) + "'")
             If Rs.EoF Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(CurrentPN)
+                Marshal.ReleaseComObject(Rs)
+                Marshal.ReleaseComObject(CurrentPN)
                 Return -1
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(CurrentPN)
+            Marshal.ReleaseComObject(CurrentPN)
         End If
         PN = Rs.Fields.Item("CategoryId").Value
         SBOq = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserQueries)
@@ -232,8 +232,8 @@ Partial Public Class SBOTools
         End If
 
         If ErrCode <> 0 Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOq)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+            Marshal.ReleaseComObject(SBOq)
+            Marshal.ReleaseComObject(Rs)
             Return -1
         End If
 
@@ -241,8 +241,8 @@ Partial Public Class SBOTools
         TmpRs = Rs
         TmpRs.DoQuery("SELECT ""IntrnalKey"" FROM ""OUQR"" WHERE ""QCategory""=" & PN.ToString & " AND ""QName""='" + StrClean(QueryName) + "'")
         If Rs.EoF Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOq)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+            Marshal.ReleaseComObject(SBOq)
+            Marshal.ReleaseComObject(Rs)
             Return -1
         End If
         QueryIndex = Rs.Fields.Item("IntrnalKey").Value
@@ -293,16 +293,16 @@ Partial Public Class SBOTools
                 End If
             End If
             If ErrCode <> 0 Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOq)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOfs)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+                Marshal.ReleaseComObject(SBOq)
+                Marshal.ReleaseComObject(SBOfs)
+                Marshal.ReleaseComObject(Rs)
                 Return -1
             Else
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOfs)
+                Marshal.ReleaseComObject(SBOfs)
             End If
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(SBOq)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(SBOq)
+        Marshal.ReleaseComObject(Rs)
         Return 0
     End Function
 
@@ -346,13 +346,13 @@ Partial Public Class SBOTools
                 SBOupt.ParentID = ParentPermKey
                 SBOupt.UserPermissionForms.FormType = "110" & tmpRs.Fields.Item("TblNum").Value.ToString
                 SBOupt.Options = SAPbobsCOM.BoUPTOptions.bou_FullReadNone
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(tmpRs)
+                Marshal.ReleaseComObject(tmpRs)
                 Return SBOupt.Add
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(tmpRs)
+            Marshal.ReleaseComObject(tmpRs)
             Return 0
         Else
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(tmpRs)
+            Marshal.ReleaseComObject(tmpRs)
             Return -1
         End If
     End Function
@@ -363,7 +363,7 @@ Partial Public Class SBOTools
         SBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
         Rs = SBObob.GetSystemPermission(SBOcomp.UserName, PermKey)
         HasAuth = SBObob.ConvertEnumValueToValidValue("BoPermission", Rs.Fields.Item(0).Value)
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(Rs)
     End Function
 
     Public Shared Function GetAuth(ByVal PermKey As String) As SAPbobsCOM.BoPermission
@@ -372,7 +372,7 @@ Partial Public Class SBOTools
         SBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
         Rs = SBObob.GetSystemPermission(SBOcomp.UserName, PermKey)
         GetAuth = Rs.Fields.Item(0).Value
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(Rs)
+        Marshal.ReleaseComObject(Rs)
     End Function
     Public Shared Function HasAuthOnUDT(ByVal TableName As String) As String
         Dim SBObob As SAPbobsCOM.SBObob
@@ -387,7 +387,7 @@ Partial Public Class SBOTools
         Else
             HasAuthOnUDT = "N"
         End If
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(TmpRs)
+        Marshal.ReleaseComObject(TmpRs)
     End Function
 
 #End Region

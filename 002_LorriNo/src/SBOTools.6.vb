@@ -4,7 +4,6 @@ Imports System.Xml
 
 Partial Public Class SBOTools
 
-    Public Shared Property SBOcomp As SAPbobsCOM.Company
 
 
     ''' <summary>
@@ -32,14 +31,14 @@ Partial Public Class SBOTools
         ' No row means the table does not exist. The recordset is released before throwing, as it
         ' is on the normal path.
         If oRecordSet.EoF Then
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+            Marshal.ReleaseComObject(oRecordSet)
             Throw New Exception("Table utilisateur '" & pUserTable & "' inexistante")
         End If
 
         ' Only the first field of the first row is read.
         GetUserTableFormID = oRecordSet.Fields.Item(0).Value
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+        Marshal.ReleaseComObject(oRecordSet)
 
     End Function
 
@@ -168,16 +167,16 @@ Partial Public Class SBOTools
     ''' <param name="pTb">Recordset à convertir en DT</param>
     ''' <returns>DataTable correspondant</returns>
     ''' <remarks></remarks>
-    Public Shared Function RecordsetToDatatable(ByVal pTb As SAPbobsCOM.Recordset) As DataTable
+    Public Shared Function RecordsetToDatatable(ByVal pTb As SAPbobsCOM.Recordset) As System.Data.DataTable
 
-        Dim vRes As New DataTable
+        Dim vRes As New System.Data.DataTable
         Dim oFields As SAPbobsCOM.Fields = pTb.Fields
         Dim vColFin As Integer = oFields.Count - 1
         Dim i As Integer
 
         For i = 0 To vColFin
             With oFields.Item(i)
-                Dim oDtColumn As New DataColumn(.Name)
+                Dim oDtColumn As New System.Data.DataColumn(.Name)
                 ' Other field types keep the DataColumn default type, String.
                 Select Case .Type
                     Case SAPbobsCOM.BoFieldTypes.db_Alpha, SAPbobsCOM.BoFieldTypes.db_Memo
@@ -217,9 +216,9 @@ Partial Public Class SBOTools
     ''' <param name="pGrid">Grille de départ</param>
     ''' <returns>DT correspondant à la grille de départ</returns>
     ''' <remarks></remarks>
-    Public Shared Function GridToDataTable(ByRef pGrid As SAPbouiCOM.Grid) As DataTable
+    Public Shared Function GridToDataTable(ByRef pGrid As SAPbouiCOM.Grid) As System.Data.DataTable
 
-        Dim vRes As New DataTable
+        Dim vRes As New System.Data.DataTable
 
         With pGrid.DataTable
             Dim vColCours As Integer
@@ -230,7 +229,7 @@ Partial Public Class SBOTools
             Dim oDtRow As DataRow
 
             For vColCours = 0 To vColFin
-                Dim oDtColumn As New DataColumn(.Columns.Item(vColCours).Name)
+                Dim oDtColumn As New System.Data.DataColumn(.Columns.Item(vColCours).Name)
                 Select Case .Columns.Item(vColCours).Type
                     ' Types not listed keep the DataColumn default type, String.
                     Case BoFieldsType.ft_NotDefined, BoFieldsType.ft_AlphaNumeric, BoFieldsType.ft_Text

@@ -27,6 +27,7 @@ Partial Public Class SBOTools
             End If
         End Set
     End Property
+    Private Shared _SboComp As SAPbobsCOM.Company
     Public Shared IsB1HVersion As Boolean = False
 
     Public Shared SBOforms As SAPbouiCOM.Forms
@@ -135,7 +136,7 @@ Partial Public Class SBOTools
                 If orec.Fields.Item("U_LogAutoType").Value <> -1 Then LogAutoType = orec.Fields.Item("U_LogAutoType").Value
                 If orec.Fields.Item("U_LogFile").Value.ToString <> "" Then LogFile = orec.Fields.Item("U_LogFile").Value
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(orec)
+            Marshal.ReleaseComObject(orec)
         End If
         ' %temp% is expanded last, so it works both in registry values and in database rows.
         LogFile = LogFile.Replace("%temp%", System.Environment.GetEnvironmentVariable("temp"))
@@ -170,7 +171,7 @@ Partial Public Class SBOTools
             oUserTable.TableDescription = "params SQL de IXVINOR_SBOTools"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             ret = oUserTable.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            Marshal.ReleaseComObject(oUserTable)
             ' The method stops at the first failed Add with False, leaving any objects created
             ' before it in place.
             If ret <> 0 Then Return False
@@ -182,7 +183,7 @@ Partial Public Class SBOTools
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.EditSize = 250
             ret = oUserField.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            Marshal.ReleaseComObject(oUserField)
             If ret <> 0 Then Return False
 
             oUserField = CType(SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields), SAPbobsCOM.UserFieldsMD)
@@ -192,7 +193,7 @@ Partial Public Class SBOTools
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
             oUserField.EditSize = 250
             ret = oUserField.Add()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            Marshal.ReleaseComObject(oUserField)
             If ret <> 0 Then Return False
         End If
         oUserTable = Nothing
@@ -214,7 +215,7 @@ Partial Public Class SBOTools
             If ret <> 0 Then
                 Throw New Exception("Impossible de créer la table 'IXVINOR_SBOTPARAMS' : " & SBOcomp.GetLastErrorDescription())
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserTable)
+            Marshal.ReleaseComObject(oUserTable)
         End If
 
         ' The field is checked separately from the table, so it is also added to an existing table
@@ -229,7 +230,7 @@ Partial Public Class SBOTools
             If ret <> 0 Then
                 Throw New Exception("Impossible de créer le champ 'CORRDOC_EXCL' pour la table 'IXVINOR_SBOTPARAMS' : " & SBOcomp.GetLastErrorDescription())
             End If
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUserField)
+            Marshal.ReleaseComObject(oUserField)
         End If
     End Sub
 #End Region

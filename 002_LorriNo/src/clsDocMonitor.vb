@@ -55,7 +55,7 @@ Public Class clsDocMonitor
             oUDT.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             lngerror = oUDT.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer la table IXVINOR_DocOuverts : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDT)
+            Marshal.ReleaseComObject(oUDT)
             CheckInstall = True
         End If
 
@@ -70,7 +70,7 @@ Public Class clsDocMonitor
             oUDF.EditSize = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'AppName' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -83,7 +83,7 @@ Public Class clsDocMonitor
             oUDF.EditSize = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'HostName' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -96,7 +96,7 @@ Public Class clsDocMonitor
             oUDF.EditSize = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'ProcessID' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -109,7 +109,7 @@ Public Class clsDocMonitor
             oUDF.EditSize = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'LoginWin' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -122,7 +122,7 @@ Public Class clsDocMonitor
             oUDF.EditSize = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'LoginSBO' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -135,7 +135,7 @@ Public Class clsDocMonitor
             oUDF.Size = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'Series' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -148,7 +148,7 @@ Public Class clsDocMonitor
             oUDF.Size = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'DocNum' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -161,7 +161,7 @@ Public Class clsDocMonitor
             oUDF.Size = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'FirstSeen' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -174,7 +174,7 @@ Public Class clsDocMonitor
             oUDF.Size = 250
             lngerror = oUDF.Add
             If lngerror <> 0 Then Throw New Exception("Impossible de créer le champ 'LastSeen' pour la table 'IXVINOR_DocOuverts' : " & SBOcomp.GetLastErrorDescription)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUDF)
+            Marshal.ReleaseComObject(oUDF)
             CheckInstall = True
         End If
 
@@ -254,7 +254,7 @@ Public Class clsDocMonitor
             Else
                 Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 oRecordSet.DoQuery(sqlstr)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
             End If
         End If
     End Sub
@@ -281,7 +281,7 @@ Public Class clsDocMonitor
             Else
                 Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 oRecordSet.DoQuery(sqlstr)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
             End If
         End If
     End Sub
@@ -306,7 +306,7 @@ Public Class clsDocMonitor
             Else
                 Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 oRecordSet.DoQuery(sqlstr)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
             End If
         End If
     End Sub
@@ -329,7 +329,7 @@ Public Class clsDocMonitor
             Else
                 Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 oRecordSet.DoQuery(sqlstr)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
             End If
         End If
     End Sub
@@ -389,7 +389,7 @@ Public Class clsDocMonitor
                     End If
                     oRecordSet.MoveNext()
                 Loop
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
             End If
         End If
     End Sub
@@ -409,7 +409,7 @@ Public Class clsDocMonitor
             Else
                 Dim oRecordSet As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 oRecordSet.DoQuery(sqlstr)
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
             End If
         End If
     End Sub

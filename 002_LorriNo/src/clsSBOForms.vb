@@ -341,10 +341,10 @@ Public MustInherit Class clsSBOForms
                 Else
                     sFoundKey = CStr(oRecordSet.Fields.Item("U_" & KeyField).Value)
                 End If
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
                 Load(sFoundKey)
             ElseIf oRecordSet.RecordCount > 1 Then
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(oRecordSet)
+                Marshal.ReleaseComObject(oRecordSet)
                 Dim FormUID As String = SBOTools.UI.Forms.LoadFromXML("frmSelect.srf", "")
                 Dim frmS As SAPbouiCOM.Form = SBOTools.SBOforms.Item(FormUID)
                 frmS.Title = "Recherche " & MyForm.SBOForm.Title

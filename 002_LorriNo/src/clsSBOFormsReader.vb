@@ -1,7 +1,7 @@
 Imports SAPbouiCOM
 Imports SAPbobsCOM
 Imports System.Xml
-Imports ObsaTix.SBOTools
+Imports LorriNo.SBOTools
 Imports ObsaTix.General
 ''' <summary>
 ''' Class permettant de lire le contenu d'un objet DataTable SAP sans connaitre à priori son format

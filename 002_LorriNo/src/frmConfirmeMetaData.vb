@@ -1,5 +1,5 @@
 Imports SAPbouiCOM
-Imports ObsaTix.SBOTools
+Imports LorriNo.SBOTools
 ''' <summary>
 ''' Form de confirmation des modifications de métadonnées SAP via le driver DIAPI
 ''' </summary>

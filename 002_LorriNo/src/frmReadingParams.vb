@@ -32,7 +32,7 @@ Public Class frmReadingParams
             ADOConn.CursorLocation = ADODB.CursorLocationEnum.adUseClient
             ADOConn.Open()
             ' The connection is opened only to test it and is not kept.
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(ADOConn)
+            Marshal.ReleaseComObject(ADOConn)
             MsgBox("Connexion réussie", MsgBoxStyle.Information, Me.Text)
         Catch ex As Exception
             MsgBox("Echec du test de connexion : " + ex.Message, MsgBoxStyle.Critical, Me.Text)

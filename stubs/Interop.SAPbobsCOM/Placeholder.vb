@@ -1,2 +1,0 @@
-Namespace StubPlaceholder6463
-End Namespace

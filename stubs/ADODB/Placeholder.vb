@@ -1,2 +1,0 @@
-Namespace StubPlaceholder27698
-End Namespace

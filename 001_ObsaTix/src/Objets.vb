@@ -306,7 +306,6 @@ Public Module Objets
             "Système : " & Environment.OSVersion.ToString & If(Environment.Is64BitOperatingSystem, " (64 bits)", " (32 bits)") & vbCrLf &
             "Processus : " & If(Environment.Is64BitProcess, "64 bits", "32 bits") & ", CLR " & Environment.Version.ToString & vbCrLf &
             "Processeurs : " & Environment.ProcessorCount & vbCrLf &
-            "Mémoire utilisée : " & (Environment.WorkingSet \ 1048576) & " Mo" & vbCrLf &
             "Dossier : " & AppPath(False) & vbCrLf &
             "Culture : " & Globalization.CultureInfo.CurrentCulture.Name
     End Function

@@ -1,2 +1,0 @@
-Namespace StubPlaceholder5996
-End Namespace

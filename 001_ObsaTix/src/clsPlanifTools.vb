@@ -214,13 +214,13 @@ End Class
     Public Overridable Sub GetObjectData(ByVal info As SerializationInfo, ByVal context As StreamingContext) Implements ISerializable.GetObjectData
 
         Try
-            info.AddValue("LastExecution", LastExecution)
+            info.AddValue("LastExecution", LastExecution.ToString("o")) ' Dates go as text: Mono's SoapFormatter can't read back a DateTime added here
             info.AddValue("IsPlanif", IsPlanif)
             info.AddValue("FreqScan", FreqScan)
             info.AddValue("Freqtype", Freqtype)
             info.AddValue("PlanifType", PlanifType)
             info.AddValue("PlanifTime", PlanifTime)
-            info.AddValue("PlanifLe", PlanifLe)
+            info.AddValue("PlanifLe", If(TypeOf PlanifLe Is Date, CDate(PlanifLe).ToString("o"), PlanifLe))
         Catch ex As Exception
         End Try
     End Sub
@@ -295,7 +295,7 @@ End Class
             While reader.Read()
                 If reader.NodeType = XmlNodeType.Element AndAlso reader.MoveToFirstAttribute() Then
                     Do
-                        If (reader.Prefix = "xmlns" OrElse reader.Name = "xmlns") AndAlso reader.Value.StartsWith(SoapServices.XmlNsForClrType, StringComparison.Ordinal) Then
+                        If (reader.Prefix = "xmlns" OrElse reader.Name = "xmlns") AndAlso reader.Value.StartsWith(SoapServices.XmlNsForClrType, StringComparison.Ordinal) AndAlso reader.Value <> SoapServices.XmlNsForClrType Then
                             Dim typeNs As String = Nothing
                             Dim asmName As String = Nothing
                             If Not SoapServices.DecodeXmlNamespaceForClrTypeNamespace(reader.Value, typeNs, asmName) Then Return False

@@ -126,7 +126,7 @@ Public Class frmPlanifParams
                 chDefineRegulAv.Checked = True
                 ' Stored day names must match the lWeekDays item text exactly, for example
                 ' "Lundi|Mercredi".
-                For DayNum = 0 To Prop.ExecPlanifDay.ToString.Split("|").Length - 1
+                For DayNum = 0 To Prop.ExecPlanifDay.ToString.Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries).Length - 1
                     lWeekDays.SetItemChecked(lWeekDays.Items.IndexOf(Prop.ExecPlanifDay.ToString.Split("|")(DayNum)), True)
                 Next
                 ' exécution du traitement selon les horaires de la journée

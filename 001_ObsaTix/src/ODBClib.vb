@@ -14,8 +14,8 @@ Public Class ODBClib
     ''' </summary>
     Public Const SQL_FETCH_NEXT As Integer = 1
 
-    Public Declare Function SQLDataSources Lib "ODBC32.DLL" (ByVal henv As Integer, ByVal fDirection As Short, ByVal szDSN As String, ByVal cbDSNMax As Short, ByRef pcbDSN As Short, ByVal szDescription As String, ByVal cbDescriptionMax As Short, ByRef pcbDescription As Short) As Short
-    Public Declare Function SQLAllocEnv Lib "ODBC32.DLL" (ByRef env As Integer) As Short
+    Public Declare Function SQLDataSources Lib "ODBC32.DLL" (ByVal henv As IntPtr, ByVal fDirection As Short, ByVal szDSN As String, ByVal cbDSNMax As Short, ByRef pcbDSN As Short, ByVal szDescription As String, ByVal cbDescriptionMax As Short, ByRef pcbDescription As Short) As Short
+    Public Declare Function SQLAllocEnv Lib "ODBC32.DLL" (ByRef env As IntPtr) As Short
     Private Declare Function SQLConfigDataSource Lib "ODBCCP32.DLL" (ByVal hwndParent As Integer, ByVal fRequest As Integer, ByVal lpszDriver As String, ByVal lpszAttributes As String) As Integer
 
     Public Function CreerDSN(ByRef DriverODBC As String, ByRef Parametres As String) As Integer
@@ -44,7 +44,7 @@ Public Class ODBClib
         Dim DriverDesc As Microsoft.VisualBasic.Compatibility.VB6.FixedLengthString
         Dim DSNDescLength As Short ' Num characters returned for the DSNDesc string
         Dim DriverDescLength As Short ' Num characters returned for the DriverDesc string
-        Dim hEnv As Integer ' the ODBC environment handle
+        Dim hEnv As IntPtr ' the ODBC environment handle
         Dim LeDsn As String
         Dim lePilote As String
 

@@ -1,2 +1,0 @@
-Namespace StubPlaceholder5727
-End Namespace

@@ -2,7 +2,9 @@
 # Starts CUPS with two print queues of cups-pdf (PDF, PDF2) for Printers, and declares the unixODBC data
 # source ObsaTix_MariaDB (driver "MariaDB Unicode" of odbc-mariadb) for the MariaDB on 127.0.0.1, for ODBClib.
 set -e
-lpstat -r >/dev/null 2>&1 || { cupsd; for i in $(seq 30); do lpstat -r >/dev/null 2>&1 && break; sleep 1; done; }
+export LC_ALL=C
+running() { lpstat -r 2>/dev/null | grep -qx "scheduler is running"; }
+running || { cupsd; for i in $(seq 30); do running && break; sleep 1; done; }
 for q in PDF PDF2; do
   lpstat -p "$q" >/dev/null 2>&1 || lpadmin -p "$q" -E -v cups-pdf:/ -P /usr/share/ppd/cups-pdf/CUPS-PDF_opt.ppd 2>/dev/null
 done

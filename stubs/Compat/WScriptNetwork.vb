@@ -16,6 +16,9 @@ Public Class WshNetwork
             p.WaitForExit()
             If p.ExitCode <> 0 Then Throw New COMException("SetDefaultPrinter: " & err.Trim(), -2147352567)
         End Using
+        ' Mono keeps the default printer it read until the queues are read again: read them, so that this
+        ' process sees the new default at once, as on Windows.
+        Dim queues = System.Drawing.Printing.PrinterSettings.InstalledPrinters
     End Sub
 
 End Class

@@ -48,7 +48,6 @@ Public Class ADOTools
                 ' WHERE 1=2 returns no rows, so this only checks that the table name resolves.
                 ADOrs.Open("SELECT * FROM " + tmpStr + " WHERE 1=2", pADOcn)
                 ADOrs.Close()
-                System.Runtime.InteropServices.Marshal.ReleaseComObject(ADOrs)
                 ADOrs = Nothing
                 Return True
             Catch ex As Exception
@@ -144,7 +143,6 @@ Public Class ADOTools
             GetSelect = CurSet.Fields(0).Value
         End If
 
-        System.Runtime.InteropServices.Marshal.ReleaseComObject(CurSet)
         CurSet = Nothing
     End Function
 
@@ -491,6 +489,7 @@ GestionErreur:
                     ADOcn.Execute(pReq)
                 End If
             End If
+            Return True
         Catch ex As Exception
             LastErrorNum = Err.Number
             LastErrorString = Err.Description
@@ -693,6 +692,7 @@ GestionErreur:
                     Throw New Exception(LastErrorString & vbCrLf & _
                         "LastInsert : " & ErrorSourceInfo)
                 End If
+                Background_Execute_Return = enBackground_Execute_Return.Running
                 Background_Execute.BeginInvoke(pADOcn, ErrorSourceInfo, Nothing, Nothing)
 
                 If UsePb AndAlso pPrgBar.Value < NbRecords Then pPrgBar.Value += 1 : Application.DoEvents()

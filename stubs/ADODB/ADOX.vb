@@ -4,11 +4,13 @@ Namespace ADOX
 
     Public Class Catalog
         Public Property ActiveConnection As ADODB.Connection
+        Private t As Tables
 
-        ''' <summary>The tables and views of the connection's database, by name.</summary>
+        ''' <summary>The tables and views of the connection's database, by name, read on first use.</summary>
         Public ReadOnly Property Tables As Tables
             Get
-                Dim t As New Tables
+                If t IsNot Nothing Then Return t
+                t = New Tables
                 Dim rs = ActiveConnection.Execute("SELECT TABLE_NAME FROM information_schema.TABLES WHERE TABLE_SCHEMA = DATABASE() ORDER BY TABLE_NAME")
                 Do While Not rs.EOF
                     t.List.Add(New Table With {.Cn = ActiveConnection, .Name = rs.Fields(0).Value})

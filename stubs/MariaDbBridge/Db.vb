@@ -85,6 +85,12 @@ Namespace MariaDbBridge
             sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             ' GetDate()
             sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "NOW()", RegexOptions.IgnoreCase)
+            ' BEGIN/COMMIT/ROLLBACK TRANSACTION: ADOTools.DataTableToDB with pUseTransaction.
+            sql = Regex.Replace(sql, "\bBEGIN\s+TRAN(SACTION)?\b", "START TRANSACTION", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\b(COMMIT|ROLLBACK)\s+TRAN(SACTION)?\b", "$1", RegexOptions.IgnoreCase)
+            ' #MM/dd/yyyy# (Access date literal, where MariaDB reads # as a comment): ADOTools.CopyTable's
+            ' INSERT in its default "Access" mode.
+            sql = Regex.Replace(sql, "#(\d{2})\W(\d{2})\W(\d{4})#", "'$3-$1-$2'")
             Return sql
         End Function
 

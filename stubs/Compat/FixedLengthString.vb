@@ -22,10 +22,6 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
             End Set
         End Property
 
-        Public Overrides Function ToString() As String
-            Return _value
-        End Function
-
     End Class
 
 End Namespace

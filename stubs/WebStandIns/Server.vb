@@ -5,7 +5,7 @@
 ' - the licence server of LicenseLib (BaseURL: data/<number>, reqlic.php): it always refuses, with 404 for a
 '   licence number and a reply other than "Ok" for a request.
 ' Start() runs it in the calling process on a free port and sets http_proxy there (before the first web
-' request); run as a program (WebStandIns.exe [port]) it serves until stopped and prints the http_proxy to set.
+' request, else it is read again); run as a program (WebStandIns.exe [port]) it serves until stopped and prints the http_proxy to set.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -31,6 +31,8 @@ Namespace WebStandIns
                 If _proxy Is Nothing Then
                     _proxy = Listen(0)
                     Environment.SetEnvironmentVariable("http_proxy", _proxy)
+                    ' Read again, as .NET keeps the proxy it read at the first web request of the process.
+                    WebRequest.DefaultWebProxy = WebRequest.GetSystemWebProxy()
                 End If
                 Return _proxy
             End SyncLock

@@ -6,7 +6,6 @@ Imports MySqlConnector
 Namespace ADODB
 
     Public Enum CursorLocationEnum
-        adUseServer = 2
         adUseClient = 3
     End Enum
 
@@ -72,23 +71,20 @@ Namespace ADODB
 
     Public Class Connection
         Public Property ConnectionString As String = ""
-        Public Property CursorLocation As CursorLocationEnum = CursorLocationEnum.adUseServer
+        Public Property CursorLocation As CursorLocationEnum
         Friend Cn As MySqlConnection
 
         ''' <summary>Opens the database the connection string names (Initial Catalog or Database) on the
         ''' server it names (Data Source, Server or SERVERNODE; a port or instance after it is left to
         ''' the stand-in's setting), with its User ID/UID and Password/PWD. OLE DB and ODBC forms alike.</summary>
-        Public Sub Open(Optional ConnectionString As String = "", Optional UserID As String = "", Optional Password As String = "", Optional Options As Integer = -1)
-            If ConnectionString <> "" Then Me.ConnectionString = ConnectionString
+        Public Sub Open()
             Dim p As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
             For Each part In Me.ConnectionString.Split(";"c)
                 Dim i = part.IndexOf("="c)
                 If i > 0 Then p(part.Substring(0, i).Trim()) = part.Substring(i + 1).Trim()
             Next
             Dim server = Value(p, "Data Source", "Server", "SERVERNODE").Split(":"c, ","c, "\"c)(0)
-            If UserID = "" Then UserID = Value(p, "User ID", "UID")
-            If Password = "" Then Password = Value(p, "Password", "PWD")
-            Cn = MariaDbBridge.Db.Open(server, Value(p, "Initial Catalog", "Database"), UserID, Password)
+            Cn = MariaDbBridge.Db.Open(server, Value(p, "Initial Catalog", "Database"), Value(p, "User ID", "UID"), Value(p, "Password", "PWD"))
         End Sub
 
         Private Shared Function Value(p As Dictionary(Of String, String), ParamArray keys() As String) As String
@@ -104,14 +100,10 @@ Namespace ADODB
             RecordsAffected = rs.Load(CommandText, Me)
             Return rs
         End Function
-
-        Public Sub Close()
-            Cn.Close()
-        End Sub
     End Class
 
     Public Class Recordset
-        Public Property CursorLocation As CursorLocationEnum = CursorLocationEnum.adUseServer
+        Public Property CursorLocation As CursorLocationEnum
         Public ReadOnly Property Fields As New Fields
         Friend Rows As New List(Of Object())
         Friend Position As Integer
@@ -125,11 +117,11 @@ Namespace ADODB
             Close()
             SyncLock cn
                 Using c As New MySqlCommand(MariaDbBridge.Db.Rewrite(sql), cn.Cn), r = c.ExecuteReader()
-                    Dim schema = If(r.FieldCount > 0, r.GetSchemaTable(), Nothing)
+                    Dim schema = r.GetSchemaTable()
                     For i = 0 To r.FieldCount - 1
                         Fields.List.Add(New Field(Me, i, r.GetName(i), CType(schema.Rows(i)("ProviderType"), MySqlDbType), CInt(schema.Rows(i)("ColumnSize"))))
                     Next
-                    While r.FieldCount > 0 AndAlso r.Read()
+                    While r.Read()
                         Dim row(r.FieldCount - 1) As Object
                         For i = 0 To r.FieldCount - 1
                             If r.IsDBNull(i) Then

@@ -88,6 +88,8 @@ Namespace MariaDbBridge
             ' BEGIN/COMMIT/ROLLBACK TRANSACTION: ADOTools.DataTableToDB with pUseTransaction.
             sql = Regex.Replace(sql, "\bBEGIN\s+TRAN(SACTION)?\b", "START TRANSACTION", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\b(COMMIT|ROLLBACK)\s+TRAN(SACTION)?\b", "$1", RegexOptions.IgnoreCase)
+            ' SET SCHEMA "db": SBOTools.GetReadingCnx and, on the other server type, GetADOcnx.
+            sql = Regex.Replace(sql, "^\s*SET\s+SCHEMA\b", "USE", RegexOptions.IgnoreCase)
             ' #MM/dd/yyyy# (Access date literal, where MariaDB reads # as a comment): ADOTools.CopyTable's
             ' INSERT in its default "Access" mode.
             sql = Regex.Replace(sql, "#(\d{2})\W(\d{2})\W(\d{4})#", "'$3-$1-$2'")

@@ -81,11 +81,50 @@ Namespace MariaDbBridge
         ''' <summary>Turns what MariaDB refuses of SQL Server's T-SQL into MariaDB's; what it takes passes unchanged.</summary>
         Public Function Rewrite(sql As String) As String
             If sql Is Nothing Then Return sql
+            ' CREATE PROC name AS <statements separated by tabs>: the log archive procedure of
+            ' SBOTools.InitLogTable. MariaDB's procedure has () and a BEGIN ... END body of ";"-ended statements.
+            sql = Regex.Replace(sql, "^\s*CREATE\s+PROC(?:EDURE)?\s+(\w+)\s+AS\s+(.*?)\s*$",
+                Function(m) "CREATE PROCEDURE " & m.Groups(1).Value & "() BEGIN " & Regex.Replace(m.Groups(2).Value, "\t+", ";" & vbLf) & "; END",
+                RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            ' BEGIN TRAN followed by more statements without ";", DECLARE @var (MariaDB's user variables need
+            ' none), SELECT @var = ... (assignment is :=), STUFF and LEN: SBOTools.AddLog's and
+            ' clsDocMonitor.WriteOpen's numbered insert, and the log archive procedure.
+            sql = Regex.Replace(sql, "\bBEGIN\s+TRAN(?:SACTION)?\b(\s*;)?", "START TRANSACTION;", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\bDECLARE\s+@\w+\s+(?:AS\s+)?\w+(?:\s*\([^)]*\))?\s*;?", "", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\bSELECT\s+(@\w+)\s*=(?!=)", "SELECT $1 :=", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\bSTUFF\s*\(", "INSERT(", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\bLEN\s*\(", "CHAR_LENGTH(", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\bCOMMIT\s+TRAN(?:SACTION)?\b", "COMMIT", RegexOptions.IgnoreCase)
+            ' DATEADD(d, n, date): the log archive procedure.
+            sql = Regex.Replace(sql, "\bDATEADD\s*\(\s*(?:d|dd|day)\s*,\s*(-?\d+)\s*,\s*(GETDATE\s*\(\s*\)|[\w@.""\[\]]+)\s*\)",
+                "DATE_ADD($2, INTERVAL $1 DAY)", RegexOptions.IgnoreCase)
+            ' DATEDIFF(s, a, b): clsDocMonitor.ClearOlderThan and GetOpenState.
+            sql = Regex.Replace(sql, "\bDATEDIFF\s*\(\s*(?:s|ss|second)\s*,", "TIMESTAMPDIFF(SECOND,", RegexOptions.IgnoreCase)
+            ' [db]..table (the default schema of another database): SBOTools.DefineReadingCon's query of
+            ' the client's common database.
+            sql = Regex.Replace(sql, "\]\.\.", "].")
+            ' + between strings (MariaDB's || in sql_mode MSSQL): QuotationSuperUpdate's ship-to address and
+            ' DefineReadingCon's port.
+            sql = ConcatStrings(sql)
             ' ISNULL(a, b): MariaDB's ISNULL takes one argument.
             sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             ' GetDate()
             sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "NOW()", RegexOptions.IgnoreCase)
             Return sql
+        End Function
+
+        ''' <summary>Turns a + next to a string literal or CHAR(n), outside literals, into ||.</summary>
+        Private Function ConcatStrings(sql As String) As String
+            Dim parts = Regex.Split(sql, "('(?:[^']|'')*')")
+            For i = 0 To parts.Length - 1 Step 2
+                Dim p = parts(i)
+                p = Regex.Replace(p, "(\bCHAR\s*\(\s*\d+\s*\)\s*)\+", "$1||", RegexOptions.IgnoreCase)
+                p = Regex.Replace(p, "\+(\s*CHAR\s*\()", "||$1", RegexOptions.IgnoreCase)
+                If i > 0 Then p = Regex.Replace(p, "^(\s*)\+", "$1||")
+                If i < parts.Length - 1 Then p = Regex.Replace(p, "\+(\s*)$", "||$1")
+                parts(i) = p
+            Next
+            Return String.Concat(parts)
         End Function
 
     End Module

@@ -145,4 +145,127 @@ Public Class ObsaTixTests
         Assert.False(New clsPlanifTools(prop).IsExecutable())
     End Sub
 
+    ''' <summary>A shown form with a grid of a code, a label and a combo column, three rows.</summary>
+    Private Shared Function ShownGrid() As DataGridView
+        Dim f As New Form
+        Dim g As New DataGridView With {.Dock = DockStyle.Fill, .SelectionMode = DataGridViewSelectionMode.FullRowSelect}
+        g.Columns.Add("Code", "Code")
+        g.Columns.Add("Lib", "Lib")
+        Dim pays As New DataGridViewComboBoxColumn With {.Name = "Pays"}
+        pays.Items.AddRange("FR", "DE")
+        g.Columns.Add(pays)
+        g.Rows.Add("A1", "pomme", "FR")
+        g.Rows.Add("B2", "poire", "DE")
+        g.Rows.Add("C3", "pomme verte", "FR")
+        f.Controls.Add(g)
+        f.Show()
+        Application.DoEvents()
+        Return g
+    End Function
+
+    Private Shared Function Cells(g As DataGridView, col As String) As String
+        Return String.Join("|", g.Rows.Cast(Of DataGridViewRow).Where(Function(r) Not r.IsNewRow).Select(Function(r) Objets.GetStr(r.Cells(col).Value)))
+    End Function
+
+    <Fact>
+    Public Sub DataGridView_ReplaceNumberAndDeleteRows()
+        Dim g = ShownGrid()
+        Try
+            DataGridViewTools.SearchAndReplace(g, DataGridViewTools.enSelectionLignes.Toutes, "Lib", "pomme", "apple", DataGridViewTools.enTypeRemplace.RemplaceDansTexte)
+            DataGridViewTools.SearchAndReplace(g, DataGridViewTools.enSelectionLignes.Toutes, "", "B2", "ZZ")
+            Assert.Equal("apple|poire|apple verte", Cells(g, "Lib"))
+            Assert.Equal("A1|ZZ|C3", Cells(g, "Code"))
+            DataGridViewTools.NumeroteLignes(g)
+            Assert.Equal("3", g.Rows(2).HeaderCell.Value)
+            g.ClearSelection()
+            g.Rows(1).Selected = True
+            DataGridViewTools.DeleteSelectedRows(g)
+            Assert.Equal("A1|C3", Cells(g, "Code"))
+            DataGridViewTools.DeleteAllRow(g)
+            Assert.Equal("", Cells(g, "Code"))
+        Finally
+            g.FindForm.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DataGridView_CopyCutAndPasteBeforeTheSelectedRow()
+        Dim g = ShownGrid()
+        Try
+            g.ClearSelection()
+            g.Rows(0).Selected = True
+            DataGridViewTools.ClipBoardTools.CopySelectedRows(g)
+            g.ClearSelection()
+            g.Rows(2).Selected = True
+            DataGridViewTools.ClipBoardTools.InsertBeforeSelectedRow(g)
+            Assert.Equal("A1|B2|A1|C3", Cells(g, "Code"))
+            Assert.Equal("FR|DE|FR|FR", Cells(g, "Pays"))
+            g.ClearSelection()
+            g.Rows(1).Selected = True
+            DataGridViewTools.ClipBoardTools.CutSelectedRows(g)
+            g.ClearSelection()
+            g.Rows(0).Selected = True
+            DataGridViewTools.ClipBoardTools.InsertBeforeSelectedRow(g)
+            Assert.Equal("B2|A1|A1|C3", Cells(g, "Code"))
+            Assert.Equal("DE|FR|FR|FR", Cells(g, "Pays"))
+        Finally
+            g.FindForm.Dispose()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub WinFormsTools_LayoutWaitsForResumeDrawing()
+        Using f As New Form With {.Size = New Drawing.Size(300, 200)}, p As New Panel With {.Dock = DockStyle.Fill}, child As New Panel
+            f.Controls.Add(p)
+            f.Show()
+            WinFormsTools.SuspendDrawing(p)
+            child.Dock = DockStyle.Fill
+            p.Controls.Add(child)
+            Assert.NotEqual(p.ClientSize, child.Size)
+            WinFormsTools.ResumeDrawing(p)
+            Assert.Equal(p.ClientSize, child.Size)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Duplet_ShowsItsFormatsAndSelectsByCode()
+        Using cb As New ComboBox
+            cb.Items.Add(New Duplet("FR", "France", Duplet.enTypeString.Code_Value))
+            cb.Items.Add(New Duplet("DE", "Allemagne", Duplet.enTypeString.Value_Code))
+            cb.Items.Add(New Duplet("IT", "Italie", Duplet.enTypeString.Code))
+            cb.Items.Add(New Duplet("ES", "Espagne"))
+            Assert.Equal({"FR - France", "Allemagne (DE)", "IT", "Espagne"}, cb.Items.Cast(Of Object).Select(Function(i) cb.GetItemText(i)).ToArray)
+            Duplet.SelectCodeInCB(cb, "IT")
+            Assert.Equal(2, cb.SelectedIndex)
+            Assert.Equal("IT", Duplet.SelectedCodeInCB(cb))
+            Duplet.SelectCodeInCB(cb, "XX")
+            Assert.Equal("", Duplet.SelectedCodeInCB(cb))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CollectionArrayList_AddDistinctSkipsEqualItems()
+        Dim l As New IXVINORCollectionArrayList
+        Dim o As New Object
+        For Each item In {"a", "b", "a", o, o}
+            l.AddDistinct(item)
+        Next
+        Assert.Equal(3, l.Count)
+    End Sub
+
+    <Fact>
+    Public Sub InputBox_OkGivesTheReplyAndCancelCancels()
+        For Each button In {"OK_Button", "Cancel_Button"}
+            Using f As New frmInputBox
+                Dim result = Drive(Of frmInputBox, DialogResult)(AddressOf f.ShowDialog,
+                    Sub(shown)
+                        Ctl(Of TextBox)(shown, "tReponse").Text = "réponse"
+                        Ctl(Of Button)(shown, button).PerformClick()
+                    End Sub)
+                Assert.Equal(If(button = "OK_Button", DialogResult.OK, DialogResult.Cancel), result)
+                Assert.Equal("réponse", Ctl(Of TextBox)(f, "tReponse").Text)
+            End Using
+        Next
+    End Sub
+
 End Class

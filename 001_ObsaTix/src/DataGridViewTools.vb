@@ -142,7 +142,7 @@ Public Class DataGridViewTools
                 ' like "x<TAB>a<TAB>b<TAB>c".
                 rowChampsV = _ligne.Substring(_ligne.IndexOf(vbTab) + 1).Split(New String() {vbTab}, StringSplitOptions.None)
                 ' A mismatch stops the paste, and rows already inserted for earlier lines stay.
-                If rowChampsV.Length <> pDataGridView.Columns.GetColumnCount(DataGridViewElementStates.Visible) Then
+                If rowChampsV.Length <> pDataGridView.Columns.Cast(Of DataGridViewColumn).Count(Function(c) c.Visible) Then
                     MsgBox("Impossible de coller les données du presse papier. Nombre de colones incorrectes", MsgBoxStyle.Exclamation, "Coller")
                     Exit For
                 End If

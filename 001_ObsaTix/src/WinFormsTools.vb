@@ -15,8 +15,10 @@ Public Class WinFormsTools
 #End Region
 
 #Region "Private Methods"
-    <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
+    ' WM_SETREDRAW without user32.dll: what WinForms offers on every platform holds the layout.
     Private Shared Function SendMessage(ByVal hWnd As IntPtr, ByVal wMsg As Integer, ByVal wParam As IntPtr, ByVal lParam As IntPtr) As IntPtr
+        If wParam = IntPtr.Zero Then Control.FromHandle(hWnd).SuspendLayout() Else Control.FromHandle(hWnd).ResumeLayout()
+        Return IntPtr.Zero
     End Function
 #End Region
 
@@ -32,8 +34,8 @@ Public Class WinFormsTools
     ''' </summary>
     ''' <param name="pControl">Contrôle</param>
     Public Shared Sub SuspendDrawing(ByVal pControl As Control)
-        ' wParam 0 stops painting while the control still accepts changes. Each call needs a
-        ' matching ResumeDrawing, or the control stays unpainted.
+        ' wParam 0 holds the layout while the control still accepts changes. Each call needs a
+        ' matching ResumeDrawing, or the layout stays held.
         SendMessage(pControl.Handle, WinFormsTools.WM_SETREDRAW, New IntPtr(0), IntPtr.Zero)
     End Sub
 
@@ -42,8 +44,8 @@ Public Class WinFormsTools
     ''' </summary>
     ''' <param name="pControl">Contrôle</param>
     Public Shared Sub ResumeDrawing(ByVal pControl As Control)
-        ' A non-zero wParam turns painting back on but repaints nothing by itself. The Refresh
-        ' below redraws whatever changed while painting was off.
+        ' A non-zero wParam lets the layout go on but repaints nothing by itself. The Refresh
+        ' below redraws whatever changed while it was held.
         SendMessage(pControl.Handle, WinFormsTools.WM_SETREDRAW, New IntPtr(-1), IntPtr.Zero)
         pControl.Refresh()
     End Sub

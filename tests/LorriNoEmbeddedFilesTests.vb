@@ -8,8 +8,8 @@ Public Class LorriNoEmbeddedFilesTests
         ' GetObjectTypeList throws when a BoObjectTypes value has no row in the embedded list.
         Dim list = SBOTools.GetObjectTypeList()
         Assert.Equal([Enum].GetValues(GetType(SAPbobsCOM.BoObjectTypes)).Length, list.Count)
-        Assert.Equal("oOrders", list("17"))
-        Assert.Equal("17", SBOTools.GetObjectTypeFromStrings("OORDERS"))
+        Assert.Equal("oQuotations", list("23"))
+        Assert.Equal("23", SBOTools.GetObjectTypeFromStrings("OQUOTATIONS"))
     End Sub
 
     <Fact>

@@ -85,6 +85,9 @@ Namespace MariaDbBridge
             sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             ' GetDate()
             sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "NOW()", RegexOptions.IgnoreCase)
+            ' '%'+REPLACE(x, '*','')+'%': + between strings, in the formatted search that
+            ' clsSBOForms.clsAutoManage.CheckSearchQuery registers (run by the UI stand-in's ClickPicker).
+            sql = Regex.Replace(sql, "'%'\s*\+\s*(REPLACE\s*\((?:'(?:[^']|'')*'|[^'()])*\))\s*\+\s*'%'", "CONCAT('%',$1,'%')", RegexOptions.IgnoreCase)
             Return sql
         End Function
 

@@ -69,6 +69,8 @@ Namespace SAPbouiCOM
         Public Property Enabled As Boolean = True
         Public Property Visible As Boolean = True
         Public Property DisplayDesc As Boolean
+        ''' <summary>The text colour, as an RGB value.</summary>
+        Public Property ForeColor As Integer
 
         ''' <summary>Clicks the item as the user would (see Application.UserPress).</summary>
         Public Sub Click(Optional ClickType As BoCellClickType = BoCellClickType.ct_Regular)

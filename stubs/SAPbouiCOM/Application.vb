@@ -52,6 +52,7 @@ Namespace SAPbouiCOM
         Private _batchErrors As New List(Of String)
         Private _autoRefresh As Boolean = True
         Private _metadataMark As String
+        Private _refreshPending As Boolean
 
         Private Sub New()
             Menus = ClientMenus.Build(Me)
@@ -72,6 +73,7 @@ Namespace SAPbouiCOM
 #Region "Batches and filters"
         ''' <summary>Carries out a batch of form actions (XML, see BatchLoader); errors go to GetLastBatchResults.</summary>
         Public Sub LoadBatchActions(XmlStr As String)
+            RefreshIfPending()
             _batchErrors = BatchLoader.Run(Me, XmlStr)
         End Sub
 
@@ -99,23 +101,28 @@ Namespace SAPbouiCOM
                                                  (f.FormTypes.Count = 0 OrElse f.FormTypes.Contains(formType)))
         End Function
 
-        ''' <summary>Turned on after the data API changed user tables, fields or keys, the client reloads
-        ''' them: it asks to close every window (answered by the default, yes) and closes them.</summary>
+        ''' <summary>Turned back on after the data API changed user tables, fields or keys, the client
+        ''' has to reload them; it does so when the add-on next polls its forms or opens one (see
+        ''' RefreshIfPending): it asks to close every window (answered by the default, yes) and closes them.</summary>
         Public Property MetadataAutoRefresh As Boolean
             Get
                 Return _autoRefresh
             End Get
             Set(value As Boolean)
-                If value AndAlso Not _autoRefresh AndAlso MetadataMark() <> _metadataMark Then
-                    MessageBox("Les données utilisateur ont changé. Fermer toutes les fenêtres ?", 1, "Oui", "Non")
-                    For Each f In Forms.List.ToArray()
-                        If f.UniqueID <> "MainMenu" Then CloseForm(f)
-                    Next
-                End If
+                If value AndAlso Not _autoRefresh AndAlso MetadataMark() <> _metadataMark Then _refreshPending = True
                 If Not value AndAlso _autoRefresh Then _metadataMark = MetadataMark()
                 _autoRefresh = value
             End Set
         End Property
+
+        Friend Sub RefreshIfPending()
+            If Not _refreshPending Then Return
+            _refreshPending = False
+            MessageBox("Les données utilisateur ont changé. Fermer toutes les fenêtres ?", 1, "Oui", "Non")
+            For Each f In Forms.List.ToArray()
+                If f.UniqueID <> "MainMenu" Then CloseForm(f)
+            Next
+        End Sub
 
         Private Function MetadataMark() As String
             Try
@@ -227,6 +234,7 @@ Namespace SAPbouiCOM
         ''' <summary>STAND-IN ONLY: the user opens a form of one of the client's own types (149: sales
         ''' quotation). FORM_LOAD before and after; the form opens in add mode.</summary>
         Public Function UserOpenForm(FormType As String) As Form
+            RefreshIfPending()
             Dim uid = "F_" & Forms.NextNumber().ToString()
             Dim def = ClientForms.Definition(FormType, uid, Desktop)
             If def Is Nothing Then Throw New ArgumentException("The client has no form of type " & FormType)

@@ -21,8 +21,10 @@ Namespace SAPbouiCOM
             Return Threading.Interlocked.Increment(_number)
         End Function
 
+        ''' <summary>The number of open forms; the client first carries out a pending metadata refresh.</summary>
         Public ReadOnly Property Count As Integer
             Get
+                _app.RefreshIfPending()
                 Return List.Count
             End Get
         End Property

@@ -271,6 +271,7 @@ Namespace SAPbouiCOM
                     type = BoEventTypes.et_COMBO_SELECT
                 Case BoFormItemTypes.it_GRID
                     Dim g As Grid = it.Specific
+                    If Not g.Columns.Item(ColUID).Editable Then Throw New COMException("Grid - Column is not editable [" & ColUID & "]", -1)
                     getter = Function() Convert.ToString(g.DataTable.GetValue(ColUID, g.GetDataTableRowIndex(Row)), Globalization.CultureInfo.InvariantCulture)
                     setter = Sub(v) g.DataTable.SetValue(ColUID, g.GetDataTableRowIndex(Row), v)
                 Case BoFormItemTypes.it_MATRIX

@@ -120,7 +120,7 @@ Namespace SAPbouiCOM
             _refreshPending = False
             MessageBox("Les données utilisateur ont changé. Fermer toutes les fenêtres ?", 1, "Oui", "Non")
             For Each f In Forms.List.ToArray()
-                If f.UniqueID <> "MainMenu" Then CloseForm(f)
+                If f.UniqueID <> "MainMenu" AndAlso Not f.Closed Then CloseForm(f)
             Next
         End Sub
 
@@ -272,7 +272,7 @@ Namespace SAPbouiCOM
                 Case BoFormItemTypes.it_GRID
                     Dim g As Grid = it.Specific
                     If Not g.Columns.Item(ColUID).Editable Then Throw New COMException("Grid - Column is not editable [" & ColUID & "]", -1)
-                    getter = Function() Convert.ToString(g.DataTable.GetValue(ColUID, g.GetDataTableRowIndex(Row)), Globalization.CultureInfo.InvariantCulture)
+                    getter = Function() DataTable.ToText(g.DataTable.GetValue(ColUID, g.GetDataTableRowIndex(Row)))
                     setter = Sub(v) g.DataTable.SetValue(ColUID, g.GetDataTableRowIndex(Row), v)
                 Case BoFormItemTypes.it_MATRIX
                     Dim m As Matrix = it.Specific
@@ -287,7 +287,7 @@ Namespace SAPbouiCOM
                 setter(old)
                 Return
             End If
-            If f.Mode = BoFormMode.fm_OK_MODE AndAlso f.MainSource IsNot Nothing Then f.Mode = BoFormMode.fm_UPDATE_MODE
+            If f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
             If Not f.Closed Then RaiseItem(f, type, False, ItemUID, ColUID, Row)
         End Sub
 

@@ -141,21 +141,21 @@ Namespace SAPbouiCOM
 
 #Region "Events"
         ''' <summary>Raises an item event; True unless a "before" handler set BubbleEvent to False.</summary>
-        Friend Function RaiseItem(f As Form, type As BoEventTypes, before As Boolean, Optional itemUID As String = "", Optional colUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
+        Friend Function RaiseItem(f As Form, type As BoEventTypes, before As Boolean, Optional itemUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
             If Not Passes(type, f.TypeEx) Then Return True
             Dim e As New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .EventType = type, .BeforeAction = before,
-                .ItemUID = itemUID, .ColUID = colUID, .Row = row, .Modifiers = modifiers}
+                .ItemUID = itemUID, .Row = row, .Modifiers = modifiers}
             Dim bubble = True
             RaiseEvent ItemEvent(f.UniqueID, e, bubble)
             Return bubble OrElse Not before
         End Function
 
         ''' <summary>Raises the "before" event, does the action unless stopped, then raises the "after" event.</summary>
-        Friend Function Act(f As Form, type As BoEventTypes, action As Action, Optional itemUID As String = "", Optional colUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
-            If Not RaiseItem(f, type, True, itemUID, colUID, row, modifiers) Then Return False
+        Friend Function Act(f As Form, type As BoEventTypes, action As Action, Optional itemUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
+            If Not RaiseItem(f, type, True, itemUID, row, modifiers) Then Return False
             If f.Closed Then Return False
             If action IsNot Nothing Then action()
-            If Not f.Closed Then RaiseItem(f, type, False, itemUID, colUID, row, modifiers)
+            If Not f.Closed Then RaiseItem(f, type, False, itemUID, row, modifiers)
             Return True
         End Function
 
@@ -283,18 +283,19 @@ Namespace SAPbouiCOM
             End Select
             Dim old = getter()
             setter(Value)
-            If Not RaiseItem(f, type, True, ItemUID, ColUID, Row) Then
+            If Not RaiseItem(f, type, True, ItemUID, Row) Then
                 setter(old)
                 Return
             End If
             If f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
-            If Not f.Closed Then RaiseItem(f, type, False, ItemUID, ColUID, Row)
+            If Not f.Closed Then RaiseItem(f, type, False, ItemUID, Row)
         End Sub
 
-        ''' <summary>STAND-IN ONLY: the user clicks an item (et_CLICK; on a grid, Row and ColUID tell the
-        ''' cell) and, for buttons, check boxes and option buttons, presses it (et_ITEM_PRESSED).</summary>
-        Public Sub UserPress(FormUID As String, ItemUID As String, Optional Row As Integer = -1, Optional ColUID As String = "", Optional Modifiers As BoModifiersEnum = BoModifiersEnum.mt_None)
-            Forms.Item(FormUID).Items.Item(ItemUID).Press(Row, ColUID, Modifiers)
+        ''' <summary>STAND-IN ONLY: the user clicks an item (et_CLICK; on a grid, Row is the row clicked
+        ''' and Modifiers the keys held) and, for buttons, check boxes and option buttons, presses it
+        ''' (et_ITEM_PRESSED).</summary>
+        Public Sub UserPress(FormUID As String, ItemUID As String, Optional Row As Integer = -1, Optional Modifiers As BoModifiersEnum = BoModifiersEnum.mt_None)
+            Forms.Item(FormUID).Items.Item(ItemUID).Press(Row, Modifiers)
         End Sub
 
         ''' <summary>STAND-IN ONLY: the user chooses a menu (same as ActivateMenuItem).</summary>
@@ -364,13 +365,11 @@ Namespace SAPbouiCOM
 
         Public Function CreateProgressBar(Text As String, Maximum As Integer, Stoppable As Boolean) As ProgressBar
             Console.WriteLine("[progress bar] " & Text)
-            Return New ProgressBar With {.Text = Text, .Maximum = Maximum}
+            Return New ProgressBar()
         End Function
     End Class
 
     Public Class ProgressBar
-        Public Property Text As String
-        Public Property Maximum As Integer
         Public Property Value As Integer
 
         Public Sub [Stop]()
@@ -400,7 +399,7 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class EventFilter
-        Public Property EventType As BoEventTypes
+        Friend EventType As BoEventTypes
         Friend ReadOnly FormTypes As New List(Of String)
 
         Public Sub AddEx(FormType As String)
@@ -414,7 +413,6 @@ Namespace SAPbouiCOM
         Public Property EventType As BoEventTypes
         Public Property BeforeAction As Boolean
         Public Property ItemUID As String
-        Public Property ColUID As String
         Public Property Row As Integer
         Public Property Modifiers As BoModifiersEnum
     End Class

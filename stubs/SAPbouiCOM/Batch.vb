@@ -4,7 +4,7 @@
 ' <Application><forms><action type="add|update"><form uid=".." FormType=".." title=".." left=".." top=".."
 '   width=".." height=".." BorderStyle="1 (sizable) or 0" visible="1|0">
 '   <datasources>
-'     <userdatasources><action type="add"><datasource uid=".." type="dt_SHORT_TEXT (BoDataType)" size=".."/></action></userdatasources>
+'     <userdatasources><action type="add"><datasource uid=".." type="dt_SHORT_TEXT (BoDataType)"/></action></userdatasources>
 '     <dbdatasources><action type="add"><datasource tablename=".."/></action></dbdatasources>
 '     <DataTables><DataTable Uid=".."><Query>SELECT ..</Query></DataTable> (or Columns/Rows as DataTable's XML)</DataTables>
 '   </datasources>
@@ -66,9 +66,7 @@ Namespace SAPbouiCOM
             Dim f As New Form(app, uid, fx.GetAttribute("FormType"))
             FormAttributes(f, fx)
             For Each d As XmlElement In fx.SelectNodes("datasources/userdatasources/action/datasource")
-                Dim size = 0
-                Integer.TryParse(d.GetAttribute("size"), size)
-                f.DataSources.UserDataSources.Add(d.GetAttribute("uid"), ParseEnum(Of BoDataType)(d.GetAttribute("type")), size)
+                f.DataSources.UserDataSources.Add(d.GetAttribute("uid"), ParseEnum(Of BoDataType)(d.GetAttribute("type")))
             Next
             For Each d As XmlElement In fx.SelectNodes("datasources/dbdatasources/action/datasource")
                 f.DataSources.DBDataSources.Add(d.GetAttribute("tablename"))
@@ -118,16 +116,20 @@ Namespace SAPbouiCOM
             If db IsNot Nothing AndAlso db.GetAttribute("databound") <> "0" Then
                 Dim table = db.GetAttribute("table"), [alias] = db.GetAttribute("alias")
                 Dim source As Object = If(table = "", CObj(f.DataSources.UserDataSources.Item([alias])), f.DataSources.DBDataSources.Item(table))
-                it.Bind.DataBound = True
                 it.Bind.TableName = table
                 it.Bind.Alias = [alias]
             End If
             Dim sp = CType(ix.SelectSingleNode("specific"), XmlElement)
             If sp Is Nothing Then Return
             Dim s As Object = it.Specific
-            If sp.HasAttribute("caption") Then s.Caption = sp.GetAttribute("caption")
-            If sp.HasAttribute("ValOn") Then s.ValOn = sp.GetAttribute("ValOn")
-            If sp.HasAttribute("ValOff") Then s.ValOff = sp.GetAttribute("ValOff")
+            If sp.HasAttribute("caption") AndAlso (TypeOf s Is StaticText OrElse TypeOf s Is Button) Then s.Caption = sp.GetAttribute("caption")
+            If TypeOf s Is CheckBox Then
+                If sp.HasAttribute("ValOn") Then CType(s, CheckBox).ValOn = sp.GetAttribute("ValOn")
+                If sp.HasAttribute("ValOff") Then CType(s, CheckBox).ValOff = sp.GetAttribute("ValOff")
+            ElseIf TypeOf s Is OptionBtn Then
+                If sp.HasAttribute("ValOn") Then CType(s, OptionBtn).ValOn = sp.GetAttribute("ValOn")
+                If sp.HasAttribute("ValOff") Then CType(s, OptionBtn).ValOff = sp.GetAttribute("ValOff")
+            End If
             If TypeOf s Is Grid Then
                 Dim g As Grid = s
                 If sp.HasAttribute("DataTable") Then g.Bind(f.DataSources.DataTables.Item(sp.GetAttribute("DataTable")))
@@ -169,7 +171,6 @@ Namespace SAPbouiCOM
     End Module
 
     Public Class Menus
-        Implements IEnumerable
         Private ReadOnly _list As Func(Of List(Of MenuItem))
 
         Friend Sub New(list As Func(Of List(Of MenuItem)))
@@ -203,10 +204,6 @@ Namespace SAPbouiCOM
                 If s IsNot Nothing Then Return s
             Next
             Return Nothing
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _list().GetEnumerator()
         End Function
     End Class
 

@@ -233,8 +233,8 @@ Namespace SAPbouiCOM
             End Get
         End Property
 
-        Friend Function Add(uid As String, type As BoDataType, length As Integer) As UserDataSource
-            Dim d As New UserDataSource With {.UID = uid, .DataType = type, .Length = length}
+        Friend Function Add(uid As String, type As BoDataType) As UserDataSource
+            Dim d As New UserDataSource With {.UID = uid, .DataType = type}
             List.Add(d)
             Return d
         End Function
@@ -244,7 +244,6 @@ Namespace SAPbouiCOM
     Public Class UserDataSource
         Public Property UID As String
         Public Property DataType As BoDataType
-        Public Property Length As Integer
         Public Property ValueEx As String = ""
 
         Public Property Value As String

@@ -74,7 +74,7 @@ Namespace SAPbouiCOM
 
         ''' <summary>Clicks the item as the user would (see Application.UserPress).</summary>
         Public Sub Click(Optional ClickType As BoCellClickType = BoCellClickType.ct_Regular)
-            Press(-1, "", BoModifiersEnum.mt_None)
+            Press(-1, BoModifiersEnum.mt_None)
         End Sub
 
         Friend Function GetValue() As String
@@ -95,13 +95,13 @@ Namespace SAPbouiCOM
 
         ''' <summary>et_CLICK (a grid row click selects the row), then for buttons, check boxes and option
         ''' buttons et_ITEM_PRESSED and the client's own action.</summary>
-        Friend Sub Press(row As Integer, col As String, mods As BoModifiersEnum)
+        Friend Sub Press(row As Integer, mods As BoModifiersEnum)
             If Not Enabled OrElse Not Visible Then Throw New COMException("Item - Can't click disabled or hidden item [" & UniqueID & "]", -1)
             Dim f = Form
-            If Not f.App.Act(f, BoEventTypes.et_CLICK, Sub() Clicked(row, mods), UniqueID, col, row, mods) OrElse f.Closed Then Return
+            If Not f.App.Act(f, BoEventTypes.et_CLICK, Sub() Clicked(row, mods), UniqueID, row, mods) OrElse f.Closed Then Return
             Select Case Type
                 Case BoFormItemTypes.it_BUTTON, BoFormItemTypes.it_CHECK_BOX, BoFormItemTypes.it_OPTION_BUTTON, BoFormItemTypes.it_BUTTON_COMBO
-                    f.App.Act(f, BoEventTypes.et_ITEM_PRESSED, AddressOf Pressed, UniqueID, col, row, mods)
+                    f.App.Act(f, BoEventTypes.et_ITEM_PRESSED, AddressOf Pressed, UniqueID, row, mods)
             End Select
         End Sub
 
@@ -142,8 +142,8 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class DataBind
-        Public Property DataBound As Boolean
-        Public Property TableName As String = ""
+        ''' <summary>The table of a database data source; empty for a user data source.</summary>
+        Friend TableName As String = ""
         Public Property [Alias] As String = ""
     End Class
 
@@ -225,15 +225,8 @@ Namespace SAPbouiCOM
             _owner = owner
         End Sub
 
-        Public Property Caption As String = ""
-        Public Property ValOn As String = "Y"
-        Public Property ValOff As String = "N"
-
-        Public ReadOnly Property DataBind As DataBind
-            Get
-                Return _owner.Bind
-            End Get
-        End Property
+        Friend ValOn As String = "Y"
+        Friend ValOff As String = "N"
 
         Public Property Checked As Boolean
             Get
@@ -255,7 +248,7 @@ Namespace SAPbouiCOM
         End Sub
 
         Public Property ValOn As String = "Y"
-        Public Property ValOff As String = ""
+        Friend ValOff As String = ""
 
         Public ReadOnly Property DataBind As DataBind
             Get
@@ -313,7 +306,6 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class ButtonCombo
-        Public Property Caption As String = ""
         Public ReadOnly Property ValidValues As New ValidValues()
     End Class
 
@@ -324,7 +316,7 @@ Namespace SAPbouiCOM
             Return x.Value
         End Function
 
-        Default Public ReadOnly Property Item(Index As Object) As ValidValue
+        Default Friend ReadOnly Property Item(Index As Object) As ValidValue
             Get
                 Return Pick(Index, "ValidValue")
             End Get
@@ -349,7 +341,7 @@ Namespace SAPbouiCOM
         End Sub
 
         Public ReadOnly Property Value As String
-        Public ReadOnly Property Description As String
+        Friend ReadOnly Description As String
     End Class
 
     ''' <summary>A matrix keeps its cells' values; rows count from 1.</summary>
@@ -395,7 +387,7 @@ Namespace SAPbouiCOM
             Cells = New Cells(m, uid)
         End Sub
 
-        Public ReadOnly Property UniqueID As String
+        Friend ReadOnly UniqueID As String
         Public ReadOnly Property Cells As Cells Implements IColumn.Cells
     End Class
 

@@ -85,9 +85,14 @@ Namespace MariaDbBridge
             sql = Regex.Replace(sql, "\bISNULL\s*\(", "IFNULL(", RegexOptions.IgnoreCase)
             ' GetDate()
             sql = Regex.Replace(sql, "\bGETDATE\s*\(\s*\)", "NOW()", RegexOptions.IgnoreCase)
-            ' '%'+REPLACE(x, '*','')+'%': + between strings, in the formatted search that
-            ' clsSBOForms.clsAutoManage.CheckSearchQuery registers (run by the UI stand-in's ClickPicker).
-            sql = Regex.Replace(sql, "'%'\s*\+\s*(REPLACE\s*\((?:'(?:[^']|'')*'|[^'()])*\))\s*\+\s*'%'", "CONCAT('%',$1,'%')", RegexOptions.IgnoreCase)
+            ' BEGIN/COMMIT/ROLLBACK TRANSACTION: ADOTools.DataTableToDB with pUseTransaction.
+            sql = Regex.Replace(sql, "\bBEGIN\s+TRAN(SACTION)?\b", "START TRANSACTION", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\b(COMMIT|ROLLBACK)\s+TRAN(SACTION)?\b", "$1", RegexOptions.IgnoreCase)
+            ' SET SCHEMA "db": SBOTools.GetReadingCnx and, on the other server type, GetADOcnx.
+            sql = Regex.Replace(sql, "^\s*SET\s+SCHEMA\b", "USE", RegexOptions.IgnoreCase)
+            ' #MM/dd/yyyy# (Access date literal, where MariaDB reads # as a comment): ADOTools.CopyTable's
+            ' INSERT in its default "Access" mode.
+            sql = Regex.Replace(sql, "#(\d{2})\W(\d{2})\W(\d{4})#", "'$3-$1-$2'")
             Return sql
         End Function
 

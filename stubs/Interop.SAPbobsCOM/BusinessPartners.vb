@@ -240,6 +240,12 @@ Namespace SAPbobsCOM
             MyBase.New(company, "OCRB", "CardCode", "LineNum", 0)
         End Sub
 
+        Friend Overrides ReadOnly Property ShowsEmptyLine As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
         Public ReadOnly Property Count As Integer Implements IBPBankAccounts.Count
             Get
                 Return LineCount
@@ -273,6 +279,12 @@ Namespace SAPbobsCOM
         Friend Sub New(company As Company)
             MyBase.New(company, "OSPG", "CardCode", "LineNum", 0)
         End Sub
+
+        Friend Overrides ReadOnly Property ShowsEmptyLine As Boolean
+            Get
+                Return False
+            End Get
+        End Property
 
         Public ReadOnly Property Count As Integer Implements IDiscountGroups.Count
             Get

@@ -295,10 +295,18 @@ Namespace SAPbobsCOM
             Clear()
         End Sub
 
-        ''' <summary>Back to one empty line, as a new object has.</summary>
+        ''' <summary>Whether the collection shows one empty line when it has none (as a new object's
+        ''' lines do); else its Count is 0.</summary>
+        Friend Overridable ReadOnly Property ShowsEmptyLine As Boolean
+            Get
+                Return True
+            End Get
+        End Property
+
+        ''' <summary>Back to no line (or the one empty line).</summary>
         Friend Sub Clear()
             Rows.Clear()
-            Rows.Add(NewRow())
+            If ShowsEmptyLine Then Rows.Add(NewRow())
             Current = 0
             ResetProperties(Me)
         End Sub
@@ -357,9 +365,9 @@ Namespace SAPbobsCOM
                     End While
                 End Using
             End Using
-            If Rows.Count = 0 Then Rows.Add(NewRow())
+            If Rows.Count = 0 AndAlso ShowsEmptyLine Then Rows.Add(NewRow())
             Current = 0
-            FetchProperties(Me, Rows(0))
+            If Rows.Count > 0 Then FetchProperties(Me, Rows(0)) Else ResetProperties(Me)
         End Sub
 
         ''' <summary>The key under which a row keeps the line number it was loaded (or last written) with.</summary>
@@ -565,7 +573,7 @@ Namespace SAPbobsCOM
                 Dim rows = x.SelectNodes("/BOM/BO/" & l.GetType().Name & "/row")
                 l.Clear()
                 For i = 0 To rows.Count - 1
-                    If i > 0 Then l.AddLine()
+                    If i > 0 OrElse l.LineCount = 0 Then l.AddLine()
                     ReadRow(rows(i), l, l.CurrentRow())
                 Next
                 If l.LineCount > 0 Then l.MoveTo(0)

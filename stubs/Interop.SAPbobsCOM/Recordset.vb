@@ -95,14 +95,14 @@ Namespace SAPbobsCOM
             If _pos < _rows.Count Then _pos += 1
         End Sub
 
-        ''' <summary>The rows as XML: BOM/BO/Columns names each column (also with no row), then
+        ''' <summary>The rows as XML: BOM/BO/Columns names each column (as &lt;name&gt;&lt;/name&gt;, also with no row), then
         ''' BOM/BO/Rows/Row holds each row with one element per column.</summary>
         Public Function GetAsXML() As String
             Dim x As New XmlDocument()
             Dim bo = x.AppendChild(x.CreateElement("BOM")).AppendChild(x.CreateElement("BO"))
             Dim cols = bo.AppendChild(x.CreateElement("Columns"))
             For Each c In _columns
-                cols.AppendChild(x.CreateElement(XmlConvert.EncodeLocalName(c.Name)))
+                DirectCast(cols.AppendChild(x.CreateElement(XmlConvert.EncodeLocalName(c.Name))), XmlElement).IsEmpty = False
             Next
             Dim rows = bo.AppendChild(x.CreateElement("Rows"))
             For Each r In _rows

@@ -48,6 +48,7 @@ Public Class ADOTools
                 ' WHERE 1=2 returns no rows, so this only checks that the table name resolves.
                 ADOrs.Open("SELECT * FROM " + tmpStr + " WHERE 1=2", pADOcn)
                 ADOrs.Close()
+                ReleaseComObject(ADOrs)
                 ADOrs = Nothing
                 Return True
             Catch ex As Exception
@@ -143,6 +144,7 @@ Public Class ADOTools
             GetSelect = CurSet.Fields(0).Value
         End If
 
+        ReleaseComObject(CurSet)
         CurSet = Nothing
     End Function
 

@@ -311,4 +311,10 @@ Public Module Objets
     End Function
 #End Region
 
+    ''' <summary>Releases a COM object as Marshal.ReleaseComObject does and leaves any other object alone,
+    ''' where the framework's call would throw.</summary>
+    Public Function ReleaseComObject(ByVal o As Object) As Integer
+        If Not System.Runtime.InteropServices.Marshal.IsComObject(o) Then Return 0
+        Return System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+    End Function
 End Module

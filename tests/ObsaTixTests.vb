@@ -110,6 +110,28 @@ Public Class ObsaTixTests
     End Sub
 
     <Fact>
+    Public Sub Planif_WeeklyIsReopenedAndTurnedDaily()
+        Objets.GlobalSaveSetting("obx_Planif", "Tests", "Semaine", "", Nothing)
+        Dim p As New clsPlanifTools("obx_Planif", "Tests", "Semaine")
+        Assert.True(Drive(Of frmPlanifParams, Boolean)(AddressOf p.ShowParamsWindows,
+            Sub(f)
+                Ctl(Of RadioButton)(f, "crExecPlanif").Checked = True
+                Ctl(Of ComboBox)(f, "cPlanifName").Text = "chaque semaine"
+                Ctl(Of CheckedListBox)(f, "lWeekDays").SetItemChecked(4, True)
+                Ctl(Of DataGridView)(f, "lHoraires").Rows.Add("07:15")
+                Ctl(Of Button)(f, "bValider").PerformClick()
+            End Sub))
+        Assert.Equal("Chaque semaine le(s) Vendredi à 07:15", p.toString)
+        Assert.True(Drive(Of frmPlanifParams, Boolean)(AddressOf p.ShowParamsWindows,
+            Sub(f)
+                Ctl(Of ComboBox)(f, "cPlanifName").Text = "chaque jour"
+                Ctl(Of DataGridView)(f, "lHoraires").Rows.Add("18:00")
+                Ctl(Of Button)(f, "bValider").PerformClick()
+            End Sub))
+        Assert.Equal("Chaque jour à 07:15,18:00", p.toString)
+    End Sub
+
+    <Fact>
     Public Sub Planif_OnceAtADateIsReadBackWithItsDate()
         Objets.GlobalSaveSetting("obx_Planif", "Tests", "UneFois", "", Nothing)
         Dim p As New clsPlanifTools("obx_Planif", "Tests", "UneFois")

@@ -37,8 +37,8 @@ Public Module Objets
 
     Public Function GetVal(ByVal pValue As Object, Optional ByVal pDefault As Double = 0) As Double
         If pValue Is Nothing OrElse IsDBNull(pValue) Then Return pDefault
-        If IsNumeric(pValue) Then Return CDbl(pValue)
-        Return xVal(pValue.ToString)
+        If TypeOf pValue Is String Then Return xVal(CStr(pValue))
+        Return CDbl(pValue)
     End Function
 
     Public Function GetStr(ByVal pValue As Object, Optional ByVal pTrim As Boolean = False) As String

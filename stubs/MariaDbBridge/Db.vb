@@ -48,7 +48,7 @@ Namespace MariaDbBridge
             b.Pooling = False
             Dim cn As New MySqlConnection(b.ConnectionString)
             cn.Open()
-            Execute(cn, "SET SESSION sql_mode='MSSQL'")
+            Execute(cn, "SET SESSION sql_mode='MSSQL,NO_BACKSLASH_ESCAPES'")
             If Not String.IsNullOrEmpty(database) Then
                 EnsureDatabase(cn, database)
                 cn.ChangeDatabase(database)

@@ -385,11 +385,6 @@ Namespace SAPbobsCOM
                 Return 0
             End Get
         End Property
-
-        ''' <summary>Deletes the loaded row.</summary>
-        Public Function Remove() As Integer
-            Return Company.InStep(Sub() Company.Exec("DELETE FROM " & Quote(Table) & " WHERE ""Code"" = @p0", Code))
-        End Function
     End Class
 
 End Namespace

@@ -153,6 +153,7 @@ Namespace SAPbobsCOM
 
         Public Function GetBusinessObject(objectType As BoObjectTypes) As Object
             Conn()
+            _columns.Clear()
             Select Case objectType
                 Case BoObjectTypes.BoRecordset : Return New Recordset(Me)
                 Case BoObjectTypes.BoBridge : Return New SBObob(Me)
@@ -220,17 +221,18 @@ Namespace SAPbobsCOM
             Return c
         End Function
 
-        ''' <summary>The columns of a table of this company's database (kept until its metadata change).</summary>
+        ''' <summary>The columns of a table of this company's database (kept until this company changes
+        ''' them or hands out a new object).</summary>
         Friend Function Columns(table As String) As List(Of ColumnInfo)
             Dim list As List(Of ColumnInfo) = Nothing
             If _columns.TryGetValue(table, list) Then Return list
             list = New List(Of ColumnInfo)
-            Using c = Command("SELECT COLUMN_NAME, DATA_TYPE, IFNULL(CHARACTER_MAXIMUM_LENGTH, 0), IS_NULLABLE FROM information_schema.COLUMNS " &
+            Using c = Command("SELECT COLUMN_NAME, DATA_TYPE, IS_NULLABLE FROM information_schema.COLUMNS " &
                               "WHERE TABLE_SCHEMA = DATABASE() AND LOWER(TABLE_NAME) = LOWER(@p0) ORDER BY ORDINAL_POSITION", table)
                 Using r = c.ExecuteReader()
                     While r.Read()
                         list.Add(New ColumnInfo With {.Name = r.GetString(0), .DbType = r.GetString(1).ToLowerInvariant(),
-                                 .Size = CInt(Math.Min(r.GetInt64(2), Integer.MaxValue)), .NotNull = r.GetString(3) = "NO", .BaseTable = table})
+                                 .NotNull = r.GetString(2) = "NO", .BaseTable = table})
                     End While
                 End Using
             End Using

@@ -35,7 +35,6 @@ Namespace SAPbobsCOM
     Friend Class ColumnInfo
         Friend Name As String
         Friend DbType As String = "varchar"
-        Friend Size As Integer
         Friend NotNull As Boolean
         Friend BaseTable As String = ""
 

@@ -35,8 +35,7 @@ Namespace SAPbobsCOM
                         Do
                             If r.FieldCount > 0 AndAlso _columns.Count = 0 Then
                                 For Each s In r.GetColumnSchema()
-                                    _columns.Add(New ColumnInfo With {.Name = s.ColumnName, .DbType = TypeName(s.DataType),
-                                                 .Size = If(s.ColumnSize, 0), .BaseTable = If(s.BaseTableName, "")})
+                                    _columns.Add(New ColumnInfo With {.Name = s.ColumnName, .DbType = TypeName(s.DataType), .BaseTable = If(s.BaseTableName, "")})
                                 Next
                                 While r.Read()
                                     Dim row(r.FieldCount - 1) As Object
@@ -72,12 +71,6 @@ Namespace SAPbobsCOM
         Public ReadOnly Property EoF As Boolean
             Get
                 Return _pos >= _rows.Count
-            End Get
-        End Property
-
-        Public ReadOnly Property BoF As Boolean
-            Get
-                Return _pos <= 0
             End Get
         End Property
 

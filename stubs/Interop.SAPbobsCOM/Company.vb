@@ -34,11 +34,13 @@ Namespace SAPbobsCOM
         Private ReadOnly _columns As New Dictionary(Of String, List(Of ColumnInfo))(StringComparer.OrdinalIgnoreCase)
         Friend NewObjectKey As String = ""
 
-        ''' <summary>Logs on: opens the company's database and checks that the user exists. 0 when done.</summary>
+        ''' <summary>Logs on: opens the company's database and checks that the user exists (server,
+        ''' database and user left empty take the stand-in settings). 0 when done.</summary>
         Public Function Connect() As Integer
             ClearError()
             Try
                 If StandInConnection IsNot Nothing Then Disconnect()
+                If String.IsNullOrEmpty(Server) Then Server = MariaDbBridge.Db.DefaultServer
                 If String.IsNullOrEmpty(CompanyDB) Then CompanyDB = MariaDbBridge.Db.DefaultCompanyDB
                 If String.IsNullOrEmpty(UserName) Then UserName = MariaDbBridge.Db.DefaultUserName
                 Dim cn = MariaDbBridge.Db.Open(Server, CompanyDB, DbUserName, DbPassword)

@@ -94,7 +94,6 @@ Namespace MariaDbBridge
             sql = Regex.Replace(sql, "\bSELECT\s+(@\w+)\s*=(?!=)", "SELECT $1 :=", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bSTUFF\s*\(", "INSERT(", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bLEN\s*\(", "CHAR_LENGTH(", RegexOptions.IgnoreCase)
-            sql = Regex.Replace(sql, "\bCOMMIT\s+TRAN(?:SACTION)?\b", "COMMIT", RegexOptions.IgnoreCase)
             ' DATEADD(d, n, date): the log archive procedure.
             sql = Regex.Replace(sql, "\bDATEADD\s*\(\s*(?:d|dd|day)\s*,\s*(-?\d+)\s*,\s*(GETDATE\s*\(\s*\)|[\w@.""\[\]]+)\s*\)",
                 "DATE_ADD($2, INTERVAL $1 DAY)", RegexOptions.IgnoreCase)

@@ -34,11 +34,13 @@ Namespace SAPbobsCOM
         Private ReadOnly _columns As New Dictionary(Of String, List(Of ColumnInfo))(StringComparer.OrdinalIgnoreCase)
         Friend NewObjectKey As String = ""
 
-        ''' <summary>Logs on: opens the company's database and checks that the user exists. 0 when done.</summary>
+        ''' <summary>Logs on: opens the company's database and checks that the user exists (server,
+        ''' database and user left empty take the stand-in settings). 0 when done.</summary>
         Public Function Connect() As Integer
             ClearError()
             Try
                 If StandInConnection IsNot Nothing Then Disconnect()
+                If String.IsNullOrEmpty(Server) Then Server = MariaDbBridge.Db.DefaultServer
                 If String.IsNullOrEmpty(CompanyDB) Then CompanyDB = MariaDbBridge.Db.DefaultCompanyDB
                 If String.IsNullOrEmpty(UserName) Then UserName = MariaDbBridge.Db.DefaultUserName
                 Dim cn = MariaDbBridge.Db.Open(Server, CompanyDB, DbUserName, DbPassword)
@@ -153,6 +155,7 @@ Namespace SAPbobsCOM
 
         Public Function GetBusinessObject(objectType As BoObjectTypes) As Object
             Conn()
+            _columns.Clear()
             Select Case objectType
                 Case BoObjectTypes.BoRecordset : Return New Recordset(Me)
                 Case BoObjectTypes.BoBridge : Return New SBObob(Me)
@@ -220,17 +223,18 @@ Namespace SAPbobsCOM
             Return c
         End Function
 
-        ''' <summary>The columns of a table of this company's database (kept until its metadata change).</summary>
+        ''' <summary>The columns of a table of this company's database (kept until this company changes
+        ''' them or hands out a new object).</summary>
         Friend Function Columns(table As String) As List(Of ColumnInfo)
             Dim list As List(Of ColumnInfo) = Nothing
             If _columns.TryGetValue(table, list) Then Return list
             list = New List(Of ColumnInfo)
-            Using c = Command("SELECT COLUMN_NAME, DATA_TYPE, IFNULL(CHARACTER_MAXIMUM_LENGTH, 0), IS_NULLABLE FROM information_schema.COLUMNS " &
+            Using c = Command("SELECT COLUMN_NAME, DATA_TYPE, IS_NULLABLE FROM information_schema.COLUMNS " &
                               "WHERE TABLE_SCHEMA = DATABASE() AND LOWER(TABLE_NAME) = LOWER(@p0) ORDER BY ORDINAL_POSITION", table)
                 Using r = c.ExecuteReader()
                     While r.Read()
                         list.Add(New ColumnInfo With {.Name = r.GetString(0), .DbType = r.GetString(1).ToLowerInvariant(),
-                                 .Size = CInt(Math.Min(r.GetInt64(2), Integer.MaxValue)), .NotNull = r.GetString(3) = "NO", .BaseTable = table})
+                                 .NotNull = r.GetString(2) = "NO", .BaseTable = table})
                     End While
                 End Using
             End Using

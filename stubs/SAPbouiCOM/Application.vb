@@ -56,7 +56,7 @@ Namespace SAPbouiCOM
 
         Private Sub New()
             Menus = ClientMenus.Build(Me)
-            Forms.Open(New Form(Me, "MainMenu", "MainMenu") With {.Title = "Menu principal"})
+            Forms.Open(New Form(Me, Form.MainMenu, Form.MainMenu) With {.Title = "Menu principal"})
         End Sub
 
 #Region "Messages"
@@ -120,7 +120,7 @@ Namespace SAPbouiCOM
             _refreshPending = False
             MessageBox("Les données utilisateur ont changé. Fermer toutes les fenêtres ?", 1, "Oui", "Non")
             For Each f In Forms.List.ToArray()
-                If f.UniqueID <> "MainMenu" AndAlso Not f.Closed Then CloseForm(f)
+                If f.UniqueID <> Form.MainMenu AndAlso Not f.Closed Then CloseForm(f)
             Next
         End Sub
 

@@ -78,6 +78,7 @@ Namespace SAPbouiCOM
 
         Friend Sub ToFront(f As Form)
             SyncLock List
+                If Not List.Contains(f) Then Return
                 _front.Remove(f)
                 _front.Add(f)
             End SyncLock
@@ -98,6 +99,8 @@ Namespace SAPbouiCOM
 
     Public Class Form
         Implements IForm
+        ''' <summary>The UniqueID and type of the client's main window, always open.</summary>
+        Friend Const MainMenu As String = "MainMenu"
         Friend ReadOnly App As Application
         Friend Closed As Boolean
         ''' <summary>A form of the client's own (UserOpenForm): its first database data source is its table.</summary>
@@ -159,9 +162,11 @@ Namespace SAPbouiCOM
             _menus(MenuUID) = EnableFlag
         End Sub
 
-        ''' <summary>Find and Add are on for every form; browsing only on forms with a main table.</summary>
+        ''' <summary>Find and Add are on for every form but the main window; browsing only on forms with a
+        ''' main table.</summary>
         Friend Function IsMenuEnabled(uid As String) As Boolean
             If _menus.ContainsKey(uid) Then Return _menus(uid)
+            If UniqueID = MainMenu Then Return False
             Return uid = "1281" OrElse uid = "1282" OrElse MainSource IsNot Nothing
         End Function
 

@@ -37,8 +37,8 @@ Public Module Objets
 
     Public Function GetVal(ByVal pValue As Object, Optional ByVal pDefault As Double = 0) As Double
         If pValue Is Nothing OrElse IsDBNull(pValue) Then Return pDefault
-        If IsNumeric(pValue) Then Return CDbl(pValue)
-        Return xVal(pValue.ToString)
+        If TypeOf pValue Is String Then Return xVal(CStr(pValue))
+        Return CDbl(pValue)
     End Function
 
     Public Function GetStr(ByVal pValue As Object, Optional ByVal pTrim As Boolean = False) As String
@@ -311,4 +311,10 @@ Public Module Objets
     End Function
 #End Region
 
+    ''' <summary>Releases a COM object as Marshal.ReleaseComObject does and leaves any other object alone,
+    ''' where the framework's call would throw.</summary>
+    Public Function ReleaseComObject(ByVal o As Object) As Integer
+        If Not System.Runtime.InteropServices.Marshal.IsComObject(o) Then Return 0
+        Return System.Runtime.InteropServices.Marshal.ReleaseComObject(o)
+    End Function
 End Module

@@ -1,7 +1,8 @@
 Imports LorriNo
 
-''' <summary>The client's events reach the handlers of SBOTools once it is connected.</summary>
-Public Class SBOToolsEventsTests
+''' <summary>SBOTools in the client's session: the client's events reach its handlers, and the reading
+''' connection is kept in the company.</summary>
+Public Class SBOToolsSessionTests
 
     Private Class MenuForm
         Inherits clsSBOForms
@@ -35,6 +36,25 @@ Public Class SBOToolsEventsTests
         Finally
             f.Close()
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub ReadingConnection_IsReadFromTheTableItsSetupCreates()
+        Environment.SetEnvironmentVariable("SBO_COMPANY_DB", "sbt_readparams")
+        Using cn = MariaDbBridge.Db.Open("", "sbt_readparams")
+            MariaDbBridge.Db.Execute(cn, "DROP DATABASE sbt_readparams")
+        End Using
+        Assert.True(SBOTools.Connect("sbt"), SBOTools.LastErrorString)
+        Assert.True(SBOTools.initIXVINOR_SBO_READPARAMS())
+        Dim t = SBOTools.SBOcomp.UserTables.Item("IXVINOR_SBO_READPARAMS")
+        Dim known = t.GetByKey("sbt")
+        t.Code = "sbt" : t.Name = "sbt"
+        t.UserFields.Fields.Item("U_Active").Value = "Y"
+        t.UserFields.Fields.Item("U_Server").Value = "hana"
+        t.UserFields.Fields.Item("U_Port").Value = "30015"
+        t.UserFields.Fields.Item("U_Login").Value = "READER"
+        Assert.Equal(0, If(known, t.Update(), t.Add()))
+        Assert.Equal("DRIVER={HDBODBC32};UID=READER;PWD=;SERVERNODE=hana:30015;DATABASE=sbt_readparams", SBOTools.GetReadingCnxString("sbt"))
     End Sub
 
 End Class

@@ -52,10 +52,11 @@ Namespace SAPbouiCOM
         Private _batchErrors As New List(Of String)
         Private _autoRefresh As Boolean = True
         Private _metadataMark As String
+        Private _refreshPending As Boolean
 
         Private Sub New()
             Menus = ClientMenus.Build(Me)
-            Forms.Open(New Form(Me, "MainMenu", "MainMenu") With {.Title = "Menu principal"})
+            Forms.Open(New Form(Me, Form.MainMenu, Form.MainMenu) With {.Title = "Menu principal"})
         End Sub
 
 #Region "Messages"
@@ -72,6 +73,7 @@ Namespace SAPbouiCOM
 #Region "Batches and filters"
         ''' <summary>Carries out a batch of form actions (XML, see BatchLoader); errors go to GetLastBatchResults.</summary>
         Public Sub LoadBatchActions(XmlStr As String)
+            RefreshIfPending()
             _batchErrors = BatchLoader.Run(Me, XmlStr)
         End Sub
 
@@ -99,23 +101,28 @@ Namespace SAPbouiCOM
                                                  (f.FormTypes.Count = 0 OrElse f.FormTypes.Contains(formType)))
         End Function
 
-        ''' <summary>Turned on after the data API changed user tables, fields or keys, the client reloads
-        ''' them: it asks to close every window (answered by the default, yes) and closes them.</summary>
+        ''' <summary>Turned back on after the data API changed user tables, fields or keys, the client
+        ''' has to reload them; it does so when the add-on next polls its forms or opens one (see
+        ''' RefreshIfPending): it asks to close every window (answered by the default, yes) and closes them.</summary>
         Public Property MetadataAutoRefresh As Boolean
             Get
                 Return _autoRefresh
             End Get
             Set(value As Boolean)
-                If value AndAlso Not _autoRefresh AndAlso MetadataMark() <> _metadataMark Then
-                    MessageBox("Les données utilisateur ont changé. Fermer toutes les fenêtres ?", 1, "Oui", "Non")
-                    For Each f In Forms.List.ToArray()
-                        If f.UniqueID <> "MainMenu" Then CloseForm(f)
-                    Next
-                End If
+                If value AndAlso Not _autoRefresh AndAlso MetadataMark() <> _metadataMark Then _refreshPending = True
                 If Not value AndAlso _autoRefresh Then _metadataMark = MetadataMark()
                 _autoRefresh = value
             End Set
         End Property
+
+        Friend Sub RefreshIfPending()
+            If Not _refreshPending Then Return
+            _refreshPending = False
+            MessageBox("Les données utilisateur ont changé. Fermer toutes les fenêtres ?", 1, "Oui", "Non")
+            For Each f In Forms.List.ToArray()
+                If f.UniqueID <> Form.MainMenu AndAlso Not f.Closed Then CloseForm(f)
+            Next
+        End Sub
 
         Private Function MetadataMark() As String
             Try
@@ -134,21 +141,21 @@ Namespace SAPbouiCOM
 
 #Region "Events"
         ''' <summary>Raises an item event; True unless a "before" handler set BubbleEvent to False.</summary>
-        Friend Function RaiseItem(f As Form, type As BoEventTypes, before As Boolean, Optional itemUID As String = "", Optional colUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
+        Friend Function RaiseItem(f As Form, type As BoEventTypes, before As Boolean, Optional itemUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
             If Not Passes(type, f.TypeEx) Then Return True
             Dim e As New SAPbouiCOM.ItemEvent With {.FormUID = f.UniqueID, .FormTypeEx = f.TypeEx, .EventType = type, .BeforeAction = before,
-                .ItemUID = itemUID, .ColUID = colUID, .Row = row, .Modifiers = modifiers}
+                .ItemUID = itemUID, .Row = row, .Modifiers = modifiers}
             Dim bubble = True
             RaiseEvent ItemEvent(f.UniqueID, e, bubble)
             Return bubble OrElse Not before
         End Function
 
         ''' <summary>Raises the "before" event, does the action unless stopped, then raises the "after" event.</summary>
-        Friend Function Act(f As Form, type As BoEventTypes, action As Action, Optional itemUID As String = "", Optional colUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
-            If Not RaiseItem(f, type, True, itemUID, colUID, row, modifiers) Then Return False
+        Friend Function Act(f As Form, type As BoEventTypes, action As Action, Optional itemUID As String = "", Optional row As Integer = -1, Optional modifiers As BoModifiersEnum = BoModifiersEnum.mt_None) As Boolean
+            If Not RaiseItem(f, type, True, itemUID, row, modifiers) Then Return False
             If f.Closed Then Return False
             If action IsNot Nothing Then action()
-            If Not f.Closed Then RaiseItem(f, type, False, itemUID, colUID, row, modifiers)
+            If Not f.Closed Then RaiseItem(f, type, False, itemUID, row, modifiers)
             Return True
         End Function
 
@@ -227,6 +234,7 @@ Namespace SAPbouiCOM
         ''' <summary>STAND-IN ONLY: the user opens a form of one of the client's own types (149: sales
         ''' quotation). FORM_LOAD before and after; the form opens in add mode.</summary>
         Public Function UserOpenForm(FormType As String) As Form
+            RefreshIfPending()
             Dim uid = "F_" & Forms.NextNumber().ToString()
             Dim def = ClientForms.Definition(FormType, uid, Desktop)
             If def Is Nothing Then Throw New ArgumentException("The client has no form of type " & FormType)
@@ -263,7 +271,8 @@ Namespace SAPbouiCOM
                     type = BoEventTypes.et_COMBO_SELECT
                 Case BoFormItemTypes.it_GRID
                     Dim g As Grid = it.Specific
-                    getter = Function() Convert.ToString(g.DataTable.GetValue(ColUID, g.GetDataTableRowIndex(Row)), Globalization.CultureInfo.InvariantCulture)
+                    If Not g.Columns.Item(ColUID).Editable Then Throw New COMException("Grid - Column is not editable [" & ColUID & "]", -1)
+                    getter = Function() DataTable.ToText(g.DataTable.GetValue(ColUID, g.GetDataTableRowIndex(Row)))
                     setter = Sub(v) g.DataTable.SetValue(ColUID, g.GetDataTableRowIndex(Row), v)
                 Case BoFormItemTypes.it_MATRIX
                     Dim m As Matrix = it.Specific
@@ -274,18 +283,19 @@ Namespace SAPbouiCOM
             End Select
             Dim old = getter()
             setter(Value)
-            If Not RaiseItem(f, type, True, ItemUID, ColUID, Row) Then
+            If Not RaiseItem(f, type, True, ItemUID, Row) Then
                 setter(old)
                 Return
             End If
-            If f.Mode = BoFormMode.fm_OK_MODE AndAlso f.MainSource IsNot Nothing Then f.Mode = BoFormMode.fm_UPDATE_MODE
-            If Not f.Closed Then RaiseItem(f, type, False, ItemUID, ColUID, Row)
+            If f.Mode = BoFormMode.fm_OK_MODE Then f.Mode = BoFormMode.fm_UPDATE_MODE
+            If Not f.Closed Then RaiseItem(f, type, False, ItemUID, Row)
         End Sub
 
-        ''' <summary>STAND-IN ONLY: the user clicks an item (et_CLICK; on a grid, Row and ColUID tell the
-        ''' cell) and, for buttons, check boxes and option buttons, presses it (et_ITEM_PRESSED).</summary>
-        Public Sub UserPress(FormUID As String, ItemUID As String, Optional Row As Integer = -1, Optional ColUID As String = "", Optional Modifiers As BoModifiersEnum = BoModifiersEnum.mt_None)
-            Forms.Item(FormUID).Items.Item(ItemUID).Press(Row, ColUID, Modifiers)
+        ''' <summary>STAND-IN ONLY: the user clicks an item (et_CLICK; on a grid, Row is the row clicked
+        ''' and Modifiers the keys held) and, for buttons, check boxes and option buttons, presses it
+        ''' (et_ITEM_PRESSED).</summary>
+        Public Sub UserPress(FormUID As String, ItemUID As String, Optional Row As Integer = -1, Optional Modifiers As BoModifiersEnum = BoModifiersEnum.mt_None)
+            Forms.Item(FormUID).Items.Item(ItemUID).Press(Row, Modifiers)
         End Sub
 
         ''' <summary>STAND-IN ONLY: the user chooses a menu (same as ActivateMenuItem).</summary>
@@ -355,13 +365,11 @@ Namespace SAPbouiCOM
 
         Public Function CreateProgressBar(Text As String, Maximum As Integer, Stoppable As Boolean) As ProgressBar
             Console.WriteLine("[progress bar] " & Text)
-            Return New ProgressBar With {.Text = Text, .Maximum = Maximum}
+            Return New ProgressBar()
         End Function
     End Class
 
     Public Class ProgressBar
-        Public Property Text As String
-        Public Property Maximum As Integer
         Public Property Value As Integer
 
         Public Sub [Stop]()
@@ -391,7 +399,7 @@ Namespace SAPbouiCOM
     End Class
 
     Public Class EventFilter
-        Public Property EventType As BoEventTypes
+        Friend EventType As BoEventTypes
         Friend ReadOnly FormTypes As New List(Of String)
 
         Public Sub AddEx(FormType As String)
@@ -405,7 +413,6 @@ Namespace SAPbouiCOM
         Public Property EventType As BoEventTypes
         Public Property BeforeAction As Boolean
         Public Property ItemUID As String
-        Public Property ColUID As String
         Public Property Row As Integer
         Public Property Modifiers As BoModifiersEnum
     End Class

@@ -21,8 +21,10 @@ Namespace SAPbouiCOM
             Return Threading.Interlocked.Increment(_number)
         End Function
 
+        ''' <summary>The number of open forms; the client first carries out a pending metadata refresh.</summary>
         Public ReadOnly Property Count As Integer
             Get
+                _app.RefreshIfPending()
                 Return List.Count
             End Get
         End Property
@@ -76,6 +78,7 @@ Namespace SAPbouiCOM
 
         Friend Sub ToFront(f As Form)
             SyncLock List
+                If Not List.Contains(f) Then Return
                 _front.Remove(f)
                 _front.Add(f)
             End SyncLock
@@ -96,6 +99,8 @@ Namespace SAPbouiCOM
 
     Public Class Form
         Implements IForm
+        ''' <summary>The UniqueID and type of the client's main window, always open.</summary>
+        Friend Const MainMenu As String = "MainMenu"
         Friend ReadOnly App As Application
         Friend Closed As Boolean
         ''' <summary>A form of the client's own (UserOpenForm): its first database data source is its table.</summary>
@@ -157,9 +162,11 @@ Namespace SAPbouiCOM
             _menus(MenuUID) = EnableFlag
         End Sub
 
-        ''' <summary>Find and Add are on for every form; browsing only on forms with a main table.</summary>
+        ''' <summary>Find and Add are on for every form but the main window; browsing only on forms with a
+        ''' main table.</summary>
         Friend Function IsMenuEnabled(uid As String) As Boolean
             If _menus.ContainsKey(uid) Then Return _menus(uid)
+            If UniqueID = MainMenu Then Return False
             Return uid = "1281" OrElse uid = "1282" OrElse MainSource IsNot Nothing
         End Function
 
@@ -231,8 +238,8 @@ Namespace SAPbouiCOM
             End Get
         End Property
 
-        Friend Function Add(uid As String, type As BoDataType, length As Integer) As UserDataSource
-            Dim d As New UserDataSource With {.UID = uid, .DataType = type, .Length = length}
+        Friend Function Add(uid As String, type As BoDataType) As UserDataSource
+            Dim d As New UserDataSource With {.UID = uid, .DataType = type}
             List.Add(d)
             Return d
         End Function
@@ -242,7 +249,6 @@ Namespace SAPbouiCOM
     Public Class UserDataSource
         Public Property UID As String
         Public Property DataType As BoDataType
-        Public Property Length As Integer
         Public Property ValueEx As String = ""
 
         Public Property Value As String

@@ -114,6 +114,9 @@ Namespace MariaDbBridge
             sql = Regex.Replace(sql, "\b(COMMIT|ROLLBACK)\s+TRAN(SACTION)?\b", "$1", RegexOptions.IgnoreCase)
             ' SET SCHEMA "db": SBOTools.GetReadingCnx and, on the other server type, GetADOcnx.
             sql = Regex.Replace(sql, "^\s*SET\s+SCHEMA\b", "USE", RegexOptions.IgnoreCase)
+            ' sys.objects (SQL Server's catalogue view): SBOTools.SQL_ObjectExist; the schema's sysobjects view
+            ' has its name and type columns.
+            sql = Regex.Replace(sql, "\bsys\.objects\b", "sysobjects", RegexOptions.IgnoreCase)
             ' #MM/dd/yyyy# (Access date literal, where MariaDB reads # as a comment): ADOTools.CopyTable's
             ' INSERT in its default "Access" mode.
             sql = Regex.Replace(sql, "#(\d{2})\W(\d{2})\W(\d{4})#", "'$3-$1-$2'")

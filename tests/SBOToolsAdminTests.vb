@@ -48,8 +48,8 @@ Public Class SBOToolsAdminTests
 #Region "Helpers"
     ''' <summary>Runs each step on the next shown form whose type has that name (posted from a timer of
     ''' the modal loops that pShow starts, so a dialog the step opens gets the timer too), then returns
-    ''' what pShow returned. Forms still open after 30 s
-    ''' are closed, so a dialog nobody expected fails the test instead of waiting.</summary>
+    ''' what pShow returned. Forms still open after 30 s are closed, so a dialog nobody expected fails
+    ''' the test instead of waiting.</summary>
     Private Shared Function Drive(Of R)(pShow As Func(Of R), ParamArray pSteps() As Tuple(Of String, Action(Of Form))) As R
         Dim n = 0, watch = Diagnostics.Stopwatch.StartNew()
         Dim tm As New Timer With {.Interval = 50}

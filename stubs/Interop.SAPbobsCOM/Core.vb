@@ -97,6 +97,8 @@ Namespace SAPbobsCOM
                     Return If(CBool(v), 1, 0)
             End Select
             If TypeOf v Is Byte() Then Return Text.Encoding.UTF8.GetString(DirectCast(v, Byte()))
+            ' Date columns come as MySqlDateTime (the sessions allow zero dates): a Date, a zero date as the empty one.
+            If TypeOf v Is MySqlDateTime Then Return If(DirectCast(v, MySqlDateTime).IsValidDateTime, DirectCast(v, MySqlDateTime).GetDateTime(), EmptyDate)
             Return v
         End Function
 

@@ -121,7 +121,18 @@ Namespace SAPbouiCOM
         Public Property Title As String = ""
         Public ReadOnly Property Items As Items Implements IForm.Items
         Public ReadOnly Property DataSources As DataSources
-        Public Property Mode As BoFormMode = BoFormMode.fm_OK_MODE
+        Private _mode As BoFormMode = BoFormMode.fm_OK_MODE
+
+        ''' <summary>Turning to find mode empties the record shown (its main table).</summary>
+        Public Property Mode As BoFormMode
+            Get
+                Return _mode
+            End Get
+            Set(value As BoFormMode)
+                _mode = value
+                If value = BoFormMode.fm_FIND_MODE AndAlso MainSource IsNot Nothing Then MainSource.Clear()
+            End Set
+        End Property
         Public Property Left As Integer
         Public Property Top As Integer
         Public Property Width As Integer = 400

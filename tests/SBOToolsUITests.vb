@@ -24,10 +24,10 @@ Public Class SBOToolsUITests
     End Property
 
     ''' <summary>Opens a form of that uid (its type too) with those user data sources (uid:type) and items.</summary>
-    Private Shared Function Open(uid As String, sources As String, items As String, Optional extra As String = "") As SAPbouiCOM.Form
+    Private Shared Function Open(uid As String, sources As String, items As String, Optional type As String = Nothing, Optional extra As String = "") As SAPbouiCOM.Form
         Dim ds = String.Concat(sources.Split({","c}, StringSplitOptions.RemoveEmptyEntries).Select(
             Function(s) "<datasource uid=""" & s.Split(":"c)(0) & """ type=""" & s.Split(":"c)(1) & """/>"))
-        App.LoadBatchActions("<Application><forms><action type=""add""><form uid=""" & uid & """ FormType=""" & uid & """ visible=""1"" " & extra & ">" &
+        App.LoadBatchActions("<Application><forms><action type=""add""><form uid=""" & uid & """ FormType=""" & If(type, uid) & """ visible=""1"" " & extra & ">" &
             "<datasources><userdatasources><action type=""add"">" & ds & "</action></userdatasources></datasources>" &
             "<items><action type=""add"">" & items & "</action></items></form></action></forms></Application>")
         Assert.Equal("<result><errors/></result>", App.GetLastBatchResults())
@@ -102,6 +102,38 @@ Public Class SBOToolsUITests
         SBOTools.ClearComboBoxColumn(col)
         SBOTools.ClearButtonCombo(f.Items.Item("bc").Specific)
         Assert.Equal({0, 0, 0}, {f.Items.Item("c").Specific.ValidValues.Count, col.ValidValues.Count, f.Items.Item("bc").Specific.ValidValues.Count})
+    End Sub
+#End Region
+
+#Region "Forms"
+    <Fact>
+    Public Sub Forms_AreFoundByUidAndType_AndAwaited()
+        Open("i11_fa", "", "", "i11_ft")
+        Open("i11_fb", "", "", "i11_ft")
+        Assert.Equal({True, False, True, False}, {SBOTools.FormExists("i11_fb"), SBOTools.FormExists("i11_none"),
+                     SBOTools.FormTypeExists("i11_ft"), SBOTools.FormTypeExists("i11_none")})
+        Assert.Equal("i11_fb", SBOTools.GetLastFormByType("i11_ft").UniqueID)
+        Dim later As New Threading.Thread(Sub()
+                                              Threading.Thread.Sleep(300)
+                                              Open("i11_fw", "", "")
+                                          End Sub)
+        later.Start()
+        Assert.True(SBOTools.WaitForm("i11_fw", True))
+        Assert.False(SBOTools.WaitForm("i11_none", False, 1))
+        SBOTools.ShowMenus()
+    End Sub
+
+    <Fact>
+    Public Sub ClientForm_HasItsTable_AndReloadsItsRecord()
+        MariaDbBridge.Db.Execute(App.Company.GetDICompany().StandInConnection, "INSERT INTO OQUT (DocEntry, DocNum, Series) VALUES (1, 11, 5)")
+        Dim f = App.UserOpenForm("149")
+        Assert.Equal({True, False, False}, {SBOTools.DBSourceExists(f.UniqueID, "oqut"), SBOTools.DBSourceExists(f.UniqueID, "OCRD"),
+                     SBOTools.DBSourceExists(Open("i11_nodb", "", "").UniqueID, "OQUT")})
+        App.UserLoadDocument(f.UniqueID, "1")
+        MariaDbBridge.Db.Execute(App.Company.GetDICompany().StandInConnection, "UPDATE OQUT SET Series = 6")
+        Call New SBOTools().ReLoadForm(f.UniqueID)
+        Assert.Equal("6", f.Items.Item("88").Specific.Value)
+        Assert.Equal(SAPbouiCOM.BoFormMode.fm_OK_MODE, f.Mode)
     End Sub
 #End Region
 

@@ -137,4 +137,87 @@ Public Class SBOToolsUITests
     End Sub
 #End Region
 
+#Region "Grids"
+    ''' <summary>A grid grouped on two columns: 0 a, 1 a/x, 2 leaf, 3 a/y, 4 leaf, 5 b, 6 b/z, 7 leaf.</summary>
+    Private Shared Function GroupedGrid(uid As String) As SAPbouiCOM.Grid
+        Dim g As SAPbouiCOM.Grid = Open(uid, "", "<item uid=""g"" type=""it_GRID""/>").Items.Item("g").Specific
+        g.DataTable.ExecuteQuery("SELECT 'a' AS G, 'x' AS H, 1 AS N, 1.5 AS F UNION ALL SELECT 'a', 'y', 2, 2.5 UNION ALL SELECT 'b', 'z', 3, 3.5")
+        g.CollapseLevel = 2
+        Return g
+    End Function
+
+    Private Shared Function Selected(g As SAPbouiCOM.Grid) As Integer()
+        Return Enumerable.Range(0, g.Rows.SelectedRows.Count).Select(Function(i) g.Rows.SelectedRows.Item(i, SAPbouiCOM.BoOrderType.ot_SelectionOrder)).OrderBy(Function(r) r).ToArray()
+    End Function
+
+    Private Shared Sub Click(g As SAPbouiCOM.Grid, row As Integer, Optional modifiers As Integer = 0)
+        SBOTools.SelectGridRow(g, New SAPbouiCOM.ItemEvent With {.Row = row, .Modifiers = CType(modifiers, SAPbouiCOM.BoModifiersEnum)})
+    End Sub
+
+    <Fact>
+    Public Sub SelectGridRow_SelectsAsTheModeAndKeysSay()
+        Dim g = GroupedGrid("i11_sel")
+        Click(g, 2)
+        Click(g, 6, 512)
+        Assert.Equal({2, 3, 4, 5, 6}, Selected(g))
+        Click(g, 4, 2)
+        Assert.Equal({2, 3, 5, 6}, Selected(g))
+        Click(g, 7)
+        Assert.Equal({7}, Selected(g))
+        SBOTools.SelectGridRow_Recurs(g, 0, True)
+        Assert.Equal({0, 1, 2, 3, 4, 7}, Selected(g))
+        Assert.True(g.Rows.IsExpanded(0))
+        SBOTools.SelectGridRow_Recurs(g, 1, False)
+        Assert.Equal({0, 3, 4, 7}, Selected(g))
+        g.SelectionMode = SAPbouiCOM.BoMatrixSelect.ms_Single
+        Click(g, 5)
+        Assert.Equal({5}, Selected(g))
+        Click(g, 5)
+        Assert.Empty(Selected(g))
+    End Sub
+
+    <Fact>
+    Public Sub GridTools_ReadLevelsAndLeaves_AndSetColumns()
+        Dim g = GroupedGrid("i11_grid")
+        Assert.Equal({0, 1, 2, 1, 0, -1}, {SBOTools.UI.Grid.GetRowCollapseLevel(g, 0), SBOTools.UI.Grid.GetRowCollapseLevel(g, 1),
+                     SBOTools.UI.Grid.GetRowCollapseLevel(g, 2), SBOTools.UI.Grid.GetRowCollapseLevel(g, 6),
+                     SBOTools.UI.Grid.GetRowCollapseLevel(g, 5), SBOTools.UI.Grid.GetRowCollapseLevel(g)})
+        g.Rows.SelectedRows.Add(3)
+        Assert.Equal(1, SBOTools.UI.Grid.GetRowCollapseLevel(g))
+        Assert.Equal({7, 2}, {SBOTools.UI.Grid.GetLeafOfRow(g, 5), SBOTools.UI.Grid.GetLeafOfRow(g, 2)})
+        SBOTools.SetRightJustifiedColumns(g)
+        Assert.Equal({False, False, False, True}, g.Columns.Select(Function(c) c.RightJustified))
+        SBOTools.UI.Grid.EditableAllColumns(g, False)
+        Assert.Equal({False, False, False, False}, g.Columns.Select(Function(c) c.Editable))
+        g.Columns.Item("G").Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
+        Dim col As SAPbouiCOM.ComboBoxColumn = g.Columns.Item("G")
+        SBOTools.UI.Grid.LoadValidValuesByInLine(col, "SELECT 'a', 'A' UNION ALL SELECT 'b', 'B'")
+        SBOTools.UI.Grid.LoadValidValuesByInLine(col, "SELECT 'c'", True)
+        Assert.Equal({"a", "b", "c"}, col.ValidValues.Select(Function(v) v.Value))
+        SBOTools.UI.Grid.LoadValidValuesByInLine(col, "SELECT 'd'")
+        Assert.Equal({"d"}, col.ValidValues.Select(Function(v) v.Value))
+    End Sub
+
+    <Fact>
+    Public Sub ComboBox_LoadsValidValuesInLineAndByBatch()
+        Dim uid = Open("i11_cb", "", "<item uid=""c"" type=""it_COMBO_BOX""/>").UniqueID
+        Dim cb As SAPbouiCOM.ComboBox = SBOTools.SBOforms.Item(uid).Items.Item("c").Specific
+        Dim values = Function() String.Join(",", cb.ValidValues.Select(Function(v) v.Value))
+        SBOTools.UI.ComboBox.LoadValidValuesByInLine(cb, "SELECT 'A', 'a' UNION ALL SELECT 'B', 'b'")
+        SBOTools.UI.ComboBox.LoadValidValuesByInLine(cb, "SELECT 'C'", True)
+        Assert.Equal("A,B,C", values())
+        SBOTools.UI.ComboBox.LoadValidValuesByInLine(cb, "SELECT 'D'")
+        Assert.Equal("D", values())
+        SBOTools.SBOcomp.UseTrusted = True
+        SBOTools.UI.ComboBox.LoadValidValuesByXML(uid, "c", "SELECT 'E', 'e' UNION ALL SELECT 'F', 'f'", True)
+        Assert.Equal("D,E,F", values())
+        SBOTools.UI.ComboBox.LoadValidValuesByXML(uid, "c", "SELECT 'G'")
+        Assert.Equal("G", values())
+        ' A value the combo already has fails the batch.
+        Assert.Throws(Of Exception)(Sub() SBOTools.UI.ComboBox.LoadValidValuesByXML(uid, "c", "SELECT 'G'", True))
+        SBOTools.UI.ComboBox.Clear(cb)
+        Assert.Equal("", values())
+    End Sub
+#End Region
+
 End Class

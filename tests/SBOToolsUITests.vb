@@ -220,4 +220,70 @@ Public Class SBOToolsUITests
     End Sub
 #End Region
 
+#Region "Registered forms"
+    ''' <summary>An add-on form kept in a user table, loaded from its form definition file.</summary>
+    Private Class TableForm
+        Inherits clsSBOForms
+
+        Public Overrides Function Load(Optional ByVal pFormUID As String = "") As String
+            FormUID = SBOTools.UI.Forms.LoadFromXML("i11_am.srf", pFormUID)
+            Return FormUID
+        End Function
+
+        Public Overrides Sub ItemEvent(ByRef pEvent As Object, ByRef pBubbleEvent As Boolean)
+        End Sub
+        Public Overrides Sub FormDataEvent(ByRef BusinessObjectInfo As Object, ByRef BubbleEvent As Boolean)
+        End Sub
+        Public Overrides Sub MenuEvent(ByRef pVal As Object, ByRef BubbleEvent As Boolean)
+        End Sub
+        Public Overrides Sub PickerEvent(ByVal pItemUID As String, ByVal pColUID As String, ByVal pRowUID As String)
+        End Sub
+    End Class
+
+    <Fact>
+    Public Sub AutoManagedForm_SavesLoadsBrowsesAndSearchesItsTable()
+        Dim t As SAPbobsCOM.UserTablesMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+        t.TableName = "I11_AM" : t.TableDescription = "Auto" : t.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+        Assert.Equal(0, t.Add())
+        Dim fd As SAPbobsCOM.UserFieldsMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+        fd.TableName = "I11_AM" : fd.Name = "Lib" : fd.Description = "Libellé" : fd.Type = SAPbobsCOM.BoFieldTypes.db_Alpha : fd.EditSize = 20
+        Assert.Equal(0, fd.Add())
+        IO.File.WriteAllText(ObsaTix.Objets.AppPath(True) & "i11_am.srf",
+            "<Application><forms><action type=""add""><form uid="""" FormType=""i11_am"" left=""0"" top=""0"" width=""300"" height=""200"" BorderStyle=""0"" visible=""1"">" &
+            "<datasources><userdatasources><action type=""add""><datasource uid=""Code"" type=""dt_SHORT_TEXT""/><datasource uid=""Name"" type=""dt_SHORT_TEXT""/>" &
+            "<datasource uid=""Lib"" type=""dt_SHORT_TEXT""/></action></userdatasources></datasources><items><action type=""add"">" &
+            "<item uid=""tCode"" type=""it_EDIT""><specific><databind databound=""1"" table="""" alias=""Code""/></specific></item>" &
+            "<item uid=""tLib"" type=""it_EDIT""><specific><databind databound=""1"" table="""" alias=""Lib""/></specific></item>" &
+            "</action></items></form></action></forms></Application>")
+        Dim f As New TableForm
+        SBOTools.UI.Forms.Add(f, True, False, "[@I11_AM]")
+        Dim uid = f.FormUID, am = f.AutoManage
+        Assert.StartsWith("i11_am", uid)
+        Dim code = Function() SBOTools.GetValDataSource(uid, "Code")
+        For Each l In {"un", "deux"}
+            am.Clear()
+            SBOTools.SetValDataSource(uid, "Lib", l)
+            Assert.Equal(0, am.Save())
+        Next
+        Assert.Equal("00000002", code())
+        SBOTools.SetValDataSource(uid, "Lib", "DEUX")
+        Assert.Equal(0, am.Save())
+        Assert.Equal("DEUX|00000002", SBOTools.GetSelect("SELECT U_Lib + '|' + Name FROM [@I11_AM] WHERE Code = '00000002'"))
+        Assert.True(am.Load("00000001"))
+        Assert.Equal({"un", "False"}, {SBOTools.GetValDataSource(uid, "Lib"), f.SBOForm.Items.Item("tCode").Enabled.ToString()})
+        Dim browsed As New List(Of String)
+        For Each m In {"1291", "1290", "1288", "1289"}
+            App.UserChooseMenu(m)
+            browsed.Add(code())
+        Next
+        Assert.Equal({"00000002", "00000001", "00000002", "00000001"}, browsed)
+        App.UserChooseMenu("1282")
+        Assert.Equal({"", "", "True"}, {code(), SBOTools.GetValDataSource(uid, "Lib"), f.SBOForm.Items.Item("tCode").Enabled.ToString()})
+        SBOTools.SetValEditText(uid, "tLib", "deu")
+        am.Search()
+        Assert.Equal("00000002", SBOTools.GetValEditText(uid, "tCode"))
+        f.Close()
+    End Sub
+#End Region
+
 End Class

@@ -43,7 +43,6 @@ Namespace MariaDbBridge
             b.UserID = If(String.IsNullOrEmpty(user), Setting("SBO_DB_USER", "sbo"), user)
             b.Password = If(String.IsNullOrEmpty(password), Setting("SBO_DB_PASSWORD", "sbo"), password)
             b.AllowUserVariables = True
-            b.AllowZeroDateTime = True
             b.ConvertZeroDateTime = True
             b.Pooling = False
             Dim cn As New MySqlConnection(b.ConnectionString)

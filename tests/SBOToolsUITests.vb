@@ -286,4 +286,64 @@ Public Class SBOToolsUITests
     End Sub
 #End Region
 
+#Region "Data tables"
+    Private Const Sample As String = "SELECT 'a' AS K, 2 AS N, 1.5 AS F, CAST('2024-03-01' AS DATETIME) AS D UNION ALL SELECT 'b;c', 3, 2.25, CAST('2024-12-31' AS DATETIME)"
+
+    ''' <summary>Each row of a UI data table as "value|value|...".</summary>
+    Private Shared Function Rows(t As SAPbouiCOM.DataTable) As String()
+        Return Enumerable.Range(0, t.Rows.Count).Select(Function(r) String.Join("|", Enumerable.Range(0, t.Columns.Count).Select(
+            Function(c) If(TypeOf t.GetValue(c, r) Is Date, CDate(t.GetValue(c, r)).ToString("yyyyMMdd"), CStr(t.GetValue(c, r)))))).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub UIDataTable_IsFilledByQuery_AndCopiedFromBothKinds()
+        Dim f = Open("i11_dt", "", "<item uid=""g1"" type=""it_GRID""/><item uid=""g2"" type=""it_GRID""/>")
+        Dim dt As New SBOTools.UI.DataTable(f.UniqueID, "DT_g1")
+        dt.ExecuteQuery(Sample)
+        Dim t1 = f.DataSources.DataTables.Item("DT_g1"), t2 = f.DataSources.DataTables.Item("DT_g2")
+        Assert.Equal({"a|2|1.5|20240301", "b;c|3|2.25|20241231"}, Rows(t1))
+        ' Formats asked for are put on the columns.
+        dt.SpecificColFormat.Add("N", SAPbouiCOM.BoFieldsType.ft_Float)
+        dt.ExecuteQuery(Sample)
+        Assert.Equal(SAPbouiCOM.BoFieldsType.ft_Float, t1.Columns.Item("N").Type)
+        Dim copy As New SBOTools.UI.DataTable(t2)
+        copy.CopyFrom(t1)
+        Assert.Equal(Rows(t1), Rows(t2))
+        Dim net = SBOTools.GridToDataTable(f.Items.Item("g1").Specific)
+        Assert.Equal({GetType(String), GetType(Double), GetType(Double), GetType(Date)}, net.Columns.Cast(Of System.Data.DataColumn).Select(Function(c) c.DataType))
+        net.Rows.Add("d", DBNull.Value, DBNull.Value, DBNull.Value)
+        copy.CopyFrom(net)
+        Assert.Equal({"a|2|1.5|20240301", "b;c|3|2.25|20241231", "d|0|0|18991231"}, Rows(t2))
+    End Sub
+
+    <Fact>
+    Public Sub Recordsets_BecomeDotNetTablesAndCsvFiles()
+        Dim rs As SAPbobsCOM.Recordset = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
+        rs.DoQuery(Sample)
+        rs.MoveNext()
+        Dim net = SBOTools.RecordsetToDatatable(rs)
+        Assert.Equal({GetType(String), GetType(Double), GetType(Double), GetType(Date)}, net.Columns.Cast(Of System.Data.DataColumn).Select(Function(c) c.DataType))
+        Assert.Equal({"a", "b;c"}, net.Rows.Cast(Of System.Data.DataRow).Select(Function(r) CStr(r("K"))))
+        Dim file = IO.Path.GetTempFileName()
+        SBOTools.DI.ReqToCSVfile(Sample, file, False, ";", Text.Encoding.UTF8, True)
+        Assert.Equal({"K;N;F;D", "a;2;1.5;" & #3/1/2024#.ToString(), """b;c"";3;2.25;" & #12/31/2024#.ToString()}, IO.File.ReadAllLines(file))
+    End Sub
+
+    <Fact>
+    Public Sub FormsReader_ReadsWritesAndDuplicatesRows()
+        Dim f = Open("i11_rd", "", "<item uid=""g"" type=""it_GRID""/>")
+        Dim t = f.DataSources.DataTables.Item("DT_g")
+        t.ExecuteQuery(Sample)
+        Dim r As New clsSBOFormsReader
+        r.ReadDataTable(t)
+        Assert.Equal(2, r.DataTable_Count)
+        Assert.Equal(New Object() {"b;c", 3.0, 2.25, #12/31/2024#}, {r(1, "K"), r(1, "N"), r(1, "F"), r(1, "D")})
+        Assert.Equal(2, r.DataTable_DupliqueRow(0))
+        r(2, "K") = "copie"
+        r(5, "K") = "rien"
+        Assert.Equal({"a", "copie", Nothing}, {r(0, "K"), r(2, "K"), r(5, "K")})
+        Assert.Equal(-1, r.DataTable_DupliqueRow(9))
+    End Sub
+#End Region
+
 End Class

@@ -346,4 +346,48 @@ Public Class SBOToolsUITests
     End Sub
 #End Region
 
+#Region "Form settings"
+    Private Const Settings As String = "i11_settings"
+
+    <Fact>
+    Public Sub FormSettings_KeepPlaceSizeAndState_LocallyAndGlobally()
+        For Each glob In {False, True}
+            Dim type = If(glob, "i11_fsg", "i11_fsl"), n = 0
+            Dim reopen = Function()
+                             n += 1
+                             Dim r = Open(type & n, "", "", type, "BorderStyle=""1""")
+                             SBOTools.FormLoadSettings(Settings, r.UniqueID, True, glob)
+                             Return r
+                         End Function
+            Dim f = Open(type & "0", "", "", type, "BorderStyle=""1"" left=""10"" top=""20"" width=""500"" height=""250""")
+            SBOTools.FormSaveSettings(Settings, f.UniqueID, True, glob)
+            f = reopen()
+            Assert.Equal({10, 20, 500, 250}, {f.Left, f.Top, f.Width, f.Height})
+            ' A centred form leaves the place saved before.
+            f.Left = 550 : f.Top = 325
+            SBOTools.FormSaveSettings(Settings, f.UniqueID, True, glob)
+            Assert.Equal(10, reopen().Left)
+            f.State = SAPbouiCOM.BoFormStateEnum.fs_Maximized
+            SBOTools.FormSaveSettings(Settings, f.UniqueID, True, glob)
+            Assert.Equal(SAPbouiCOM.BoFormStateEnum.fs_Maximized, reopen().State)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub FormXML_TakesTheSavedSettings_AndOpensHiddenThenShown()
+        Dim f = Open("i11_fsx0", "", "", "i11_fsx", "BorderStyle=""1"" left=""30"" top=""40"" width=""450"" height=""260""")
+        SBOTools.FormSaveSettings(Settings, f.UniqueID, False)
+        Dim x As New Xml.XmlDocument
+        x.LoadXml("<Application><forms><action type=""add""><form uid=""i11_fsx1"" FormType=""i11_fsx"" left=""0"" top=""0"" width=""300"" height=""200"" BorderStyle=""1"" visible=""1""/></action></forms></Application>")
+        Dim attr = Function(a As String) x.SelectSingleNode("//form/@" & a).Value
+        SBOTools.FormXMLLoadSettings(Settings, x)
+        Assert.Equal({"30", "40", "450", "260"}, {attr("left"), attr("top"), attr("width"), attr("height")})
+        SBOTools.FormXMLSetVisible(x, False)
+        Assert.Equal("0", attr("visible"))
+        x.SelectSingleNode("//form/@left").Value = "0"
+        Dim loaded = SBOTools.LoadFormWithSettings(Settings, x)
+        Assert.Equal({"i11_fsx1", "30", "True"}, {loaded.UniqueID, loaded.Left.ToString(), loaded.Visible.ToString()})
+    End Sub
+#End Region
+
 End Class

@@ -390,4 +390,59 @@ Public Class SBOToolsUITests
     End Sub
 #End Region
 
+#Region "Dialogs"
+    Private Shared Sub RouteToFrmSelect(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+        frmSelect.ItemEvents(FormUID, pVal, BubbleEvent)
+    End Sub
+
+    <Fact>
+    Public Sub FrmSelect_ReportsTheTickedKeys_OrNoneWhenCancelled()
+        Dim parent = Open("i11_parent", "", "").UniqueID
+        Dim got As New List(Of String)
+        Dim done As frmSelect.SelectCompletedEventHandler = Sub(p, cols) got.Add(p & ":" & String.Join(",", cols.Cast(Of Object)))
+        AddHandler frmSelect.SelectCompleted, done
+        AddHandler App.ItemEvent, AddressOf RouteToFrmSelect
+        Try
+            Dim f As New frmSelect(parent) With {.KeyColumn = "K"}
+            f.SQL_Select(True) = "SELECT 'A' AS K UNION ALL SELECT 'B' UNION ALL SELECT 'C'"
+            Dim uid = SBOTools.SBOforms.ActiveForm.UniqueID
+            App.UserSetValue(uid, "ZeGrid", "Y", "Sélectionné", 0)
+            App.UserSetValue(uid, "ZeGrid", "Y", "Sélectionné", 2)
+            App.UserPress(uid, "bSelect")
+            f = New frmSelect(parent) With {.KeyColumn = "K"}
+            f.SQL_Select = "SELECT 'A' AS K"
+            uid = SBOTools.SBOforms.ActiveForm.UniqueID
+            ' Single choice with no row chosen: the dialog stays.
+            App.UserPress(uid, "bSelect")
+            Assert.True(f.visible)
+            App.UserPress(uid, "2")
+            Assert.False(f.visible)
+            Assert.Equal({"i11_parent:A,C", "i11_parent:"}, got)
+        Finally
+            RemoveHandler App.ItemEvent, AddressOf RouteToFrmSelect
+            RemoveHandler frmSelect.SelectCompleted, done
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub FrmSearch_OffersTheGridsVisibleColumns_AndTheLastChoices()
+        Dim f = Open("i11_srch", "", "<item uid=""g"" type=""it_GRID""/>")
+        Dim g As SAPbouiCOM.Grid = f.Items.Item("g").Specific
+        g.DataTable.ExecuteQuery("SELECT 'a' AS K, 'b' AS H, 'c' AS C, 'N' AS X")
+        g.Columns.Item("H").Visible = False
+        g.Columns.Item("C").Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
+        g.Columns.Item("X").Type = SAPbouiCOM.BoGridColumnType.gct_CheckBox
+        ' The choices are kept under LorriNo's product name.
+        Dim product = GetType(SBOTools).Assembly.GetType("LorriNo.My.MyProject").GetProperty("Application", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing).Info.ProductName
+        ObsaTix.Objets.LocalSaveSetting(product, "Search", "LastMet", "Like")
+        ObsaTix.Objets.LocalSaveSetting(product, "Search", "LastCol", "C")
+        frmSearch.NewSearch(f.UniqueID, "g", frmSearch.en_TypeGrid.Grid)
+        Dim s = SBOTools.SBOforms.ActiveForm
+        Assert.Equal("IXVINOR_Search", s.TypeEx)
+        Dim cols As SAPbouiCOM.ComboBox = s.Items.Item("cColUid").Specific
+        Assert.Equal({"K", "C"}, cols.ValidValues.Select(Function(v) v.Value))
+        Assert.Equal({"C", "Like"}, {SBOTools.GetValComboBox(s.UniqueID, "cColUid"), SBOTools.GetValComboBox(s.UniqueID, "cMethode")})
+    End Sub
+#End Region
+
 End Class

@@ -153,19 +153,6 @@ Public Class DocMonitorTests
         Assert.Equal("SAP 1 101 me", Rows())
     End Sub
 
-    <Fact>
-    Public Sub Init_DropsTheRowsOfProcessesGoneOnThisHost()
-        Start()
-        Dim gone = Process.Start("true")
-        gone.WaitForExit()
-        Other("SAP", 101, Environment.MachineName, gone.Id)
-        Other("SAP", 102, Environment.MachineName, 1)
-        Other("SAP", 101)
-        Other("SAP", 102, Environment.MachineName, Process.GetCurrentProcess().Id)
-        clsDocMonitor.Init()
-        Assert.Equal("SAP 1 102 " & Environment.MachineName & "/1; SAP 1 101 poste2/4242; SAP 1 102 me", Rows())
-    End Sub
-
     ' The public calls, as another application makes them: through the data API, then through the ADO
     ' connection that Init accepts.
 
@@ -236,10 +223,13 @@ Public Class DocMonitorTests
         gone.WaitForExit()
         For Each ado In {False, True}
             Start(ado:=ado)
-            Other("Devis", 101, Environment.MachineName, gone.Id)
+            Other("SAP", 101, Environment.MachineName, gone.Id)
+            Other("SAP", 102, Environment.MachineName, 1)
+            Other("SAP", 101)
             clsDocMonitor.WriteOpen("Devis", 1, 102)
-            clsDocMonitor.ClearInexistantProcess()
-            Assert.Equal("Devis 1 102 me", Rows())
+            ' The session's Init runs it; another application calls it.
+            If ado Then clsDocMonitor.ClearInexistantProcess() Else clsDocMonitor.Init()
+            Assert.Equal("SAP 1 102 " & Environment.MachineName & "/1; SAP 1 101 poste2/4242; Devis 1 102 me", Rows())
         Next
     End Sub
 

@@ -439,7 +439,6 @@ Partial Public Class SBOTools
         Dim I As Integer = 0
         Do Until I >= pTb.Fields.Count OrElse ((pTb.Fields.Item(I).LinkedTable.ToUpper = Table Or Table = "") And pTb.Fields.Item(I).Name.ToUpper = Champ)
             Dim T As String = pTb.Fields.Item(I).LinkedTable
-            If T.ToUpper = Table Then MsgBox("Aya")
             I += 1
         Loop
 

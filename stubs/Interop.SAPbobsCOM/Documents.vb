@@ -84,7 +84,8 @@ Namespace SAPbobsCOM
         End Function
 
         ''' <summary>A new document takes the next DocEntry of its object type and, unless hand-written,
-        ''' the next number of its series (the type's default series when none is given).</summary>
+        ''' the next number of its series (the type's default series when none is given), and the
+        ''' partner's ship-to address of its ship-to code when it has none.</summary>
         Friend Overrides Sub BeforeAdd()
             Dim code = CInt(_type).ToString()
             Row("DocEntry") = Company.NextAutoKey(code)
@@ -95,6 +96,10 @@ Namespace SAPbobsCOM
                 If n Is Nothing Then Throw New StandInError(Company.ErrInvalid, "No series " & CStr(Row("Series")) & " for object " & code)
                 Row("DocNum") = n
                 Company.Exec("UPDATE NNM1 SET NextNumber = NextNumber + 1 WHERE ObjectCode = @p0 AND Series = @p1", code, Row("Series"))
+            End If
+            If IsEmpty(Row("Address2")) AndAlso Not IsEmpty(Row("ShipToCode")) Then
+                Row("Address2") = Company.Scalar("SELECT CONCAT(COALESCE(Street, ''), @p2, COALESCE(Block, ''), @p2, COALESCE(ZipCode, ''), ' ', COALESCE(City, '')) " &
+                                                 "FROM CRD1 WHERE CardCode = @p0 AND AdresType = 'S' AND Address = @p1", Row("CardCode"), Row("ShipToCode"), vbCrLf)
             End If
             MyBase.BeforeAdd()
         End Sub

@@ -559,14 +559,14 @@ Public Class SBOToolsDataDocumentsTests
 
     <Fact>
     Public Sub QuotationSuperUpdate_MakesANewQuotationForAnotherCustomer()
+        Exec("INSERT INTO CRD1 (CardCode, LineNum, Address, AdresType, Street, City) VALUES ('QO2', 0, 'LIV2', 'S', '2 rue Y', 'Lyon')")
         Dim entry = AddQuote("QO1", "A", "B")
-        Dim newEntry = SBOTools.QuotationSuperUpdate(entry.ToString, "QO2", False, True)
-        Assert.NotEqual("", newEntry)
-        Assert.Equal("QO2||0|CHQ", Quote(newEntry, "CONCAT(CardCode, '|', COALESCE(ShipToCode, ''), '|', COALESCE(SlpCode, 0), '|', PeyMethod)"))
+        Dim newEntry = SBOTools.QuotationSuperUpdate(entry.ToString, "QO2", False, True, "LIV2")
+        Assert.Equal("QO2|LIV2|2 rue Y" & vbCrLf & vbCrLf & " Lyon|0|CHQ", Quote(newEntry, "CONCAT(CardCode, '|', ShipToCode, '|', Address2, '|', COALESCE(SlpCode, 0), '|', PeyMethod)"))
         Assert.Equal(QuoteLines(entry), QuoteLines(newEntry))
         Assert.Equal("QO1", Quote(entry, "CardCode"))
         Dim newNum = SBOTools.QuotationSuperUpdate(CInt(Quote(entry, "DocNum")), "QO3", False, False)
-        Assert.Equal("QO3|3", SBOTools.GetSelect("SELECT CONCAT(CardCode, '|', SlpCode) FROM OQUT WHERE DocNum=" & newNum & " AND Series=1"))
+        Assert.Equal("QO3||3", SBOTools.GetSelect("SELECT CONCAT(CardCode, '|', COALESCE(ShipToCode, ''), '|', SlpCode) FROM OQUT WHERE DocNum=" & newNum & " AND Series=1"))
         Assert.Equal("", SBOTools.QuotationSuperUpdate(-1, "QO3", False, False))
         Assert.Contains("introuvable", SBOTools.LastErrorString)
     End Sub

@@ -7,14 +7,17 @@ Imports LorriNo
 ''' The statuses that CheckLicense gives only after a valid signature (InvalidInstallNr, Expired,
 ''' TooManyUsers, InvalidUser, Valid) are not reached.</summary>
 Public Class LicenseLibTests
+    Implements IDisposable
 
     Private Const App As String = "Lorri-Lic"
     Private Shared ReadOnly Expiry As Date = #5/17/2031#
     Private Shared ReadOnly LicFile As String = Path.Combine(Path.GetTempPath(), "i13_licence.txt")
+    Private ReadOnly _appName As String
 
     ''' <summary>The company i13_lic with the licence table and no licence stored, in the database or in
     ''' the registry; the licence server stand-in runs.</summary>
     Public Sub New()
+        _appName = LicenseLib.AppName
         WebStandIns.Server.Start()
         Environment.SetEnvironmentVariable("SBO_COMPANY_DB", "i13_lic")
         Assert.True(SBOTools.Connect("i13"), SBOTools.LastErrorString)
@@ -26,6 +29,11 @@ Public Class LicenseLibTests
         Dim sign(127) As Byte
         Call New Random().NextBytes(sign)
         File.WriteAllText(LicFile, String.Join(vbCrLf, {"Stand-in Company", "0000000000", App, "5", "17/05/2031 00:00:00", "", "sign=" & Convert.ToBase64String(sign)}))
+    End Sub
+
+    ''' <summary>The other tests find LicenseLib under the add-on's own name.</summary>
+    Public Sub Dispose() Implements IDisposable.Dispose
+        LicenseLib.AppName = _appName
     End Sub
 
     Private Shared Function Query(pSql As String) As SAPbobsCOM.Recordset

@@ -18,6 +18,8 @@ Public Class LicenseLibTests
     ''' the registry; the licence server stand-in runs.</summary>
     Public Sub New()
         _appName = LicenseLib.AppName
+        ' Mono's file dialog reopens the folder it showed last, from its own settings file; that folder may be gone.
+        File.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".mono", "mwf_config"))
         WebStandIns.Server.Start()
         Environment.SetEnvironmentVariable("SBO_COMPANY_DB", "i13_lic")
         Assert.True(SBOTools.Connect("i13"), SBOTools.LastErrorString)

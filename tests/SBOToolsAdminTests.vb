@@ -225,6 +225,15 @@ Public Class SBOToolsAdminTests
     End Sub
 
     <Fact>
+    Public Sub ShowMenus_WritesTheClientsMenuTreeToTheLog()
+        SBOTools.LogInFile = True : SBOTools.LogInDB = False
+        SBOTools.ShowMenus()
+        Dim text = File.ReadAllText(Log)
+        Assert.Contains(" -   1280 : Données" & vbCrLf, text)
+        Assert.Contains(" -     1281 : Rechercher" & vbCrLf, text)
+    End Sub
+
+    <Fact>
     Public Sub LogSystemInfos_WritesTheMachineAtLevelThree()
         SBOTools.LogInFile = True : SBOTools.LogInDB = False : SBOTools.LogLevel = 3
         SBOTools.LogSystemInfos()

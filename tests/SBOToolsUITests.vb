@@ -120,7 +120,6 @@ Public Class SBOToolsUITests
         later.Start()
         Assert.True(SBOTools.WaitForm("i11_fw", True))
         Assert.False(SBOTools.WaitForm("i11_none", False, 1))
-        SBOTools.ShowMenus()
     End Sub
 
     <Fact>
@@ -221,22 +220,28 @@ Public Class SBOToolsUITests
 #End Region
 
 #Region "Registered forms"
-    ''' <summary>An add-on form kept in a user table, loaded from its form definition file.</summary>
+    ''' <summary>An add-on form kept in a user table, loaded from its form definition file, or one of
+    ''' the client's own forms (ClientFormUID); it notes the events it is handed.</summary>
     Private Class TableForm
         Inherits clsSBOForms
+        Public ClientFormUID As String = ""
+        Public ReadOnly Seen As New List(Of String)
 
         Public Overrides Function Load(Optional ByVal pFormUID As String = "") As String
-            FormUID = SBOTools.UI.Forms.LoadFromXML("i11_am.srf", pFormUID)
+            FormUID = If(ClientFormUID <> "", ClientFormUID, SBOTools.UI.Forms.LoadFromXML("i11_am.srf", pFormUID))
             Return FormUID
         End Function
 
         Public Overrides Sub ItemEvent(ByRef pEvent As Object, ByRef pBubbleEvent As Boolean)
+            If pEvent.BeforeAction Then Seen.Add(pEvent.EventType.ToString() & " " & pEvent.ItemUID)
         End Sub
         Public Overrides Sub FormDataEvent(ByRef BusinessObjectInfo As Object, ByRef BubbleEvent As Boolean)
+            If Not BusinessObjectInfo.BeforeAction Then Seen.Add(BusinessObjectInfo.EventType.ToString())
         End Sub
         Public Overrides Sub MenuEvent(ByRef pVal As Object, ByRef BubbleEvent As Boolean)
         End Sub
         Public Overrides Sub PickerEvent(ByVal pItemUID As String, ByVal pColUID As String, ByVal pRowUID As String)
+            Seen.Add("picker " & pItemUID & "," & pColUID & "," & pRowUID)
         End Sub
     End Class
 
@@ -253,21 +258,22 @@ Public Class SBOToolsUITests
             "<datasources><userdatasources><action type=""add""><datasource uid=""Code"" type=""dt_SHORT_TEXT""/><datasource uid=""Name"" type=""dt_SHORT_TEXT""/>" &
             "<datasource uid=""Lib"" type=""dt_SHORT_TEXT""/></action></userdatasources></datasources><items><action type=""add"">" &
             "<item uid=""tCode"" type=""it_EDIT""><specific><databind databound=""1"" table="""" alias=""Code""/></specific></item>" &
-            "<item uid=""tLib"" type=""it_EDIT""><specific><databind databound=""1"" table="""" alias=""Lib""/></specific></item>" &
+            "<item uid=""tLib"" type=""it_EDIT""><specific><databind databound=""1"" table="""" alias=""Lib""/></specific></item><item uid=""1"" type=""it_BUTTON""/>" &
             "</action></items></form></action></forms></Application>")
         Dim f As New TableForm
         SBOTools.UI.Forms.Add(f, True, False, "[@I11_AM]")
         Dim uid = f.FormUID, am = f.AutoManage
         Assert.StartsWith("i11_am", uid)
         Dim code = Function() SBOTools.GetValDataSource(uid, "Code")
+        ' "1" in add mode saves: a new row each time after "Créer", then the row shown.
         For Each l In {"un", "deux"}
-            am.Clear()
-            SBOTools.SetValDataSource(uid, "Lib", l)
-            Assert.Equal(0, am.Save())
+            App.UserChooseMenu("1282")
+            App.UserSetValue(uid, "tLib", l)
+            App.UserPress(uid, "1")
         Next
         Assert.Equal("00000002", code())
-        SBOTools.SetValDataSource(uid, "Lib", "DEUX")
-        Assert.Equal(0, am.Save())
+        App.UserSetValue(uid, "tLib", "DEUX")
+        App.UserPress(uid, "1")
         Assert.Equal("DEUX|00000002", SBOTools.GetSelect("SELECT U_Lib + '|' + Name FROM [@I11_AM] WHERE Code = '00000002'"))
         Assert.True(am.Load("00000001"))
         Assert.Equal({"un", "False"}, {SBOTools.GetValDataSource(uid, "Lib"), f.SBOForm.Items.Item("tCode").Enabled.ToString()})
@@ -279,10 +285,32 @@ Public Class SBOToolsUITests
         Assert.Equal({"00000002", "00000001", "00000002", "00000001"}, browsed)
         App.UserChooseMenu("1282")
         Assert.Equal({"", "", "True"}, {code(), SBOTools.GetValDataSource(uid, "Lib"), f.SBOForm.Items.Item("tCode").Enabled.ToString()})
-        SBOTools.SetValEditText(uid, "tLib", "deu")
-        am.Search()
+        ' "1" in find mode opens the search on the key's picker.
+        App.UserChooseMenu("1281")
+        App.UserSetValue(uid, "tLib", "deu")
+        App.UserPress(uid, "1")
         Assert.Equal("00000002", SBOTools.GetValEditText(uid, "tCode"))
+        Assert.Equal({"et_ITEM_PRESSED 1", "et_PICKER_CLICKED tCode", "picker tCode,,-1", "et_VALIDATE tCode", "tCode"},
+                     f.Seen.Skip(f.Seen.Count - 4).Concat({f.PickerClicked_ItemUID}))
         f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub RegisteredForm_GetsItsItemAndDataEvents_AlsoWhenTheAddOnSetOneFilter()
+        MariaDbBridge.Db.Execute(App.Company.GetDICompany().StandInConnection, "INSERT INTO OQUT (DocEntry, DocNum, Series) VALUES (7, 17, 5)")
+        Dim filters = App.GetFilter()
+        filters.Add(SAPbouiCOM.BoEventTypes.et_FORM_LOAD)
+        App.SetFilter(filters)
+        Try
+            Dim f As New TableForm With {.ClientFormUID = App.UserOpenForm("149").UniqueID}
+            SBOTools.UI.Forms.Add(f)
+            App.UserPress(f.FormUID, "8")
+            App.UserLoadDocument(f.FormUID, "7")
+            Assert.Equal({"et_CLICK 8", "et_FORM_DATA_LOAD"}, f.Seen)
+            f.Close()
+        Finally
+            App.SetFilter()
+        End Try
     End Sub
 #End Region
 
@@ -391,17 +419,12 @@ Public Class SBOToolsUITests
 #End Region
 
 #Region "Dialogs"
-    Private Shared Sub RouteToFrmSelect(FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
-        frmSelect.ItemEvents(FormUID, pVal, BubbleEvent)
-    End Sub
-
     <Fact>
     Public Sub FrmSelect_ReportsTheTickedKeys_OrNoneWhenCancelled()
         Dim parent = Open("i11_parent", "", "").UniqueID
         Dim got As New List(Of String)
         Dim done As frmSelect.SelectCompletedEventHandler = Sub(p, cols) got.Add(p & ":" & String.Join(",", cols.Cast(Of Object)))
         AddHandler frmSelect.SelectCompleted, done
-        AddHandler App.ItemEvent, AddressOf RouteToFrmSelect
         Try
             Dim f As New frmSelect(parent) With {.KeyColumn = "K"}
             f.SQL_Select(True) = "SELECT 'A' AS K UNION ALL SELECT 'B' UNION ALL SELECT 'C'"
@@ -419,7 +442,6 @@ Public Class SBOToolsUITests
             Assert.False(f.visible)
             Assert.Equal({"i11_parent:A,C", "i11_parent:"}, got)
         Finally
-            RemoveHandler App.ItemEvent, AddressOf RouteToFrmSelect
             RemoveHandler frmSelect.SelectCompleted, done
         End Try
     End Sub

@@ -514,6 +514,7 @@ Partial Public Class SBOTools
     MenuAsJournal &= "  "
 
     Try
+      AddLog(MenuAsJournal & pUID & " : " & SBOapp.Menus.Item(pUID).String)
       If Not SBOapp.Menus.Item(pUID).SubMenus Is Nothing Then
         For i = 0 To SBOapp.Menus.Item(pUID).SubMenus.Count - 1
           ShowMenuItem(SBOapp.Menus.Item(pUID).SubMenus.Item(i).UID)

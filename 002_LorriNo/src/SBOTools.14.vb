@@ -421,11 +421,14 @@ Partial Public Class SBOTools
 
         Try
 
-            ' Only licence form events are forwarded. Exceptions are shown in a message box and
+            ' The licence form's events go to LicenseLib, the selection dialog checks its own form
+            ' type, and the registered forms get theirs. Exceptions are shown in a message box and
             ' not rethrown, so BubbleEvent keeps whatever the handler set.
             If pVal.FormTypeEx = "IXVINOR_Licence" Then
                 LicenseLib.FrmLicense_ItemEvent(FormUID, pVal, BubbleEvent)
             End If
+            frmSelect.ItemEvents(FormUID, pVal, BubbleEvent)
+            UI.SBOApp_ItemEvent(FormUID, pVal, BubbleEvent)
 
         Catch ex As Exception
 

@@ -9,6 +9,10 @@ Partial Public Class SBOTools
         UI.SBOApp_MenuEvent(pVal, BubbleEvent)
     End Sub
 
+    Private Shared Sub SBOapp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean) Handles SBOapp.FormDataEvent
+        UI.SBOApp_FormDataEvent(BusinessObjectInfo, BubbleEvent)
+    End Sub
+
     Partial Public Class UI
 
 #Region "SBOApp Events Handlers"
@@ -87,6 +91,54 @@ Partial Public Class SBOTools
 
         End Sub
 
+        Friend Shared Sub SBOApp_ItemEvent(ByVal FormUID As String, ByRef pVal As SAPbouiCOM.ItemEvent, ByRef BubbleEvent As Boolean)
+
+            Try
+                ' Item events go to the registered form of that UID, as menu events do.
+                If Not Forms.htForms.ContainsKey(FormUID) Then Exit Sub
+                Dim TmpForm As clsSBOForms = Forms.htForms.Item(FormUID)
+                TmpForm.ItemEvent(pVal, BubbleEvent)
+
+                ' A picker click is kept on the form, then handed to its PickerEvent.
+                If pVal.EventType = SAPbouiCOM.BoEventTypes.et_PICKER_CLICKED AndAlso pVal.BeforeAction Then
+                    TmpForm.PickerClicked = True
+                    TmpForm.PickerClicked_ItemUID = pVal.ItemUID
+                    TmpForm.PickerClicked_ColUID = pVal.ColUID
+                    TmpForm.PickerClicked_Row = pVal.Row
+                    TmpForm.PickerEvent(pVal.ItemUID, pVal.ColUID, pVal.Row)
+                End If
+
+                ' Before the press of "1", unless a handler cancelled it, auto-management saves in
+                ' add or update mode and searches in find mode. A failed save stops the press.
+                If TmpForm.AutoManaged AndAlso pVal.BeforeAction AndAlso BubbleEvent AndAlso pVal.EventType = SAPbouiCOM.BoEventTypes.et_ITEM_PRESSED AndAlso pVal.ItemUID = "1" Then
+                    Select Case TmpForm.SBOForm.Mode
+                        Case SAPbouiCOM.BoFormMode.fm_ADD_MODE, SAPbouiCOM.BoFormMode.fm_UPDATE_MODE
+                            If TmpForm.AutoManage.AutoSave AndAlso TmpForm.AutoManage.Save() <> 0 Then
+                                BubbleEvent = False
+                                SetStatusBarMessage(My.Application.Info.ProductName & " : " & TmpForm.SBOForm.Title & " : " & LastErrorString & SBOcomp.GetLastErrorDescription(), SAPbouiCOM.BoMessageTime.bmt_Medium, True)
+                            End If
+                        Case SAPbouiCOM.BoFormMode.fm_FIND_MODE
+                            If TmpForm.AutoManage.AutoSearch Then TmpForm.AutoManage.Search()
+                    End Select
+                End If
+            Catch ex As Exception
+                SetStatusBarMessage(My.Application.Info.ProductName & " : SBOApp_ItemEvent : " & ex.Message & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Long, True)
+            End Try
+
+        End Sub
+
+        Friend Shared Sub SBOApp_FormDataEvent(ByRef BusinessObjectInfo As SAPbouiCOM.BusinessObjectInfo, ByRef BubbleEvent As Boolean)
+
+            Try
+                If Forms.htForms.ContainsKey(BusinessObjectInfo.FormUID) Then
+                    CType(Forms.htForms.Item(BusinessObjectInfo.FormUID), clsSBOForms).FormDataEvent(BusinessObjectInfo, BubbleEvent)
+                End If
+            Catch ex As Exception
+                SetStatusBarMessage(My.Application.Info.ProductName & " : SBOApp_FormDataEvent : " & ex.Message & ex.StackTrace, SAPbouiCOM.BoMessageTime.bmt_Long, True)
+            End Try
+
+        End Sub
+
 #End Region
 
 
@@ -129,10 +181,10 @@ Partial Public Class SBOTools
                     If Not htEvents.ContainsKey(Tmp_htKey) Then
                         Dim oFilters As SAPbouiCOM.EventFilters
                         oFilters = SBOApp.GetFilter
-                        ' New filters are added only when more than one filter is already set.
-                        ' With fewer, nothing is sent to the application, but the form type is
-                        ' still recorded below, so later forms of that type never retry.
-                        If oFilters.Count > 1 Then
+                        ' Once the add-on has set a filter, only the events it names come through:
+                        ' the form's type is added for all events. With no filter set, every event
+                        ' already comes. The form type is recorded below either way.
+                        If oFilters.Count > 0 Then
                             Dim oFilter As SAPbouiCOM.EventFilter
                             oFilter = oFilters.Add(CType(0, BoEventTypes))
                             oFilter.AddEx(Tmp_htKey)

@@ -413,6 +413,7 @@ Namespace SAPbouiCOM
         Public Property EventType As BoEventTypes
         Public Property BeforeAction As Boolean
         Public Property ItemUID As String
+        Public Property ColUID As String = ""
         Public Property Row As Integer
         Public Property Modifiers As BoModifiersEnum
     End Class

@@ -14,6 +14,7 @@ Namespace SAPbouiCOM
         et_FORM_CLOSE = 6
         et_FORM_UNLOAD = 7
         et_FORM_DATA_LOAD = 8
+        et_PICKER_CLICKED = 9
     End Enum
 
     Public Enum BoFormItemTypes

@@ -180,11 +180,16 @@ Namespace SAPbouiCOM
             End Set
         End Property
 
-        ''' <summary>Runs the formatted search registered for this item (CSHS, query of OUQR) with the
-        ''' form's values put in its $[$item.col.x] marks, and the user picks a row of the result
-        ''' (Application.UserPickerRow): its first column becomes the value, as typed by the user.</summary>
+        ''' <summary>The user clicks the item's picker (et_PICKER_CLICKED before and after): the formatted
+        ''' search registered for this item (CSHS, query of OUQR) runs with the form's values put in its
+        ''' $[$item.col.x] marks, and the user picks a row of the result (Application.UserPickerRow): its
+        ''' first column becomes the value, as typed by the user.</summary>
         Public Sub ClickPicker()
             If _owner Is Nothing Then Return
+            _owner.Form.App.Act(_owner.Form, BoEventTypes.et_PICKER_CLICKED, AddressOf RunPicker, _owner.UniqueID)
+        End Sub
+
+        Private Sub RunPicker()
             Dim f = _owner.Form
             Dim cn = f.App.Company.GetDICompany().StandInConnection
             Dim query As String

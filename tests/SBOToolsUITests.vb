@@ -425,12 +425,15 @@ Public Class SBOToolsUITests
     End Sub
 
     <Fact>
-    Public Sub FrmSearch_OffersTheGridsVisibleColumns_AndTheLastChoices()
+    Public Sub FrmSearch_OffersTheGridsVisibleColumns_AndTheLastChoices_AndSelectsTheRowsFound()
         Dim f = Open("i11_srch", "", "<item uid=""g"" type=""it_GRID""/>")
         Dim g As SAPbouiCOM.Grid = f.Items.Item("g").Specific
-        g.DataTable.ExecuteQuery("SELECT 'a' AS K, 'b' AS H, 'c' AS C, 'N' AS X")
+        g.DataTable.ExecuteQuery("SELECT 'pomme' AS K, 'b' AS H, 'A' AS C, 'N' AS X UNION ALL SELECT 'poire', 'b', 'A', 'N' UNION ALL SELECT 'pomme', 'b', 'B', 'N' UNION ALL SELECT 'prune', 'b', 'B', 'N'")
         g.Columns.Item("H").Visible = False
         g.Columns.Item("C").Type = SAPbouiCOM.BoGridColumnType.gct_ComboBox
+        Dim combo As SAPbouiCOM.ComboBoxColumn = g.Columns.Item("C")
+        combo.ValidValues.Add("A", "Abricot")
+        combo.ValidValues.Add("B", "Banane")
         g.Columns.Item("X").Type = SAPbouiCOM.BoGridColumnType.gct_CheckBox
         ' The choices are kept under LorriNo's product name.
         Dim product = GetType(SBOTools).Assembly.GetType("LorriNo.My.MyProject").GetProperty("Application", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).GetValue(Nothing).Info.ProductName
@@ -442,6 +445,31 @@ Public Class SBOToolsUITests
         Dim cols As SAPbouiCOM.ComboBox = s.Items.Item("cColUid").Specific
         Assert.Equal({"K", "C"}, cols.ValidValues.Select(Function(v) v.Value))
         Assert.Equal({"C", "Like"}, {SBOTools.GetValComboBox(s.UniqueID, "cColUid"), SBOTools.GetValComboBox(s.UniqueID, "cMethode")})
+        ' The user searches as the client lets him: each press of Rechercher selects the next row found.
+        Dim found As New List(Of String), was = Console.Out, said As New IO.StringWriter
+        Dim search = Sub(col As String, met As String, item As String, val As String, presses As Integer)
+                         App.UserSetValue(s.UniqueID, "cColUid", col)
+                         App.UserSetValue(s.UniqueID, "cMethode", met)
+                         App.UserSetValue(s.UniqueID, item, val)
+                         For i = 1 To presses
+                             App.UserPress(s.UniqueID, "1")
+                             found.Add(String.Join(",", Enumerable.Range(0, 4).Where(Function(r) g.Rows.IsSelected(r))))
+                         Next
+                     End Sub
+        Console.SetOut(said)
+        Try
+            search("C", "Like", "cVal", "B", 1)
+            search("K", "Like", "tVal", "run", 2)
+            search("K", "Egale", "tVal", "pomme", 2)
+        Finally
+            Console.SetOut(was)
+        End Try
+        Assert.Equal({"2", "3", "3", "0", "2"}, found)
+        Assert.Contains("Valeur non trouvée", said.ToString())
+        App.UserPress(s.UniqueID, "2")
+        frmSearch.NewSearch(f.UniqueID, "g", frmSearch.en_TypeGrid.Grid)
+        s = SBOTools.SBOforms.ActiveForm
+        Assert.Equal({"K", "Egale"}, {SBOTools.GetValComboBox(s.UniqueID, "cColUid"), SBOTools.GetValComboBox(s.UniqueID, "cMethode")})
     End Sub
 #End Region
 

@@ -421,11 +421,12 @@ Partial Public Class SBOTools
 
         Try
 
-            ' Only licence form events are forwarded. Exceptions are shown in a message box and
-            ' not rethrown, so BubbleEvent keeps whatever the handler set.
+            ' Licence form events are forwarded, and search dialogs' (frmSearch picks its own). Exceptions
+            ' are shown in a message box and not rethrown, so BubbleEvent keeps whatever the handler set.
             If pVal.FormTypeEx = "IXVINOR_Licence" Then
                 LicenseLib.FrmLicense_ItemEvent(FormUID, pVal, BubbleEvent)
             End If
+            frmSearch.ItemEvents(FormUID, pVal, BubbleEvent)
 
         Catch ex As Exception
 

@@ -87,6 +87,83 @@ Public Class frmSearch
                 End If
             End If
         Next
+        ShowVal()
+    End Sub
+
+    ''' <summary>
+    ''' Handles the events of every search dialog; the instance is found in Forms by its form UID.
+    ''' </summary>
+    Public Shared Sub ItemEvents(ByRef pformUID As String, ByRef pevent As SAPbouiCOM.ItemEvent, ByRef pbubbleEvent As Boolean)
+        Try
+            If pevent.FormTypeEx = "IXVINOR_Search" Then
+                For Each item As frmSearch In Forms
+                    If item.FormUid = pformUID Then
+                        If pevent.BeforeAction = False AndAlso pevent.EventType = BoEventTypes.et_COMBO_SELECT AndAlso pevent.ItemUID = "cColUid" Then
+                            item.ShowVal()
+                        End If
+                        ' "1" searches and the dialog stays open.
+                        If pevent.BeforeAction = True AndAlso pevent.EventType = BoEventTypes.et_ITEM_PRESSED AndAlso pevent.ItemUID = "1" Then
+                            item.Search()
+                            pbubbleEvent = False
+                        End If
+                    End If
+                Next
+            End If
+        Catch ex As Exception
+            ' Errors are only shown in the status bar and are not rethrown.
+            SBOapp.SetStatusBarMessage("Recherche : " & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A combo column is searched by one of its valid values, shown in cVal; any other column by the
+    ''' text typed in tVal.
+    ''' </summary>
+    Private Sub ShowVal()
+        Dim Col As String = CType(Form.Items.Item("cColUid").Specific, ComboBox).Value
+        Dim IsCombo As Boolean = CType(ColUids(Col), BoGridColumnType) = BoGridColumnType.gct_ComboBox
+        With CType(Form.Items.Item("cVal").Specific, ComboBox).ValidValues
+            Do While .Count > 0
+                .Remove(0, BoSearchKey.psk_Index)
+            Loop
+            If IsCombo Then
+                Dim VV As ValidValues = CType(parentGrid.Columns.Item(Col), ComboBoxColumn).ValidValues
+                For I = 0 To VV.Count - 1
+                    .Add(VV.Item(I).Value, VV.Item(I).Description)
+                Next
+            End If
+        End With
+        Form.Items.Item("cVal").Visible = IsCombo
+        Form.Items.Item("tVal").Visible = Not IsCombo
+    End Sub
+
+    ''' <summary>
+    ''' Looks in the chosen column of the parent grid for the value, from the row after the last one
+    ''' found when the column is the same, else from the first row, and selects the row found.
+    ''' </summary>
+    Private Sub Search()
+        Dim Col As String = CType(Form.Items.Item("cColUid").Specific, ComboBox).Value
+        Dim Met As String = CType(Form.Items.Item("cMethode").Specific, ComboBox).Value
+        Dim Val As String = CType(Form.Items.Item("tVal").Specific, EditText).Value
+        If Form.Items.Item("cVal").Visible Then Val = CType(Form.Items.Item("cVal").Specific, ComboBox).Value
+        LocalSaveSetting(My.Application.Info.ProductName, "Search", "LastCol", Col)
+        LocalSaveSetting(My.Application.Info.ProductName, "Search", "LastMet", Met)
+        If Col <> LastColUid Then LastPosition = -1
+        LastColUid = ""
+        For I = LastPosition + 1 To parentGrid.Rows.Count - 1
+            ' Group rows have no data table row.
+            Dim R As Integer = parentGrid.GetDataTableRowIndex(I)
+            Dim V As String = If(R < 0, "", Convert.ToString(parentGrid.DataTable.GetValue(Col, R)))
+            If R >= 0 AndAlso If(Met = "Like", V.Contains(Val), V = Val) Then
+                parentGrid.Rows.SelectedRows.Clear()
+                parentGrid.Rows.SelectedRows.Add(I)
+                LastColUid = Col
+                LastPosition = I
+                Exit Sub
+            End If
+        Next
+        ' Nothing found: LastColUid is cleared, so the next press starts again from the first row.
+        SBOapp.SetStatusBarMessage("Valeur non trouvée", BoMessageTime.bmt_Short)
     End Sub
 
 End Class

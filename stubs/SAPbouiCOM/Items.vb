@@ -316,7 +316,7 @@ Namespace SAPbouiCOM
             Return x.Value
         End Function
 
-        Default Friend ReadOnly Property Item(Index As Object) As ValidValue
+        Default Public ReadOnly Property Item(Index As Object) As ValidValue
             Get
                 Return Pick(Index, "ValidValue")
             End Get
@@ -341,7 +341,7 @@ Namespace SAPbouiCOM
         End Sub
 
         Public ReadOnly Property Value As String
-        Friend ReadOnly Description As String
+        Public ReadOnly Property Description As String
     End Class
 
     ''' <summary>A matrix keeps its cells' values; rows count from 1.</summary>

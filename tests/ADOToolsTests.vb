@@ -82,6 +82,9 @@ Public Class ADOToolsTests
         Dim src = CopySource(), dst = Cnx("ado_copy")
         Assert.True(ADOTools.CopyTable(src, dst, "ct_T", pForceMonoThread:=True))
         Assert.Equal(Rows(src, "SELECT * FROM ct_T ORDER BY Code"), Rows(dst, "SELECT * FROM ct_T ORDER BY Code"))
+        ' Another server's dialect: the table is emptied, then its dates written as literals that any server reads.
+        Assert.True(ADOTools.CopyTable(src, dst, "ct_T", , "SQLServer", pDoNotRebuildTable:=True, pForceMonoThread:=True))
+        Assert.Equal(Rows(src, "SELECT * FROM ct_T ORDER BY Code"), Rows(dst, "SELECT * FROM ct_T ORDER BY Code"))
     End Sub
 
     <Fact>
@@ -108,6 +111,10 @@ Public Class ADOToolsTests
         Assert.Equal("1|one|" & vbLf & "2|two|" & vbLf, Rows(cn, "SELECT * FROM ds_A ORDER BY Id"))
         Assert.Equal("1|1.5|" & vbLf, Rows(cn, "SELECT * FROM ds_B"))
         Assert.Equal(3, pb.Value)
+        ' With a step bar, the global bar counts the tables.
+        Dim pbGlobal As New ProgressBar
+        ADOTools.DataSetToDB(ds, cn, True, pbGlobal, pb)
+        Assert.Equal(2, pbGlobal.Value)
     End Sub
 
     Private Shared Function KeyedTable(ParamArray rows()() As Object) As DataTable
@@ -133,6 +140,14 @@ Public Class ADOToolsTests
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() ADOTools.DataTableToDB(KeyedTable({2, "x"}, {1, "dup"}), cn, pUseTransaction:=True))
         Assert.Contains("LastInsert", ex.Message)
         Assert.Equal("1|a|" & vbLf, Rows(cn, "SELECT * FROM dt_T"))
+        ' The background insert keeps its reason before it tells of the failure: a race, so many tries.
+        For i = 1 To 1000
+            ADOTools.Background_Execute_Return = ADOTools.enBackground_Execute_Return.Running
+            ADOTools.Background_Execute.BeginInvoke(cn, "INSERT INTO dt_T VALUES (1, 'dup')", Nothing, Nothing)
+            Do While ADOTools.Background_Execute_Return = ADOTools.enBackground_Execute_Return.Running
+            Loop
+            Assert.NotEqual("", ADOTools.LastErrorString)
+        Next
     End Sub
 
     <Fact>

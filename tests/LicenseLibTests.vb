@@ -259,6 +259,8 @@ Public Class LicenseLibTests
         Dim said = Drive(Of FrmLicServ)(AddressOf LicenseLib.ShowWindowsFrmLicense,
             Sub(w) shown = {w.Text, Ctl(Of TextBox)(w, "tInstallNr").Text, Ctl(Of TextBox)(w, "tNbUsers").Text, Ctl(Of TextBox)(w, "tDateExp").Text, Ctl(Of Label)(w, "tStatut").Text},
             Sub(w)
+                Ctl(Of TextBox)(w, "tLicNumber").Text = "0123-4567"
+                Ctl(Of Button)(w, "bActiver").PerformClick()
                 Ctl(Of TextBox)(w, "tLicNumber").Text = "0123-4567-89ab-cdef-0123-4567-89ab-cdef"
                 Ctl(Of Button)(w, "bActiver").PerformClick()
             End Sub,
@@ -279,7 +281,7 @@ Public Class LicenseLibTests
         Assert.Equal({"Licence " & App, "0000000000", "5", "17/05/2031", "Licence corrompue"}, shown)
         Assert.True(unlocked)
         Dim ask = "Veuillez saisir le numéro d'installation du serveur de licence.", refused = "Une erreur s'est produite lors de la demande."
-        Assert.Equal({"Numéro de licence invalide", "Invalid license data", ask, refused, ask, refused}, said)
+        Assert.Equal({"Numéro de licence invalide", "Numéro de licence invalide", "Invalid license data", ask, refused, ask, refused}, said)
     End Sub
 
 End Class

@@ -230,6 +230,20 @@ Public Class ObsaTixTests
             DataGridViewTools.ClipBoardTools.InsertBeforeSelectedRow(g)
             Assert.Equal("B2|A1|A1|C3", Cells(g, "Code"))
             Assert.Equal("DE|FR|FR|FR", Cells(g, "Pays"))
+            ' Text copied from a spreadsheet ends in a line break: its empty last line is no row, and no message.
+            Dim told = False, tm As New System.Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
+            AddHandler tm.Tick, Sub()
+                                    For Each m In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType.Name = "MessageBoxForm").ToArray
+                                        told = True : m.Close()
+                                    Next
+                                End Sub
+            Clipboard.SetText("x" & vbTab & "D4" & vbTab & "pêche" & vbTab & "DE" & vbCrLf)
+            g.ClearSelection()
+            g.Rows(0).Selected = True
+            DataGridViewTools.ClipBoardTools.InsertBeforeSelectedRow(g)
+            tm.Dispose()
+            Assert.Equal("D4|B2|A1|A1|C3", Cells(g, "Code"))
+            Assert.False(told)
         Finally
             g.FindForm.Dispose()
         End Try

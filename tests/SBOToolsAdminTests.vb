@@ -27,8 +27,9 @@ Public Class SBOToolsAdminTests
     Private ReadOnly Kept As Object() = {SBOTools.LogInFile, SBOTools.LogInDB, SBOTools.LogLevel, SBOTools.LogAutoType, SBOTools.LogFile}
 
     Public Sub New(pFixture As SBOToolsAdminFixture)
-        ' %temp%, as the code reads it on the client's machine.
+        ' %temp% and %TEMP%, as the code reads them on the client's machine; under Linux they are two variables.
         Environment.SetEnvironmentVariable("temp", Path.GetTempPath().TrimEnd("/"c))
+        Environment.SetEnvironmentVariable("TEMP", Path.GetTempPath().TrimEnd("/"c))
         Environment.SetEnvironmentVariable("SBO_COMPANY_DB", Db)
         If SBOTools.SBOcomp Is Nothing OrElse Not SBOTools.SBOcomp.Connected OrElse SBOTools.SBOcomp.CompanyDB <> Db Then
             Assert.True(SBOTools.Connect("i10"), SBOTools.LastErrorString)

@@ -408,6 +408,10 @@ Public Class SBOToolsDataCopyTests
         Dim dest As New Company With {.CompanyDB = "i12_dest"}
         Assert.Equal(0, dest.Connect())
         Try
+            ' To a company not connected: Nothing, with the cause.
+            Assert.Null(SBOTools.CopyBusinessPartner(src, SBOTools.SBOcomp, New Company))
+            Assert.Equal(-1, SBOTools.LastErrorNum)
+            Assert.Contains("not connected", SBOTools.LastErrorString)
             SBOTools.LastErrorNum = 0
             Dim copy = SBOTools.CopyBusinessPartner(src, SBOTools.SBOcomp, dest)
             Assert.Equal(0, copy.Add())

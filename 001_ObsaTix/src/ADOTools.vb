@@ -160,9 +160,9 @@ Public Class ADOTools
             ADOdestination.Execute(ReqSql, , ADODB.ExecuteOptionEnum.adExecuteNoRecords + ADODB.CommandTypeEnum.adCmdText)
             Background_Execute_Return = enBackground_Execute_Return.Ok
         Catch ex As Exception
-            Background_Execute_Return = enBackground_Execute_Return.Failed
             LastErrorString = ex.Message
             LastErrorSource = ex.StackTrace
+            Background_Execute_Return = enBackground_Execute_Return.Failed
         End Try
     End Sub
     Delegate Sub Delegate_Background_Execute(ByRef ADOdestination As ADODB.Connection, ByVal ReqSql As String)
@@ -337,14 +337,14 @@ Public Class ADOTools
                                 If IsDBNull(ADOrs.Fields(pos).Value) Then
                                     sbTextSQL.Append("NULL,")
                                 Else
-                                    ' The Access literal keeps only the day, month and year and
-                                    ' drops any time part.
+                                    ' Both literals keep only the day, month and year and drop
+                                    ' any time part; 'yyyyMMdd' reads alike in every language.
                                     If Access_Mode Then
                                         sbTextSQL.Append("#")
                                         sbTextSQL.Append(Format(ADOrs.Fields(pos).Value, "MM/dd/yyyy"))
                                         sbTextSQL.Append("#,")
                                     Else
-                                        sbTextSQL.Append(Format(ADOrs.Fields(pos).Value, "dd/MM/yyyy"))
+                                        sbTextSQL.Append(Format(ADOrs.Fields(pos).Value, "\'yyyyMMdd\'"))
                                         sbTextSQL.Append(",")
                                     End If
                                 End If
@@ -502,7 +502,7 @@ GestionErreur:
 
     ''' <summary>
     ''' With only the global bar, its Maximum is the total row count of all tables. With a step bar,
-    ''' each table restarts the step bar and the global Maximum is the table count.
+    ''' each table restarts the step bar and advances the global bar, whose Maximum is the table count.
     ''' </summary>
     Public Shared Sub DataSetToDB(ByVal pDS As DataSet, ByVal pADOcn As ADODB.Connection, _
                             Optional ByVal pDeleteBefore As Boolean = False, _
@@ -526,6 +526,7 @@ GestionErreur:
                 DataTableToDB(pDS.Tables(pos2), pADOcn, pDeleteBefore, False, "", pPrgBarGlobal, False, False)
             Else
                 DataTableToDB(pDS.Tables(pos2), pADOcn, pDeleteBefore, False, "", pPrgBarEtape, True, False)
+                If pPrgBarGlobal IsNot Nothing Then pPrgBarGlobal.Value += 1
             End If
         Next
     End Sub

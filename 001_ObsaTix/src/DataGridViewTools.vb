@@ -124,7 +124,7 @@ Public Class DataGridViewTools
             Dim iData As IDataObject = Clipboard.GetDataObject()
 
             Dim clipText As String = CStr(iData.GetData(DataFormats.Text))
-            Dim lesLignes As String() = clipText.Split(New String() {vbCrLf}, StringSplitOptions.None)
+            Dim lesLignes As String() = clipText.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             Dim rowChampsV As String()
             Dim idx As Integer = pDataGridView.SelectedCells.Item(0).RowIndex
             Dim nbPasted As Integer = 0

@@ -55,7 +55,7 @@ Public Class FrmLicServ
             ' passed on.
             If lic_nr.Length < 32 Then
 
-                SBOTools.SBOapp.MessageBox("Numéro de licence invalide", 1, "Ok", "", "")
+                MsgBox("Numéro de licence invalide", MsgBoxStyle.Exclamation)
                 Return
 
             End If

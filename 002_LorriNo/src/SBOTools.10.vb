@@ -105,9 +105,9 @@ Partial Public Class SBOTools
             End If
             Return oBusinessPartnerTo
         Catch ex As Exception
-            oXML.Save("C:\CopyFailed.xml") 'DEBUG
-            ' Failure is reported as Nothing with LastErrorNum -1. The XML as it was when the
-            ' error happened has been saved to disk.
+            If oXML.DocumentElement IsNot Nothing Then oXML.Save("C:\CopyFailed.xml") 'DEBUG
+            ' Failure is reported as Nothing with LastErrorNum -1. A loaded XML has been saved to
+            ' disk as it was when the error happened.
             LastErrorNum = -1
             LastErrorString = ex.Message
             Return Nothing

@@ -26,7 +26,7 @@ Public Module Program
         If status <> LicenseLib.enLicenseStatut.Valid Then
             LicenseLib.ShowFrmLicense()
         Else
-            clsDocMonitor.Init(SBOTools.SBOapp)
+            clsDocMonitor.Init(SBOTools.SBOapp, pTimerAutoActu:=30)
         End If
         Return True
     End Function

@@ -85,6 +85,13 @@ Public Class ADOToolsTests
     End Sub
 
     <Fact>
+    Public Sub CopyTable_InSqlMode_CreatesTheTableWithSqlServersTypes()
+        Dim src = CopySource(), dst = Cnx("ado_copy", "DROP TABLE IF EXISTS ct_S")
+        Assert.True(ADOTools.CopyTable(src, dst, "ct_T", "[ct_S]", "SQL", pForceMonoThread:=True))
+        Assert.Equal("A|1|1.5|" & vbLf & "B's|2|2.25|" & vbLf & "C|3|0.5|" & vbLf, Rows(dst, "SELECT Code, Qty, Price FROM ct_S ORDER BY Code"))
+    End Sub
+
+    <Fact>
     Public Sub CopyTable_AppendsFilteredRowsAndCollectsFailures()
         Dim src = CopySource(), dst = Cnx("ado_copy", "DROP TABLE IF EXISTS ct_T", "CREATE TABLE ct_T (Code VARCHAR(20) PRIMARY KEY, Qty INT, Price DOUBLE, Dt DATE)", "INSERT INTO ct_T VALUES ('A', 9, 9, NULL)")
         Dim errs As New Collection, pb As New ProgressBar
@@ -133,6 +140,16 @@ Public Class ADOToolsTests
         Dim ex = Assert.ThrowsAny(Of Exception)(Sub() ADOTools.DataTableToDB(KeyedTable({2, "x"}, {1, "dup"}), cn, pUseTransaction:=True))
         Assert.Contains("LastInsert", ex.Message)
         Assert.Equal("1|a|" & vbLf, Rows(cn, "SELECT * FROM dt_T"))
+    End Sub
+
+    <Fact>
+    Public Sub DataTableToDB_LandsDatesAsDates_AndTextsAsSent()
+        Dim cn = Cnx("ado_tools", "DROP TABLE IF EXISTS dd_T", "CREATE TABLE dd_T (Id INT, Txt VARCHAR(30), D DATE)")
+        Dim dt As New DataTable("dd_T")
+        dt.Columns.Add("Id", GetType(Integer)) : dt.Columns.Add("Txt") : dt.Columns.Add("D", GetType(Date))
+        dt.Rows.Add(1, "#01/02/2024#", #12/31/2024#) : dt.Rows.Add(2, "C:\", #1/2/2024#)
+        ADOTools.DataTableToDB(dt, cn)
+        Assert.Equal("1|#01/02/2024#|2024-12-31|" & vbLf & "2|C:\|2024-01-02|" & vbLf, Rows(cn, "SELECT Id, Txt, DATE_FORMAT(D, '%Y-%m-%d') FROM dd_T ORDER BY Id"))
     End Sub
 
     <Fact>

@@ -598,6 +598,19 @@ Public Class SBOToolsDataDocumentsTests
     End Sub
 
     <Fact>
+    Public Sub DocumentsAdd_Refused_EndsItsTransaction_SoTheNextIsCommitted()
+        Dim q As Documents = Bo(BoObjectTypes.oQuotations)
+        q.CardCode = "DAR" : q.Series = 99 : q.Lines.ItemCode = "A"
+        Assert.NotEqual(0, SBOTools.DI.Documents.Add(q))
+        Assert.False(SBOTools.SBOcomp.InTransaction)
+        q.Series = 1
+        Assert.Equal(0, SBOTools.DI.Documents.Add(q))
+        Using cn = MariaDbBridge.Db.Open("", "i12_main")
+            Assert.Equal(1L, New MySqlConnector.MySqlCommand("SELECT COUNT(*) FROM OQUT WHERE CardCode = 'DAR'", cn).ExecuteScalar())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CorrigeDocFromSource_MakesTheDestinationLinesThoseOfTheSource()
         Dim entry = AddQuote("CDS", "A", "X", "B")
         Dim dst As Documents = Bo(BoObjectTypes.oQuotations)

@@ -70,17 +70,16 @@ Public Class SBOToolsUITests
 
     <Fact>
     Public Sub SetVal_WritesItemsCellsAndSources_AlsoLater()
-        Dim uid = Open("i11_set", "udO:dt_SHORT_TEXT,udT:dt_SHORT_TEXT,udP:dt_PRICE", ItemKinds).UniqueID
+        Dim uid = Open("i11_set", "udO:dt_SHORT_TEXT,udT:dt_SHORT_TEXT", ItemKinds).UniqueID
         SBOTools.SetValEditText(uid, "e", "texte")
         SBOTools.SetValEditText(uid, "m", "c1", 2, "cellule")
         SBOTools.SetValCheckBox(uid, "k", True)
         SBOTools.SetValOption(uid, "o1", "1")
         SBOTools.SetValDataSource(uid, "udT", "libre")
-        SBOTools.SetValDataSource(uid, "udP", 1234.5)
         Dim cell = Function(r As Integer) SBOTools.SBOforms.Item(uid).Items.Item("m").Specific.Columns.Item("c1").Cells.Item(r).Specific.Value
-        Assert.Equal({"texte", "cellule", "True", "1", "libre", "1 234,50"},
+        Assert.Equal({"texte", "cellule", "True", "1", "libre"},
                      {SBOTools.GetValEditText(uid, "e"), cell(2), SBOTools.GetValItem(uid, "k"), SBOTools.GetValOption(uid, "o2"),
-                      SBOTools.GetValDataSource(uid, "udT"), SBOTools.GetValDataSource(uid, "udP")})
+                      SBOTools.GetValDataSource(uid, "udT")})
         SBOTools.SetValOption(uid, "o2", True)
         Assert.Equal("2", SBOTools.GetValOption(uid, "o1"))
         ' The delayed path sets the value from another thread, after the call returns.
@@ -282,6 +281,32 @@ Public Class SBOToolsUITests
         SBOTools.SetValEditText(uid, "tLib", "deu")
         am.Search()
         Assert.Equal("00000002", SBOTools.GetValEditText(uid, "tCode"))
+        f.Close()
+    End Sub
+
+    <Fact>
+    Public Sub AutoManagedForm_KeepsPricesAndLongNumbersAsNumbers()
+        Dim t As SAPbobsCOM.UserTablesMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+        t.TableName = "I11_NB" : t.TableDescription = "Nombres" : t.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+        Assert.Equal(0, t.Add())
+        For Each fld In {"Prix", "Nb"}
+            Dim fd As SAPbobsCOM.UserFieldsMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+            fd.TableName = "I11_NB" : fd.Name = fld : fd.Description = fld
+            fd.Type = If(fld = "Nb", SAPbobsCOM.BoFieldTypes.db_Numeric, SAPbobsCOM.BoFieldTypes.db_Float)
+            Assert.Equal(0, fd.Add())
+        Next
+        IO.File.WriteAllText(ObsaTix.Objets.AppPath(True) & "i11_am.srf",
+            "<Application><forms><action type=""add""><form uid="""" FormType=""i11_nb"" left=""0"" top=""0"" width=""300"" height=""200"" BorderStyle=""0"" visible=""1""><datasources><userdatasources><action type=""add"">" &
+            "<datasource uid=""Code"" type=""dt_SHORT_TEXT""/><datasource uid=""Prix"" type=""dt_PRICE""/><datasource uid=""Nb"" type=""dt_LONG_NUMBER""/>" &
+            "</action></userdatasources></datasources><items><action type=""add""><item uid=""tCode"" type=""it_EDIT""><specific>" &
+            "<databind databound=""1"" table="""" alias=""Code""/></specific></item></action></items></form></action></forms></Application>")
+        Dim f As New TableForm
+        SBOTools.UI.Forms.Add(f, True, False, "[@I11_NB]")
+        SBOTools.SetValDataSource(f.FormUID, "Prix", 1234.5)
+        SBOTools.SetValDataSource(f.FormUID, "Nb", 42)
+        Assert.Equal({"1234.5", "42"}, {SBOTools.GetValDataSource(f.FormUID, "Prix"), SBOTools.GetValDataSource(f.FormUID, "Nb")})
+        Assert.Equal(0, f.AutoManage.Save())
+        Assert.Equal("1234.5|42", SBOTools.GetSelect("SELECT CONCAT(U_Prix * 1e0, '|', U_Nb) FROM [@I11_NB]"))
         f.Close()
     End Sub
 #End Region

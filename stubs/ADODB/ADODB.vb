@@ -1,6 +1,7 @@
 ' STAND-IN for the ADODB COM library (ActiveX Data Objects): Connection, Recordset, Fields, Field,
 ' Stream and the enums the code names. It opens the server and database that the connection string
 ' names on MariaDB (through MariaDbBridge) and reads each result whole, as a client cursor does.
+Imports System.Text.RegularExpressions
 Imports MySqlConnector
 
 Namespace ADODB
@@ -116,7 +117,7 @@ Namespace ADODB
         Friend Function Load(sql As String, cn As Connection) As Integer
             Close()
             SyncLock cn
-                Using c As New MySqlCommand(MariaDbBridge.Db.Rewrite(sql), cn.Cn), r = c.ExecuteReader()
+                Using c = Command(sql, cn.Cn), r = c.ExecuteReader()
                     Dim schema = r.GetSchemaTable()
                     For i = 0 To r.FieldCount - 1
                         Fields.List.Add(New Field(Me, i, r.GetName(i), CType(schema.Rows(i)("ProviderType"), MySqlDbType), CInt(schema.Rows(i)("ColumnSize"))))
@@ -140,6 +141,35 @@ Namespace ADODB
                     Return r.RecordsAffected
                 End Using
             End SyncLock
+        End Function
+
+        ''' <summary>The statement in MariaDB's SQL. In INSERT INTO t (columns) VALUES (...), a text for a date
+        ''' column is read in the current culture's date format, as SQL Server reads it in its session's
+        ''' (ADOTools.DataTableToDB writes dates so), and passed as that date.</summary>
+        Private Shared Function Command(sql As String, cn As MySqlConnection) As MySqlCommand
+            Dim c As New MySqlCommand(MariaDbBridge.Db.Rewrite(sql), cn)
+            Dim m = Regex.Match(c.CommandText, "^\s*INSERT\s+INTO\s+([^\s(]+)\s*\(([^)]*)\)\s*VALUES\s*\((.*)\)[\s;]*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            Dim cols = m.Groups(2).Value.Split(","c).Select(Function(n) n.Trim(" "c, "["c, "]"c)).ToArray()
+            Dim vals = Regex.Matches(m.Groups(3).Value, "'(?:[^']|'')*'|[^,\s][^,]*")
+            If Not m.Success OrElse vals.Count <> cols.Length Then Return c
+            Dim dates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Using q As New MySqlCommand("SELECT COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = @t AND DATA_TYPE IN ('date', 'datetime', 'timestamp')", cn)
+                q.Parameters.AddWithValue("@t", m.Groups(1).Value.Trim("["c, "]"c))
+                Using r = q.ExecuteReader()
+                    While r.Read()
+                        dates.Add(r.GetString(0))
+                    End While
+                End Using
+            End Using
+            Dim d As Date
+            For i = vals.Count - 1 To 0 Step -1
+                Dim at = m.Groups(3).Index + vals(i).Index
+                If dates.Contains(cols(i)) AndAlso vals(i).Value.StartsWith("'") AndAlso Date.TryParse(vals(i).Value.Trim("'"c), d) Then
+                    c.CommandText = c.CommandText.Remove(at, vals(i).Length).Insert(at, "@d" & i)
+                    c.Parameters.AddWithValue("@d" & i, d)
+                End If
+            Next
+            Return c
         End Function
 
         Public ReadOnly Property EOF As Boolean

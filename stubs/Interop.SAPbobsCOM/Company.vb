@@ -262,7 +262,8 @@ Namespace SAPbobsCOM
         End Function
 
         ''' <summary>Runs one data API step (in a transaction of its own unless one is open): 0 when
-        ''' done, else the error code, with the error kept for GetLastError.</summary>
+        ''' done, else the error code, with the error kept for GetLastError. A failed step rolls back
+        ''' and ends the transaction it ran in, the caller's (StartTransaction) too.</summary>
         Friend Function InStep(work As Action) As Integer
             ClearError()
             Dim own = Not _inTransaction
@@ -272,12 +273,11 @@ Namespace SAPbobsCOM
                 If own Then Exec("COMMIT")
                 Return 0
             Catch ex As Exception
-                If own Then
-                    Try
-                        Exec("ROLLBACK")
-                    Catch
-                    End Try
-                End If
+                _inTransaction = False
+                Try
+                    Exec("ROLLBACK")
+                Catch
+                End Try
                 Dim se = TryCast(ex, StandInError)
                 If se IsNot Nothing Then Return SetError(se.Code, se.Message)
                 Dim me1 = TryCast(ex, MySqlException)

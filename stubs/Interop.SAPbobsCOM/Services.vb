@@ -36,19 +36,11 @@ Namespace SAPbobsCOM
             Return CStr(ToDb([Enum].ToObject(t, enumValue)))
         End Function
 
-        ''' <summary>The amount as text, with the company's separators and price decimals (OADM).</summary>
+        ''' <summary>The amount as text with the company's price decimals (OADM), in the form that the
+        ''' client's number data sources take: "." for decimals, no grouping.</summary>
         Public Function Format_MoneyToString(money As Double, precision As BoMoneyPrecisionTypes) As Recordset
-            Dim f As New NumberFormatInfo()
-            Dim decimals = 2
-            Using r = _company.Command("SELECT DecSep, ThousSep, PriceDec FROM OADM").ExecuteReader()
-                If r.Read() Then
-                    f.NumberDecimalSeparator = r.GetString(0)
-                    f.NumberGroupSeparator = r.GetString(1)
-                    decimals = r.GetInt32(2)
-                End If
-            End Using
             Dim rs As New Recordset(_company)
-            rs.Run("SELECT @p0 AS Money", money.ToString("N" & decimals, f))
+            rs.Run("SELECT @p0 AS Money", money.ToString("F" & CStr(_company.Scalar("SELECT PriceDec FROM OADM")), CultureInfo.InvariantCulture))
             Return rs
         End Function
     End Class

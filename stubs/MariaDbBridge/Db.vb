@@ -44,6 +44,7 @@ Namespace MariaDbBridge
             b.Password = If(String.IsNullOrEmpty(password), Setting("SBO_DB_PASSWORD", "sbo"), password)
             b.AllowUserVariables = True
             b.ConvertZeroDateTime = True
+            b.NoBackslashEscapes = True
             b.Pooling = False
             Dim cn As New MySqlConnection(b.ConnectionString)
             cn.Open()
@@ -80,6 +81,12 @@ Namespace MariaDbBridge
         ''' <summary>Turns what MariaDB refuses of SQL Server's T-SQL into MariaDB's; what it takes passes unchanged.</summary>
         Public Function Rewrite(sql As String) As String
             If sql Is Nothing Then Return sql
+            ' Texts in quotes stay as sent: they are set aside, as '0', '1', ..., while the rest is rewritten.
+            Dim texts As New List(Of String)
+            sql = Regex.Replace(sql, "'(?:[^']|'')*'", Function(m)
+                                                          texts.Add(m.Value)
+                                                          Return "'" & (texts.Count - 1) & "'"
+                                                      End Function)
             ' CREATE PROC name AS <statements separated by tabs>: the log archive procedure of
             ' SBOTools.InitLogTable. MariaDB's procedure has () and a BEGIN ... END body of ";"-ended statements.
             sql = Regex.Replace(sql, "^\s*CREATE\s+PROC(?:EDURE)?\s+(\w+)\s+AS\s+(.*?)\s*$",
@@ -119,7 +126,9 @@ Namespace MariaDbBridge
             ' #MM/dd/yyyy# (Access date literal, where MariaDB reads # as a comment): ADOTools.CopyTable's
             ' INSERT in its default "Access" mode.
             sql = Regex.Replace(sql, "#(\d{2})\W(\d{2})\W(\d{4})#", "'$3-$1-$2'")
-            Return sql
+            ' smalldatetime (SQL Server's type, MariaDB's datetime): ADOTools.CopyTable's CREATE TABLE out of "Access" mode.
+            sql = Regex.Replace(sql, "\bsmalldatetime\b", "datetime", RegexOptions.IgnoreCase)
+            Return Regex.Replace(sql, "'(\d+)'", Function(m) texts(CInt(m.Groups(1).Value)))
         End Function
 
         ''' <summary>Turns a + next to a string literal or CHAR(n), outside literals, into ||.</summary>

@@ -256,11 +256,23 @@ Namespace SAPbouiCOM
         End Function
     End Class
 
-    ''' <summary>A value of the form, kept as text: numbers with a "." and dates as yyyyMMdd.</summary>
+    ''' <summary>A value of the form, kept as text: numbers with a "." and dates as yyyyMMdd. A number
+    ''' source keeps the number that the text gives ("1234.50" reads back "1234.5").</summary>
     Public Class UserDataSource
         Public Property UID As String
         Public Property DataType As BoDataType
-        Public Property ValueEx As String = ""
+        Private _value As String = ""
+
+        Public Property ValueEx As String
+            Get
+                Return _value
+            End Get
+            Set(value As String)
+                Dim n As Double
+                Dim number = DataType >= BoDataType.dt_SHORT_NUMBER AndAlso DataType <= BoDataType.dt_PERCENT
+                _value = If(number AndAlso Double.TryParse(value, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, n), n.ToString(Globalization.CultureInfo.InvariantCulture), value)
+            End Set
+        End Property
 
         Public Property Value As String
             Get

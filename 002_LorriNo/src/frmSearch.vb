@@ -122,17 +122,14 @@ Public Class frmSearch
     Private Sub ShowVal()
         Dim Col As String = CType(Form.Items.Item("cColUid").Specific, ComboBox).Value
         Dim IsCombo As Boolean = CType(ColUids(Col), BoGridColumnType) = BoGridColumnType.gct_ComboBox
-        With CType(Form.Items.Item("cVal").Specific, ComboBox).ValidValues
-            Do While .Count > 0
-                .Remove(0, BoSearchKey.psk_Index)
-            Loop
-            If IsCombo Then
-                Dim VV As ValidValues = CType(parentGrid.Columns.Item(Col), ComboBoxColumn).ValidValues
-                For I = 0 To VV.Count - 1
-                    .Add(VV.Item(I).Value, VV.Item(I).Description)
-                Next
-            End If
-        End With
+        Dim cVal As ComboBox = CType(Form.Items.Item("cVal").Specific, ComboBox)
+        ClearComboBox(cVal)
+        If IsCombo Then
+            Dim VV As ValidValues = CType(parentGrid.Columns.Item(Col), ComboBoxColumn).ValidValues
+            For I = 0 To VV.Count - 1
+                cVal.ValidValues.Add(VV.Item(I).Value, VV.Item(I).Description)
+            Next
+        End If
         Form.Items.Item("cVal").Visible = IsCombo
         Form.Items.Item("tVal").Visible = Not IsCombo
     End Sub

@@ -151,7 +151,10 @@ Namespace ADODB
             Dim m = Regex.Match(c.CommandText, "^\s*INSERT\s+INTO\s+([^\s(]+)\s*\(([^)]*)\)\s*VALUES\s*\((.*)\)[\s;]*$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim cols = m.Groups(2).Value.Split(","c).Select(Function(n) n.Trim(" "c, "["c, "]"c)).ToArray()
             Dim vals = Regex.Matches(m.Groups(3).Value, "'(?:[^']|'')*'|[^,\s][^,]*")
-            If Not m.Success OrElse vals.Count <> cols.Length Then Return c
+            Dim d As Date
+            ' The table's date columns are read only when a quoted text reads as a date.
+            If Not m.Success OrElse vals.Count <> cols.Length OrElse
+                Not vals.Cast(Of Match).Any(Function(v) v.Value.StartsWith("'") AndAlso Date.TryParse(v.Value.Trim("'"c), d)) Then Return c
             Dim dates As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
             Using q As New MySqlCommand("SELECT COLUMN_NAME FROM information_schema.COLUMNS WHERE TABLE_SCHEMA = DATABASE() AND TABLE_NAME = @t AND DATA_TYPE IN ('date', 'datetime', 'timestamp')", cn)
                 q.Parameters.AddWithValue("@t", m.Groups(1).Value.Trim("["c, "]"c))
@@ -161,7 +164,6 @@ Namespace ADODB
                     End While
                 End Using
             End Using
-            Dim d As Date
             For i = vals.Count - 1 To 0 Step -1
                 Dim at = m.Groups(3).Index + vals(i).Index
                 If dates.Contains(cols(i)) AndAlso vals(i).Value.StartsWith("'") AndAlso Date.TryParse(vals(i).Value.Trim("'"c), d) Then

@@ -358,6 +358,29 @@ Public Class SBOToolsDataCopyTests
     End Sub
 
     <Fact>
+    Public Sub CompareSboObjectFromAnother_MapsThroughTheConcordanceTables()
+        Dim a = AddBP("CCA", "Un", "Bob")
+        Dim b = AddBP("CCB", "Un", "Robert")
+        a.PeymentMethodCode = "CHQ" : b.PeymentMethodCode = "VIR"
+        Dim exclusions As New ArrayList From {"CardCode"}
+        Dim dst As New Hashtable From {{"Name", New Hashtable From {{"K", "Robert"}}}, {"PeymentMethodCode", New Hashtable From {{"P", "VIR"}}}}
+        Dim rev As New Hashtable From {{"Name", New Hashtable From {{"Robert", "K"}}}, {"PeymentMethodCode", New Hashtable From {{"VIR", "P"}}}}
+        ' The contact lines are mapped too.
+        Assert.True(SBOTools.CompareSboObjectFromAnother(a, b, "BusinessPartners", exclusions, Nothing,
+            New Hashtable From {{"Name", New Hashtable From {{"Bob", "K"}}}, {"PeymentMethodCode", New Hashtable From {{"CHQ", "P"}}}}, dst, rev))
+        ' A source value missing from the source table is a difference, in the header and in a line.
+        Assert.False(SBOTools.CompareSboObjectFromAnother(a, b, "BusinessPartners", exclusions, Nothing,
+            New Hashtable From {{"Name", New Hashtable From {{"Bob", "K"}}}, {"PeymentMethodCode", New Hashtable}}, dst, rev))
+        Dim file = IO.Path.GetTempFileName()
+        Using fw As New IO.StreamWriter(file)
+            Assert.False(SBOTools.CompareSboObjectFromAnother(a.ContactEmployees, b.ContactEmployees, "ContactEmployees", exclusions, fw,
+                New Hashtable From {{"Name", New Hashtable}}, dst, rev))
+        End Using
+        Assert.Contains("Name (Ligne 1);;Index introuvable (Valeur Actuelle : K)", IO.File.ReadAllText(file))
+        IO.File.Delete(file)
+    End Sub
+
+    <Fact>
     Public Sub CheckAllLines_GivesTheDestinationLineEqualToTheSourceLine()
         Dim a = AddBP("CAA", "Un", "Bob", "Al")
         Dim b = AddBP("CAB", "Deux", "Zed", "Al")

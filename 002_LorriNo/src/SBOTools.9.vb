@@ -81,12 +81,9 @@ Partial Public Class SBOTools
                             Try
                                 Dim vObjSrc As Object = vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectSource, Nothing)
                                 Dim vObjDst As Object = vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectDest, Nothing)
-                                ' Only the source and destination tables are passed down, so the
-                                ' nested call gets an empty reverse table and its three-table
-                                ' mapping test never passes there. Nested properties are compared
-                                ' as raw values, and only the PriceList line matching, which needs
-                                ' no reverse table, still applies.
-                                If Not CompareSboObjectFromAnother(vObjSrc, vObjDst, vPropertyInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst) Then
+                                ' All three tables are passed down, so nested properties are
+                                ' mapped as they are here.
+                                If Not CompareSboObjectFromAnother(vObjSrc, vObjDst, vPropertyInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst, pConcordanceDstReverse) Then
                                     If ofileLog Is Nothing Then
                                         Return False
                                     Else
@@ -119,7 +116,7 @@ Partial Public Class SBOTools
                                     Dim vTableToDstReverse As Hashtable = pConcordanceDstReverse(vPropertyInfo.Name)
                                     vFrom = vTableFromDst(vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectSource, Nothing).ToString)
                                     vTransverseTo = vTableToDstReverse(vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectDest, Nothing).ToString)
-                                    Dim vObjectValue As Object = vTableToDst(vFrom)
+                                    Dim vObjectValue As Object = If(vFrom Is Nothing, Nothing, vTableToDst(vFrom))
                                     If vObjectValue IsNot Nothing Then
                                         If vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectDest, Nothing).ToString <> vObjectValue.ToString Then
                                             If ofileLog IsNot Nothing Then
@@ -130,11 +127,11 @@ Partial Public Class SBOTools
                                             End If
                                         End If
                                     Else
-                                        ' The key has no entry in pConcordanceDst; the record
-                                        ' shows the key and the destination value's key from the
-                                        ' reverse table.
+                                        ' The source value has no entry in pConcordanceSrc, or its
+                                        ' key none in pConcordanceDst; the record shows the key and
+                                        ' the destination value's key from the reverse table.
                                         If ofileLog IsNot Nothing Then
-                                            ofileLog.WriteLine(vPropertyInfo.Name & ";" & vFrom.ToString & ";Index introuvable (Valeur Actuelle : " & vTransverseTo & ");'")
+                                            ofileLog.WriteLine(vPropertyInfo.Name & ";" & vFrom & ";Index introuvable (Valeur Actuelle : " & vTransverseTo & ");'")
                                             vResultatOk = False
                                         Else
                                             Return False
@@ -192,7 +189,7 @@ Partial Public Class SBOTools
                             Dim vTableFromDst As Hashtable = pConcordanceSrc("PriceList")
                             Dim vTableToDst As Hashtable = pConcordanceDst("PriceList")
                             vFrom = vTableFromDst(vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty("PriceList").GetValue(pObjectSource, Nothing))
-                            ArgList(0) = vTableToDst(vFrom) - 1
+                            ArgList(0) = If(vFrom Is Nothing, -1, vTableToDst(vFrom) - 1)
                         Else
 
                             ' A result other than -1 replaces the positional index, so the
@@ -224,10 +221,9 @@ Partial Public Class SBOTools
                                         If Not exclusions.Contains(vPropertyInfo.Name) Then
                                             Dim vObjSrc As Object = vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectSource, Nothing)
                                             Dim vObjDst As Object = vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectDest, Nothing)
-                                            ' As for single objects, the reverse table is not
-                                            ' passed on, so nested properties of a line are
-                                            ' compared without mapping.
-                                            If Not CompareSboObjectFromAnother(vObjSrc, vObjDst, vPropertyInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst) Then
+                                            ' As for single objects, all three tables are passed
+                                            ' on, so nested properties of a line are mapped too.
+                                            If Not CompareSboObjectFromAnother(vObjSrc, vObjDst, vPropertyInfo.PropertyType.ToString.Substring("SAPbobsCOM.".Length), exclusions, ofileLog, pConcordanceSrc, pConcordanceDst, pConcordanceDstReverse) Then
                                                 If ofileLog Is Nothing Then
                                                     Return False
                                                 Else
@@ -249,7 +245,7 @@ Partial Public Class SBOTools
                                                 vFrom = vTableFromDst(vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectSource, Nothing).ToString)
                                                 vTransverseTo = vTableToDstReverse(vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectDest, Nothing).ToString)
 
-                                                Dim vObjectValue As Object = vTableToDst(vFrom)
+                                                Dim vObjectValue As Object = If(vFrom Is Nothing, Nothing, vTableToDst(vFrom))
                                                 If vObjectValue IsNot Nothing Then
 
                                                     If vTypeObj.GetInterface("I" & pTypeObjSBO).GetProperty(vPropertyInfo.Name).GetValue(pObjectDest, Nothing).ToString <> vObjectValue Then
@@ -262,7 +258,7 @@ Partial Public Class SBOTools
                                                     End If
                                                 Else
                                                     If ofileLog IsNot Nothing Then
-                                                        ofileLog.WriteLine(vPropertyInfo.Name & " (Ligne " & vOrdAtReturn.ToString & ");" & vFrom.ToString & ";Index introuvable (Valeur Actuelle : " & vTransverseTo & ");'")
+                                                        ofileLog.WriteLine(vPropertyInfo.Name & " (Ligne " & vOrdAtReturn.ToString & ");" & vFrom & ";Index introuvable (Valeur Actuelle : " & vTransverseTo & ");'")
                                                         vResultatOk = False
                                                     Else
                                                         Return False

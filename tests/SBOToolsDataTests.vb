@@ -396,6 +396,7 @@ Public Class SBOToolsDataCopyTests
         src.Addresses.AddressName = "Siege" : src.Addresses.AddressType = BoAddressType.bo_BillTo : src.Addresses.City = "Lyon"
         src.BilltoDefault = "Siege" : src.PeymentMethodCode = "CHQ" : src.DefaultBankCode = "B1" : src.DefaultAccount = "123"
         src.BPBankAccounts.Add() : src.BPBankAccounts.BankCode = "B1" : src.BPBankAccounts.AccountNo = "123"
+        src.BPBankAccounts.Add() : src.BPBankAccounts.BankCode = "B2" : src.BPBankAccounts.AccountNo = "456"
         Assert.Equal(0, src.Update())
         Assert.True(src.GetByKey("SQS"))
         Dim dst = AddBP("SQD", "Dest", "Zed", "Yan", "Xi")
@@ -405,7 +406,7 @@ Public Class SBOToolsDataCopyTests
         Assert.Equal("Source|Siege|CHQ|B1|123", SBOTools.GetSelect("SELECT CONCAT(CardName, '|', BillToDef, '|', PymCode, '|', BankCode, '|', DflAccount) FROM OCRD WHERE CardCode='SQD'"))
         Assert.Equal("Bob,Al", Contacts("SQD"))
         Assert.Equal("Siege Lyon", SBOTools.GetSelect("SELECT GROUP_CONCAT(CONCAT(Address, ' ', City)) FROM CRD1 WHERE CardCode='SQD'"))
-        Assert.Equal("B1 123", SBOTools.GetSelect("SELECT GROUP_CONCAT(CONCAT(BankCode, ' ', Account)) FROM OCRB WHERE CardCode='SQD'"))
+        Assert.Equal("B1 123,B2 456", SBOTools.GetSelect("SELECT GROUP_CONCAT(CONCAT(BankCode, ' ', Account) ORDER BY LineNum) FROM OCRB WHERE CardCode='SQD'"))
     End Sub
 
     <Fact>

@@ -72,7 +72,7 @@ Partial Public Class SBOTools
                 ' Browser and UserFields are never copied in this loop, and BPBankAccounts is
                 ' handled after the loop.
                 If p.PropertyType.ToString.StartsWith("SAPbobsCOM") AndAlso Not p.PropertyType.ToString.StartsWith("SAPbobsCOM.Bo") AndAlso Not p.PropertyType.ToString.EndsWith("Enum") AndAlso ((exclusions Is Nothing OrElse Not exclusions.Contains(p.Name)) And p.Name <> "Browser" And p.Name <> "BPBankAccounts" And p.Name <> "UserFields") Then
-                    ' Exceptions from this step are swallowed below, so only a nonzero
+                    ' An exception from this step sets LastErrorNum below, and a nonzero
                     ' LastErrorNum set during the step stops the method here.
                     LastErrorNum = 0
 
@@ -143,7 +143,8 @@ Partial Public Class SBOTools
                         End Select
 
                     Catch ex As Exception
-
+                        LastErrorNum = -1
+                        LastErrorString = "Une exception s'est produite lors de la copie du sous objet " & p.Name & " : " & ex.Message
                     End Try
                     If LastErrorNum <> 0 Then
                         Exit Sub
@@ -170,11 +171,12 @@ Partial Public Class SBOTools
 
             If exclusions Is Nothing OrElse Not exclusions.Contains("BPBankAccounts") Then
                 ' The loop runs once per source bank account and does nothing when there are none.
-                ' Each pass saves and reloads pBP2.
+                ' Each pass copies the first line that differs (BPCode is the destination's own and
+                ' is not copied), then saves and reloads pBP2.
                 For i As Integer = 1 To DirectCast(pBP1, BusinessPartners).BPBankAccounts.Count
                     SubObjt1 = DirectCast(pBP1, BusinessPartners).BPBankAccounts
                     SubObjt2 = DirectCast(pBP2, BusinessPartners).BPBankAccounts
-                    UpdateSboObjectFromAnother(SubObjt1, SubObjt2, "BPBankAccounts", exclusions, ofileLog, True, linkedObjectListSource, linkedObjectListDest)
+                    UpdateSboObjectFromAnother(SubObjt1, SubObjt2, "BPBankAccounts", New ArrayList(exc) From {"BPCode"}, ofileLog, True, linkedObjectListSource, linkedObjectListDest)
                     ' The default bank fields come from the destination's current bank account
                     ' line after the copy.
                     DirectCast(pBP2, BusinessPartners).DefaultBankCode = DirectCast(DirectCast(pBP2, BusinessPartners).BPBankAccounts, BPBankAccounts).BankCode

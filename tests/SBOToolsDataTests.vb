@@ -498,6 +498,12 @@ Public Class SBOToolsDataCopyTests
         Assert.Null(x.SelectSingleNode("/BOM/BO/Document_Lines/row/LineNum"))
         Assert.NotNull(x.SelectSingleNode("/BOM/BO/Documents/row/DocNum"))
         Assert.NotNull(x.SelectSingleNode("/BOM/BO/Document_Lines/row/ItemCode"))
+        ' A read-only property to keep stays, and the second object of a document is cleaned too.
+        x.LoadXml(q.GetAsXML())
+        x.LoadXml("<BOM>" & x.DocumentElement.InnerXml & x.DocumentElement.InnerXml & "</BOM>")
+        SBOTools.XMLRemoveReadOnly(x, "Documents", "/BOM/BO[2]", New ArrayList From {"LineNum"})
+        Assert.Null(x.SelectSingleNode("/BOM/BO[2]/Documents/row/DocEntry"))
+        Assert.NotNull(x.SelectSingleNode("/BOM/BO[2]/Document_Lines/row/LineNum"))
         SBOTools.XMLRemoveReadOnly(x, "NoSuchObject")
         Assert.Equal(-1, SBOTools.LastErrorNum)
     End Sub

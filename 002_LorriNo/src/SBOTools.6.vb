@@ -302,15 +302,14 @@ Partial Public Class SBOTools
                     ' value instead of resetting it to 0 at the end.
                     If LastErrorNum <> 0 Then Return
 
-                ElseIf Not oInfoProp.CanWrite OrElse (Not exclusions Is Nothing AndAlso exclusions.Contains(oInfoProp.Name)) Then
+                ElseIf Not oInfoProp.CanWrite AndAlso (exclusions Is Nothing OrElse Not exclusions.Contains(oInfoProp.Name)) Then
                     ' On rentre dans une propriété en lecture seule...
                     Try
 
-                        ' The "//" lookup spans the whole document and takes the first match.
-                        ' RemoveChild succeeds only when that node is a direct child of the row.
-                        ' Otherwise the exception is swallowed below.
-                        If Not pXMLDoc.SelectSingleNode(vAdresseAValider).SelectSingleNode("//" & oInfoProp.Name) Is Nothing Then
-                            pXMLDoc.SelectSingleNode(vAdresseAValider).RemoveChild(pXMLDoc.SelectSingleNode("//" & oInfoProp.Name))
+                        ' The lookup is relative to the row, so only the row's own element of
+                        ' that name is removed.
+                        If Not pXMLDoc.SelectSingleNode(vAdresseAValider).SelectSingleNode(oInfoProp.Name) Is Nothing Then
+                            pXMLDoc.SelectSingleNode(vAdresseAValider).RemoveChild(pXMLDoc.SelectSingleNode(vAdresseAValider & "/" & oInfoProp.Name))
                         End If
 
                     Catch ex As Exception

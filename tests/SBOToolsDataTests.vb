@@ -442,6 +442,10 @@ Public Class SBOToolsDataCopyTests
             Dim rs As Recordset = dest.GetBusinessObject(BoObjectTypes.BoRecordset)
             rs.DoQuery("SELECT CONCAT(o.CardName, '|', c.Name) FROM OCRD o JOIN OCPR c ON c.CardCode = o.CardCode WHERE o.CardCode='CPY'")
             Assert.Equal("Copie|Bob", rs.Fields.Item(0).Value)
+            ' Without a folder to save the XML in: Nothing, with the error set.
+            IO.Directory.Delete("c:", True)
+            Assert.Null(SBOTools.CopyBusinessPartner(src, SBOTools.SBOcomp, dest))
+            Assert.Equal(-1, SBOTools.LastErrorNum)
         Finally
             dest.Disconnect()
         End Try

@@ -105,9 +105,12 @@ Partial Public Class SBOTools
             End If
             Return oBusinessPartnerTo
         Catch ex As Exception
-            If oXML.DocumentElement IsNot Nothing Then oXML.Save("C:\CopyFailed.xml") 'DEBUG
-            ' Failure is reported as Nothing with LastErrorNum -1. A loaded XML has been saved to
-            ' disk as it was when the error happened.
+            Try
+                If oXML.DocumentElement IsNot Nothing Then oXML.Save("C:\CopyFailed.xml") 'DEBUG
+            Catch
+            End Try
+            ' Failure is reported as Nothing with LastErrorNum -1. A loaded XML is saved to disk,
+            ' where it can be written, as it was when the error happened.
             LastErrorNum = -1
             LastErrorString = ex.Message
             Return Nothing
@@ -134,8 +137,8 @@ Partial Public Class SBOTools
                 ' Read-only fields are removed from the XML so that ReadXml loads only writable
                 ' values.
                 If Not oPropInfo.CanWrite Then
-                    If Not oXML.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").SelectSingleNode("//" & oPropInfo.Name) Is Nothing Then
-                        oXML.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").RemoveChild(oXML.SelectSingleNode("//" & oPropInfo.Name))
+                    If Not oXML.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").SelectSingleNode(oPropInfo.Name) Is Nothing Then
+                        oXML.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row").RemoveChild(oXML.SelectSingleNode("/BOM/BO/CustomerEquipmentCards/row/" & oPropInfo.Name))
                     End If
                 End If
             Next
@@ -169,8 +172,8 @@ Partial Public Class SBOTools
             objType = Type.GetType("SAPbobsCOM.ServiceContracts,Interop.SAPbobsCOM", False, True)
             For Each oPropInfo In objType.GetInterface("IServiceContracts").GetProperties
                 If Not oPropInfo.CanWrite Then
-                    If Not oXML.SelectSingleNode("/BOM/BO/ServiceContracts/row").SelectSingleNode("//" & oPropInfo.Name) Is Nothing Then
-                        oXML.SelectSingleNode("/BOM/BO/ServiceContracts/row").RemoveChild(oXML.SelectSingleNode("//" & oPropInfo.Name))
+                    If Not oXML.SelectSingleNode("/BOM/BO/ServiceContracts/row").SelectSingleNode(oPropInfo.Name) Is Nothing Then
+                        oXML.SelectSingleNode("/BOM/BO/ServiceContracts/row").RemoveChild(oXML.SelectSingleNode("/BOM/BO/ServiceContracts/row/" & oPropInfo.Name))
                     End If
                 End If
             Next

@@ -172,6 +172,22 @@ Public Class DocMonitorTests
     End Sub
 
     <Fact>
+    Public Sub WriteOpen_AtTheSameMomentAsAnotherSession_TakesTheNextCode()
+        Start()
+        Other("SAP", 102)
+        Using cn = MariaDbBridge.Db.Open("", DocMonitorCompany.Db)
+            ' The other session has taken Code 2 and not yet committed.
+            MariaDbBridge.Db.Execute(cn, "START TRANSACTION")
+            MariaDbBridge.Db.Execute(cn, "INSERT INTO [@IXVINOR_DocOuverts] (Code, Name, U_AppName, U_HostName, U_ProcessID, U_Series, U_DocNum) VALUES ('00000002', '00000002', 'SAP', 'poste2', '4242', '1', '101')")
+            Dim mine = Threading.Tasks.Task.Run(Sub() clsDocMonitor.WriteOpen("Devis", 1, 101))
+            Threading.Thread.Sleep(1000)
+            MariaDbBridge.Db.Execute(cn, "COMMIT")
+            mine.Wait()
+        End Using
+        Assert.Equal("SAP 1 102 poste2/4242; SAP 1 101 poste2/4242; Devis 1 101 me", Rows())
+    End Sub
+
+    <Fact>
     Public Sub WriteUpdate_RefreshesTheRowsOfThatDocument()
         For Each ado In {False, True}
             Start(ado:=ado)

@@ -244,7 +244,7 @@ Public Class clsDocMonitor
             ' text in this workstation's clock.
             Dim sqlstr As String = "begin tran" & vbNewLine & _
                 "declare @NextCode as varchar(8) ;" & vbNewLine & _
-                "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_DocOuverts] updlock ; " & vbNewLine & _
+                "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_DocOuverts] WITH (UPDLOCK) ; " & vbNewLine & _
                 "select @NextCode=stuff('00000000',9-len(@NextCode),len(@NextCode),@NextCode) ; " & vbNewLine & _
                 "insert into [@IXVINOR_DocOuverts] (Code,Name, U_AppName, U_HostName,U_ProcessID, U_LoginWin, U_LoginSBO, U_Series, U_DocNum, U_FirstSeen, U_LastSeen) " & _
                 "VALUES (@NextCode, @NextCode, '" & StrClean(pAppName) & "', '" & StrClean(System.Environment.MachineName) & "', '" & System.Diagnostics.Process.GetCurrentProcess.Id.ToString & "', '" & StrClean(System.Environment.UserName) & "', '" & StrClean(SBOcomp.UserName) & "', '" & pSeries.ToString & "', '" & pDocNum.ToString & "', '" & StrClean(Format(Date.Now, "yyyy-MM-dd HH:mm:ss")) & "', '" & StrClean(Format(Date.Now, "yyyy-MM-dd HH:mm:ss")) & "' ) ;" & vbNewLine & _

@@ -100,6 +100,9 @@ Namespace MariaDbBridge
             sql = Regex.Replace(sql, "\bSELECT\s+(@\w+)\s*=(?!=)", "SELECT $1 :=", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bSTUFF\s*\(", "INSERT(", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bLEN\s*\(", "CHAR_LENGTH(", RegexOptions.IgnoreCase)
+            ' table WITH (UPDLOCK) (MariaDB locks the rows read with FOR UPDATE at the statement's end): the
+            ' same numbered inserts of SBOTools.AddLog and clsDocMonitor.WriteOpen.
+            sql = Regex.Replace(sql, "\s+WITH\s*\(\s*UPDLOCK\s*\)([^;]*)", "$1 FOR UPDATE", RegexOptions.IgnoreCase)
             ' DATEADD(d, n, date): the log archive procedure.
             sql = Regex.Replace(sql, "\bDATEADD\s*\(\s*(?:d|dd|day)\s*,\s*(-?\d+)\s*,\s*(GETDATE\s*\(\s*\)|[\w@.""\[\]]+)\s*\)",
                 "DATE_ADD($2, INTERVAL $1 DAY)", RegexOptions.IgnoreCase)

@@ -226,6 +226,27 @@ Public Class SBOToolsAdminTests
     End Sub
 
     <Fact>
+    Public Sub AddLog_OnAHanaCompany_SendsOneHanaInsertThatNumbersTheEntries()
+        Assert.True(SBOTools.InitLogTable())
+        Exec("DELETE FROM ""@IXVINOR_SBOTLog""")
+        SBOTools.LogInFile = False : SBOTools.LogInDB = True : SBOTools.LogLevel = 3
+        SBOTools.IsB1HVersion = True
+        Dim sent As String
+        Try
+            SBOTools.AddLog("i10 hana", 1)
+            SBOTools.StartTransaction()
+            SBOTools.AddLog("i10 l'entrée", 2)
+            sent = SBOTools.logs(1)
+            SBOTools.EndTransaction(BoWfTransOpt.wf_Commit)
+        Finally
+            SBOTools.IsB1HVersion = False
+        End Try
+        ' No T-SQL batch: no transaction, variable nor bracketed name.
+        Assert.DoesNotMatch("(?i)\[|@NextCode|begin tran", sent)
+        Assert.Equal({"00000001|i10 hana", "00000002|i10 l'entrée"}, Rows("SELECT Code, U_Details FROM ""@IXVINOR_SBOTLog"" ORDER BY Code"))
+    End Sub
+
+    <Fact>
     Public Sub ShowMenus_WritesTheClientsMenuTreeToTheLog()
         SBOTools.LogInFile = True : SBOTools.LogInDB = False
         SBOTools.ShowMenus()

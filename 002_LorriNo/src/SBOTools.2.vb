@@ -86,11 +86,11 @@ Partial Public Class SBOTools
                 oUserFieldsMD.Type = BoFieldTypes.db_Memo
                 ErrCode = oUserFieldsMD.Add()
                 Marshal.ReleaseComObject(oUserFieldsMD)
-                oUserFieldsMD = DirectCast(SBOcomp.GetBusinessObject(BoObjectTypes.oUserFields), UserFieldsMD)
                 If ErrCode <> 0 Then
                     Return False
                 End If
 
+                oUserFieldsMD = DirectCast(SBOcomp.GetBusinessObject(BoObjectTypes.oUserFields), UserFieldsMD)
                 oUserFieldsMD.TableName = NomTab
                 oUserFieldsMD.Name = "Level"
                 oUserFieldsMD.Description = "Level"
@@ -300,18 +300,27 @@ Partial Public Class SBOTools
         If LogInFile Then FileWrite(LogFile, FullMessage & vbCrLf, True, False, Nothing)
 
         'Enregistrement dans les logs de l'application
-        If LogInDB Then
+        ' With no company connection there is no database to write to: only the file gets the entry.
+        If LogInDB AndAlso SBOcomp IsNot Nothing Then
             ' The next Code is the highest numeric Code plus one, left-padded to 8 digits. For
             ' example, a maximum of 41 gives "42", and stuff('00000000', 7, 2, '42') gives
             ' "00000042". Code and Name both take this value.
-            FullRequete = "begin tran" & vbCrLf & _
-                "declare @NextCode as varchar(8) ;" & vbCrLf & _
-                "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_SBOTLog] updlock ; " & vbCrLf & _
-                "select @NextCode=stuff('00000000',9-len(@NextCode),len(@NextCode),@NextCode) ; " & vbCrLf & _
-                "insert into [@IXVINOR_SBOTLog] (Code,Name, U_DateTime, U_Login,U_UserName,U_HostName,U_Details, U_Level, U_TypeSBO) VALUES (@NextCode, @NextCode, '" & StrClean(Format(Date.Now(), "yyyy-MM-dd HH:mm:ss")) & "', " & _
+            Dim Valeurs As String = "'" & StrClean(Format(Date.Now(), "yyyy-MM-dd HH:mm:ss")) & "', " & _
                 "'" & StrClean(SBOcomp.UserName) & "','" & StrClean(Environment.UserName) & "','" & StrClean(Environment.MachineName) & "','" & StrClean(pMessage) & "'," & pLevel.ToString & ",'" & _
-                StrClean(Type.ToString) & "') ;" & vbCrLf & _
-                "commit"
+                StrClean(Type.ToString) & "'"
+            If Not IsB1HVersion Then
+                FullRequete = "begin tran" & vbCrLf & _
+                    "declare @NextCode as varchar(8) ;" & vbCrLf & _
+                    "select @NextCode=cast(coalesce(Max(cast(Code as int)),0)+1 as varchar(8)) FROM [@IXVINOR_SBOTLog] WITH (UPDLOCK) ; " & vbCrLf & _
+                    "select @NextCode=stuff('00000000',9-len(@NextCode),len(@NextCode),@NextCode) ; " & vbCrLf & _
+                    "insert into [@IXVINOR_SBOTLog] (Code,Name, U_DateTime, U_Login,U_UserName,U_HostName,U_Details, U_Level, U_TypeSBO) VALUES (@NextCode, @NextCode, " & Valeurs & ") ;" & vbCrLf & _
+                    "commit"
+            Else
+                ' HANA takes no T-SQL batch: one insert computes the Code with lpad, and the names
+                ' are quoted as in InitLogTable's HANA procedure, the table's in upper case.
+                FullRequete = "insert into ""@IXVINOR_SBOTLOG"" (""Code"",""Name"",""U_DateTime"",""U_Login"",""U_UserName"",""U_HostName"",""U_Details"",""U_Level"",""U_TypeSBO"") " & _
+                    "select ""NextCode"", ""NextCode"", " & Valeurs & " from (select lpad(cast(coalesce(max(cast(""Code"" as int)),0)+1 as varchar(8)),8,'0') ""NextCode"" from ""@IXVINOR_SBOTLOG"") ""T"""
+            End If
             ' logs must already be created before the first database entry. Entries are queued and
             ' sent only when no DI transaction is open, so they are written after the transaction
             ' ends instead of inside it.

@@ -298,6 +298,7 @@ Partial Public Class SBOTools
                     sXML.Append(String.Format("<ValidValue value=""{0}"" description=""{1}"" />", Objets.StrCleanXML(TmpVal), Objets.StrCleanXML(TmpDesc)))
                     Rs.MoveNext()
                 End While
+                Rs.Close()
 
                 sXML.Append(String.Format("</action></ValidValues></specific>"))
                 sXML.Append(String.Format("</item>"))
@@ -349,6 +350,7 @@ Partial Public Class SBOTools
                     pCB.ValidValues.Add(TmpVal, TmpDesc)
                     rs.MoveNext()
                 End While
+                Marshal.ReleaseComObject(rs)
 
             End Sub
 

@@ -588,6 +588,20 @@ Public Class SBOToolsDataDocumentsTests
     End Sub
 
     <Fact>
+    Public Sub QuotationCopies_RefusedGiveAnEmptyKey_AlsoWhereTheDriveRootCannotBeWritten()
+        ' Under Mono c:\ is the folder c: of the working directory: without it, as for a user without
+        ' rights on the drive root, nothing can be written there.
+        If IO.Directory.Exists("c:") Then IO.Directory.Delete("c:", True)
+        Dim entry = AddQuote("QRF", "A")
+        SBOTools.LastErrorNum = 0
+        Assert.Equal("", SBOTools.DuplicateClosedQuotations(entry.ToString, 99))
+        Assert.NotEqual(0, SBOTools.LastErrorNum)
+        SBOTools.LastErrorNum = 0
+        Assert.Equal("", SBOTools.QuotationSuperUpdate(entry.ToString, "QRF", True, True, pNewSouche:=99))
+        Assert.NotEqual(0, SBOTools.LastErrorNum)
+    End Sub
+
+    <Fact>
     Public Sub DocumentsAddAndUpdate_StoreTheDocumentInATransactionOfTheirOwn()
         Dim q As Documents = Bo(BoObjectTypes.oQuotations)
         q.CardCode = "DAU" : q.Lines.ItemCode = "A" : q.Lines.Quantity = 3 : q.Lines.UnitPrice = 9.5

@@ -40,6 +40,8 @@ Partial Public Class SBOTools
             ' Relinking applies only while the contract is still of the item-group type. Any other
             ' type counts as already restored, and the backup entry stays in the collection.
             If oDocument.ContractType <> BoContractTypes.ct_ItemGroup Then
+                Marshal.ReleaseComObject(oDIRset)
+                Marshal.ReleaseComObject(oDocument)
                 Return True
             End If
             oBackupLinkServiceContract = colBackupLinkServiceContract.Item(pContractID.ToString)
@@ -149,6 +151,8 @@ Partial Public Class SBOTools
                     oBackupLinkCustomerEquipmentCard.colContractID.Add(oDIRset.Fields.Item(0).Value, oDIRset.Fields.Item(0).Value.ToString)
                     If UnLinkServiceContract(CStr(oDIRset.Fields.Item(0).Value)) = False Then
                         ' The card backup below is stored only once every contract has unlinked.
+                        Marshal.ReleaseComObject(oDIRset)
+                        Marshal.ReleaseComObject(oDocument)
                         Return False
                     End If
                 End If
@@ -247,6 +251,8 @@ Partial Public Class SBOTools
         If Not oDIobject.GetByKey(pDocEntry) Then
             LastErrorNum = 0
             LastErrorString = "Devis " & pDocEntry & " inaccessible."
+            Marshal.ReleaseComObject(oDIobject)
+            Marshal.ReleaseComObject(oDIdocument)
             Return ""
         Else
             ' True means the customer is unchanged.
@@ -389,7 +395,7 @@ Partial Public Class SBOTools
             Return SBOcomp.GetNewObjectKey()
         Else
             SBOcomp.GetLastError(LastErrorNum, LastErrorString)
-            oXDoc.Save("c:\dbg_qut_xml.xml")
+            oXDoc.Save(IO.Path.GetTempPath() & "dbg_qut_xml.xml")
         End If
         Marshal.ReleaseComObject(oDIobject)
         Marshal.ReleaseComObject(oDIdocument)

@@ -27,6 +27,8 @@ Partial Public Class SBOTools
     If Not oSourceDoc.GetByKey(CInt(pDocEntry)) Then
       LastErrorNum = 0L
       LastErrorString = "Devis " & pDocEntry & " inaccessible."
+      Marshal.ReleaseComObject(oSourceDoc)
+      Marshal.ReleaseComObject(oTargetDoc)
       Return ""
     End If
 
@@ -84,7 +86,7 @@ Partial Public Class SBOTools
       vNewKey = SBOcomp.GetNewObjectKey()
     Else
       SBOcomp.GetLastError(LastErrorNum, LastErrorString)
-      oDocXML.Save("c:\dbg_qut_xml.xml")
+      oDocXML.Save(IO.Path.GetTempPath() & "dbg_qut_xml.xml")
 
       vNewKey = ""
     End If

@@ -101,8 +101,11 @@ Partial Public Class SBOTools
                         AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Update : ret=" & Ret.ToString, BoLogsSeverity.logMidinf)
                     End If
                     ' A non-zero result is the DI API error code, returned as is. The correction
-                    ' step is skipped.
+                    ' step is skipped, and a transaction this method started is rolled back.
                     If Ret <> 0 Then
+                        If TransStarted AndAlso SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
+                        ReleaseComObject(oDoc_ini)
+                        ReleaseComObject(oDoc)
                         Return Ret
                     End If
 
@@ -143,8 +146,10 @@ Partial Public Class SBOTools
                     If Success AndAlso CorrigeDocFromSource(oDoc_ini, oDoc) Then
                         Ret = oDoc.Update()
                         If Ret <> 0 Then
-                            oDoc.SaveXML("c:\errdoc.xml")
-
+                            oDoc.SaveXML(System.Environment.GetEnvironmentVariable("TEMP") & "\errdoc.xml")
+                            If TransStarted AndAlso SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
+                            ReleaseComObject(oDoc_ini)
+                            ReleaseComObject(oDoc)
                             Return Ret
                         End If
                     End If
@@ -156,8 +161,9 @@ Partial Public Class SBOTools
                     If Not oDoc Is Nothing Then ReleaseComObject(oDoc)
                     Return Ret
                 Catch ex As Exception
-                    ' Any exception rolls back the transaction and is rethrown to the caller.
-                    SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
+                    ' Any exception rolls back the transaction this method started and is rethrown
+                    ' to the caller.
+                    If TransStarted AndAlso SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
                     Throw
                 End Try
             End Function

@@ -441,6 +441,19 @@ Public Class SBOToolsAdminTests
         Assert.Equal("i10; note", SBOTools.GetUDFDescription("IXVINOR_SBOTSQL", "I10Note"))
         Assert.False(Drive(Function() SBOTools.CheckInstall(defs)))
     End Sub
+
+    <Fact>
+    Public Sub DoWhatToDo_ARefusedAddGivesBackTheClientsAutoRefresh()
+        Assert.True(SBOTools.InitIXVINOR_SBOTSQL())
+        Dim defs = Path.Combine(Path.GetTempPath(), "i10_defs_refused.txt")
+        File.WriteAllLines(defs, {"TABLE;TableName;Descr;TblNum;ObjectType;Archivable", "OUTB;IXVINOR_SBOTSQL;i10 en double;0;0;N"}, Text.Encoding.UTF8)
+        Dim m As New SBOTools.DI.UserMetaDataDefinitionsManager
+        m.LoadDefs(defs)
+        m.ColTablesToCreate.Add("IXVINOR_SBOTSQL")
+        Assert.True(SBOTools.SBOapp.MetadataAutoRefresh)
+        Assert.ThrowsAny(Of Exception)(Sub() m.DoWhatToDo())
+        Assert.True(SBOTools.SBOapp.MetadataAutoRefresh)
+    End Sub
 #End Region
 
 #Region "Credentials"

@@ -81,6 +81,11 @@ Partial Public Class SBOTools
                     ' Add returns 0 on success. Any non-zero code counts as True here and aborts
                     ' the whole run.
                     If ret Then
+                        ' The object and the progress bar are released and auto refresh is restored before
+                        ' the throw, as at the end of a full run.
+                        Marshal.ReleaseComObject(newTable)
+                        If B1ProgressBar IsNot Nothing Then B1ProgressBar.Stop() : Marshal.ReleaseComObject(B1ProgressBar)
+                        If vMetaDataAutoRefresh Then SBOapp.MetadataAutoRefresh = True
                         Throw New Exception("Impossible de créer la table " & vableName & " : " & SBOcomp.GetLastErrorDescription)
                     End If
                     ' Each metadata object is released before the next one is created. The DI API
@@ -214,6 +219,9 @@ Partial Public Class SBOTools
                     Dim ret As Integer = newUField.Add()
 
                     If ret Then
+                        Marshal.ReleaseComObject(newUField)
+                        If B1ProgressBar IsNot Nothing Then B1ProgressBar.Stop() : Marshal.ReleaseComObject(B1ProgressBar)
+                        If vMetaDataAutoRefresh Then SBOapp.MetadataAutoRefresh = True
                         Throw New Exception("Impossible de créer le champ " & uFieldName & " : " & SBOcomp.GetLastErrorDescription)
                     End If
                     Marshal.ReleaseComObject(newUField)
@@ -267,6 +275,9 @@ Partial Public Class SBOTools
                     Dim ret As Integer = oUserKeysMD.Add
 
                     If ret Then
+                        Marshal.ReleaseComObject(oUserKeysMD)
+                        If B1ProgressBar IsNot Nothing Then B1ProgressBar.Stop() : Marshal.ReleaseComObject(B1ProgressBar)
+                        If vMetaDataAutoRefresh Then SBOapp.MetadataAutoRefresh = True
                         Throw New Exception("Impossible de créer l'index " & uKeyName & " : " & SBOcomp.GetLastErrorDescription)
                     End If
                     Marshal.ReleaseComObject(oUserKeysMD)

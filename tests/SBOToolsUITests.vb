@@ -337,6 +337,26 @@ Public Class SBOToolsUITests
         Assert.Equal("1234.5|42", SBOTools.GetSelect("SELECT CONCAT(U_Prix * 1e0, '|', U_Nb) FROM [@I11_NB]"))
         f.Close()
     End Sub
+
+    <Fact>
+    Public Sub AutoManagedForm_SaveThatThrowsRollsBackItsTransaction()
+        Dim t As SAPbobsCOM.UserTablesMD = SBOTools.SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+        t.TableName = "I11_TX" : t.TableDescription = "Transaction" : t.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
+        Assert.Equal(0, t.Add())
+        IO.File.WriteAllText(ObsaTix.Objets.AppPath(True) & "i11_am.srf",
+            "<Application><forms><action type=""add""><form uid="""" FormType=""i11_tx"" left=""0"" top=""0"" width=""300"" height=""200"" BorderStyle=""0"" visible=""1""><datasources><userdatasources><action type=""add"">" &
+            "<datasource uid=""Code"" type=""dt_SHORT_TEXT""/></action></userdatasources></datasources><items><action type=""add""><item uid=""tCode"" type=""it_EDIT""><specific>" &
+            "<databind databound=""1"" table="""" alias=""Code""/></specific></item></action></items></form></action></forms></Application>")
+        Dim f As New TableForm
+        SBOTools.UI.Forms.Add(f, True, False, "[@I11_TX]")
+        SBOTools.SetValDataSource(f.FormUID, "Code", "4000000000")
+        Assert.Equal(0, f.AutoManage.Save())
+        ' The next Code is then past the integers: its query throws, as a Code that is no number does on the client's server.
+        SBOTools.SetValDataSource(f.FormUID, "Code", "")
+        Assert.ThrowsAny(Of Exception)(Function() f.AutoManage.Save())
+        Assert.False(SBOTools.SBOcomp.InTransaction)
+        f.Close()
+    End Sub
 #End Region
 
 #Region "Data tables"

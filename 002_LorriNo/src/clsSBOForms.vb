@@ -102,80 +102,91 @@ Public MustInherit Class clsSBOForms
             If Not bInTransaction Then
                 SBOTools.StartTransaction()
             End If
-            SBOTools.LastErrorString = ""
+            Try
+                SBOTools.LastErrorString = ""
 
-            Dim bFound As Boolean = False
-            If KeyField = "Code" Then
-                bFound = oTable.GetByKey(DSs.Item(KeyField).ValueEx)
-                If Not bFound Then
-                    oTable.Code = DSs.Item("Code").ValueEx
-                    If oTable.Code = "" Then
-                        If CodeAuto Then
-                            ' The next Code is the highest numeric Code plus one, padded to eight
-                            ' digits. For example, a highest Code of 41 gives "00000042", and an
-                            ' empty table gives "00000001". Every existing Code must cast to INT
-                            ' or this query fails.
-                            oTable.Code = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
-                            DSs.Item("Code").ValueEx = oTable.Code
-                        Else
-                            If Not bInTransaction Then
-                                SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                Dim bFound As Boolean = False
+                If KeyField = "Code" Then
+                    bFound = oTable.GetByKey(DSs.Item(KeyField).ValueEx)
+                    If Not bFound Then
+                        oTable.Code = DSs.Item("Code").ValueEx
+                        If oTable.Code = "" Then
+                            If CodeAuto Then
+                                ' The next Code is the highest numeric Code plus one, padded to eight
+                                ' digits. For example, a highest Code of 41 gives "00000042", and an
+                                ' empty table gives "00000001". Every existing Code must cast to INT
+                                ' or this query fails.
+                                oTable.Code = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
+                                DSs.Item("Code").ValueEx = oTable.Code
+                            Else
+                                If Not bInTransaction Then
+                                    SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                                End If
+                                SBOTools.LastErrorString = KeyField & " non renseigné."
+                                ' -1 is returned when the key is empty: Code with CodeAuto off, or
+                                ' a custom key. Callers read the reason from LastErrorString.
+                                Return -1
                             End If
-                            SBOTools.LastErrorString = KeyField & " non renseigné."
-                            ' -1 is returned only when Code is empty and CodeAuto is off. Callers
-                            ' read the reason from LastErrorString.
-                            Return -1
                         End If
                     End If
-                End If
-            Else
-                ' With a custom key, the record is found through U_KeyField rather than Code. The
-                ' key value itself is then written by the field loop like any other column.
-                Dim NewCode As String = SBOTools.GetSelect("SELECT Code FROM [@" & UserTable & "] WHERE [U_" & KeyField & "]='" & ObsaTix.Objets.StrClean(DSs.Item(KeyField).ValueEx) & "'")
-                If NewCode <> "" Then
-                    bFound = oTable.GetByKey(NewCode)
                 Else
-                    bFound = False
-                End If
-                If Not bFound Then
-                    NewCode = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
-                    oTable.Code = NewCode
-                End If
-            End If
-            CheckhtChampsTable()
-
-            Dim sKey As String, sVal As String
-            For CptField As Integer = 0 To DSs.Count - 1
-
-                sKey = DSs.Item(CptField).UID
-                sVal = DSs.Item(CptField).ValueEx
-
-                If sKey = "Name" Then
-                    oTable.Name = sVal
-                Else
-                    ' Data source "X" maps to column "U_X". A data source named "Code" becomes
-                    ' "U_Code", which is not a table field and is skipped, so Code is only set
-                    ' above.
-                    sKey = "U_" & sKey
-                    If htChampsTable.ContainsKey(sKey) Then
-                        If DSs.Item(CptField).DataType = SAPbouiCOM.BoDataType.dt_DATE Then
-                            oSPFields.Item(sKey).Value = SBOtools.DStr2Date(sVal)
-                        Else
-                            oSPFields.Item(sKey).Value = sVal
-                        End If
+                    ' With a custom key, the record is found through U_KeyField rather than Code. The
+                    ' key value itself is then written by the field loop like any other column.
+                    If DSs.Item(KeyField).ValueEx = "" Then
+                        If Not bInTransaction Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                        SBOTools.LastErrorString = KeyField & " non renseigné."
+                        Return -1
+                    End If
+                    Dim NewCode As String = SBOTools.GetSelect("SELECT Code FROM [@" & UserTable & "] WHERE [U_" & KeyField & "]='" & ObsaTix.Objets.StrClean(DSs.Item(KeyField).ValueEx) & "'")
+                    If NewCode <> "" Then
+                        bFound = oTable.GetByKey(NewCode)
+                    Else
+                        bFound = False
+                    End If
+                    If Not bFound Then
+                        NewCode = Format(CInt(SBOTools.GetSelect("SELECT ISNULL(MAX(CAST(Code AS INT)),0)+1  FROM [@" & UserTable & "]")), "00000000")
+                        oTable.Code = NewCode
                     End If
                 End If
-            Next
-            ' With NameAuto on, an empty Name takes the Code value.
-            If oTable.Name = "" AndAlso NameAuto Then
-                oTable.Name = oTable.Code
-            End If
-            ' The result is the DI API return code from Update or Add.
-            If bFound Then
-                ReturnCode = oTable.Update()
-            Else
-                ReturnCode = oTable.Add()
-            End If
+                CheckhtChampsTable()
+
+                Dim sKey As String, sVal As String
+                For CptField As Integer = 0 To DSs.Count - 1
+
+                    sKey = DSs.Item(CptField).UID
+                    sVal = DSs.Item(CptField).ValueEx
+
+                    If sKey = "Name" Then
+                        oTable.Name = sVal
+                    Else
+                        ' Data source "X" maps to column "U_X". A data source named "Code" becomes
+                        ' "U_Code", which is not a table field and is skipped, so Code is only set
+                        ' above.
+                        sKey = "U_" & sKey
+                        If htChampsTable.ContainsKey(sKey) Then
+                            If DSs.Item(CptField).DataType = SAPbouiCOM.BoDataType.dt_DATE Then
+                                oSPFields.Item(sKey).Value = SBOtools.DStr2Date(sVal)
+                            Else
+                                oSPFields.Item(sKey).Value = sVal
+                            End If
+                        End If
+                    End If
+                Next
+                ' With NameAuto on, an empty Name takes the Code value.
+                If oTable.Name = "" AndAlso NameAuto Then
+                    oTable.Name = oTable.Code
+                End If
+                ' The result is the DI API return code from Update or Add.
+                If bFound Then
+                    ReturnCode = oTable.Update()
+                Else
+                    ReturnCode = oTable.Add()
+                End If
+            Catch ex As Exception
+                ' Save's own transaction is rolled back before the exception goes on to the caller.
+                If Not bInTransaction Then SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_RollBack, True, 3, False, "Opération annulée")
+                Throw
+            End Try
 
             If Not bInTransaction Then
                 SBOTools.EndTransaction(SAPbobsCOM.BoWfTransOpt.wf_Commit, True, 3, False, "Opération annulée")

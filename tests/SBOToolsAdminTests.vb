@@ -226,6 +226,27 @@ Public Class SBOToolsAdminTests
     End Sub
 
     <Fact>
+    Public Sub AddLog_OnAHanaCompany_SendsOneHanaInsertThatNumbersTheEntries()
+        Assert.True(SBOTools.InitLogTable())
+        Exec("DELETE FROM ""@IXVINOR_SBOTLog""")
+        SBOTools.LogInFile = False : SBOTools.LogInDB = True : SBOTools.LogLevel = 3
+        SBOTools.IsB1HVersion = True
+        Dim sent As String
+        Try
+            SBOTools.AddLog("i10 hana", 1)
+            SBOTools.StartTransaction()
+            SBOTools.AddLog("i10 l'entrée", 2)
+            sent = SBOTools.logs(1)
+            SBOTools.EndTransaction(BoWfTransOpt.wf_Commit)
+        Finally
+            SBOTools.IsB1HVersion = False
+        End Try
+        ' No T-SQL batch: no transaction, variable nor bracketed name.
+        Assert.DoesNotMatch("(?i)\[|@NextCode|begin tran", sent)
+        Assert.Equal({"00000001|i10 hana", "00000002|i10 l'entrée"}, Rows("SELECT Code, U_Details FROM ""@IXVINOR_SBOTLog"" ORDER BY Code"))
+    End Sub
+
+    <Fact>
     Public Sub ShowMenus_WritesTheClientsMenuTreeToTheLog()
         SBOTools.LogInFile = True : SBOTools.LogInDB = False
         SBOTools.ShowMenus()
@@ -440,6 +461,19 @@ Public Class SBOToolsAdminTests
         Assert.True(SBOTools.IndexExists("IXVINOR_I10INST", "I10ETAT"))
         Assert.Equal("i10; note", SBOTools.GetUDFDescription("IXVINOR_SBOTSQL", "I10Note"))
         Assert.False(Drive(Function() SBOTools.CheckInstall(defs)))
+    End Sub
+
+    <Fact>
+    Public Sub DoWhatToDo_ARefusedAddGivesBackTheClientsAutoRefresh()
+        Assert.True(SBOTools.InitIXVINOR_SBOTSQL())
+        Dim defs = Path.Combine(Path.GetTempPath(), "i10_defs_refused.txt")
+        File.WriteAllLines(defs, {"TABLE;TableName;Descr;TblNum;ObjectType;Archivable", "OUTB;IXVINOR_SBOTSQL;i10 en double;0;0;N"}, Text.Encoding.UTF8)
+        Dim m As New SBOTools.DI.UserMetaDataDefinitionsManager
+        m.LoadDefs(defs)
+        m.ColTablesToCreate.Add("IXVINOR_SBOTSQL")
+        Assert.True(SBOTools.SBOapp.MetadataAutoRefresh)
+        Assert.ThrowsAny(Of Exception)(Sub() m.DoWhatToDo())
+        Assert.True(SBOTools.SBOapp.MetadataAutoRefresh)
     End Sub
 #End Region
 

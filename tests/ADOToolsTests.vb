@@ -74,7 +74,7 @@ Public Class ADOToolsTests
 
     Private Shared Function CopySource() As ADODB.Connection
         Return Cnx("ado_tools", "DROP TABLE IF EXISTS ct_T", "CREATE TABLE ct_T (Code VARCHAR(20), Qty INT, Price DOUBLE, Dt DATETIME)",
-                   "INSERT INTO ct_T VALUES ('A', 1, 1.5, '2024-03-15'), ('B''s', 2, 2.25, NULL), ('C', 3, 0.5, '2023-12-31')")
+                   "INSERT INTO ct_T VALUES ('A', 1, 1234567.89, '2024-03-15'), ('B''s', 2, 2.25, NULL), ('C', 3, 0.5, '2023-12-31')")
     End Function
 
     <Fact>
@@ -91,7 +91,7 @@ Public Class ADOToolsTests
     Public Sub CopyTable_InSqlMode_CreatesTheTableWithSqlServersTypes()
         Dim src = CopySource(), dst = Cnx("ado_copy", "DROP TABLE IF EXISTS ct_S")
         Assert.True(ADOTools.CopyTable(src, dst, "ct_T", "[ct_S]", "SQL", pForceMonoThread:=True))
-        Assert.Equal("A|1|1.5|" & vbLf & "B's|2|2.25|" & vbLf & "C|3|0.5|" & vbLf, Rows(dst, "SELECT Code, Qty, Price FROM ct_S ORDER BY Code"))
+        Assert.Equal("A|1|1234567.89|" & vbLf & "B's|2|2.25|" & vbLf & "C|3|0.5|" & vbLf, Rows(dst, "SELECT Code, Qty, Price FROM ct_S ORDER BY Code"))
     End Sub
 
     <Fact>
@@ -103,6 +103,33 @@ Public Class ADOToolsTests
         Assert.Equal(1, errs.Count)
         Assert.Contains("'A'", errs(1).Requete)
         Assert.Equal(2, pb.Value)
+    End Sub
+
+    <Fact>
+    Public Sub CopyTable_InBackground_WaitsForEachInsertAndTellsOfFailures()
+        Dim src = CopySource(), dst = Cnx("ado_copy", "DROP TABLE IF EXISTS ct_T", "CREATE TABLE ct_T (Code VARCHAR(20) PRIMARY KEY, Qty INT, Price DOUBLE, Dt DATE)", "INSERT INTO ct_T VALUES ('C', 9, 9, NULL)")
+        Assert.False(ADOTools.CopyTable(src, dst, "ct_T", pAppend:=True))
+        Assert.Equal("A|1|" & vbLf & "B's|2|" & vbLf & "C|9|" & vbLf, Rows(dst, "SELECT Code, Qty FROM ct_T ORDER BY Code"))
+        Dim errs As New Collection
+        Assert.True(ADOTools.CopyTable(src, dst, "ct_T", , , , , True, errs))
+        Assert.Equal(3, errs.Count)
+        Assert.Contains("'B''s'", errs(2).Requete)
+    End Sub
+
+    <Fact>
+    Public Sub CopyTable_LeavesOutBinaryAndUnknownFields_TellingOnce()
+        Dim src = Cnx("ado_tools", "DROP TABLE IF EXISTS cu_T", "CREATE TABLE cu_T (Code VARCHAR(5), Img LONGBLOB, Kind ENUM('x', 'y'))", "INSERT INTO cu_T VALUES ('A', 0x01, 'x'), ('B', NULL, 'y'), ('C', 0x02, NULL)")
+        Dim dst = Cnx("ado_copy", "DROP TABLE IF EXISTS cu_T"), told As New HashSet(Of Form)
+        Dim tm As New System.Windows.Forms.Timer With {.Interval = 50, .Enabled = True}
+        AddHandler tm.Tick, Sub()
+                                For Each m In Application.OpenForms.Cast(Of Form).Where(Function(x) x.GetType.Name = "MessageBoxForm").ToArray
+                                    told.Add(m) : m.Close()
+                                Next
+                            End Sub
+        Assert.True(ADOTools.CopyTable(src, dst, "cu_T", pForceMonoThread:=True))
+        tm.Dispose()
+        Assert.Equal("A|" & vbLf & "B|" & vbLf & "C|" & vbLf, Rows(dst, "SELECT * FROM cu_T ORDER BY Code"))
+        Assert.Equal(2, told.Count)
     End Sub
 
     <Fact>

@@ -23,7 +23,7 @@ Public Class ADOTools
     End Enum
     ''' <summary>
     ''' A single status shared by every background call. Proc_Background_Execute writes it, and
-    ''' DataTableToDB polls it between inserts.
+    ''' DataTableToDB and CopyTable poll it between inserts.
     ''' </summary>
     Public Shared Background_Execute_Return As enBackground_Execute_Return
     Public Enum enumModes
@@ -243,9 +243,9 @@ Public Class ADOTools
                 chaineType = ""
                 'On crée d'abord la table son type dans la chaîne chaineType
                 For pos = 0 To Nb_Col
-                    ' Fields of type 128 and 204 are left out here and in the INSERT loop alike,
-                    ' so the CREATE and the INSERT column lists match.
-                    If ADOrs.Fields(pos).Type <> 128 And ADOrs.Fields(pos).Type <> 204 _
+                    ' Binary fields (types 128, 204 and 205) are left out here and in the INSERT loop
+                    ' alike, so the CREATE and the INSERT column lists match.
+                    If ADOrs.Fields(pos).Type <> 128 And ADOrs.Fields(pos).Type <> 204 And ADOrs.Fields(pos).Type <> 205 _
                         Then
                         ' An empty cleaned name skips the column both here and in the INSERT loop,
                         ' for the same reason.
@@ -279,7 +279,7 @@ Public Class ADOTools
                                     If ModeCompatibilite = "Access" Then
                                         chaineType = chaineType & " double"
                                     Else
-                                        chaineType = chaineType & " real"
+                                        chaineType = chaineType & " float(53)"
                                     End If
                                 Case ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adVarBinary
                                     chaineType = chaineType & " varbinary(" & Str(Objets.Min(ADOrs.Fields(pos).DefinedSize, 255)) & ")"
@@ -289,6 +289,8 @@ Public Class ADOTools
                                     chaineType = chaineType & " bit"
                                 Case Else
                                     MsgBox("ATTENTION: type " & Str(ADOrs.Fields(pos).Type) & " inconnu !  -champ " & ADOrs.Fields(pos).Name & " ignoré- ", MsgBoxStyle.Exclamation)
+                                    ' The field is left out: its name goes again, with the ", " before it.
+                                    chaineType = Left(chaineType, InStrRev(chaineType, ",") - 1)
                             End Select
                         End If
                     End If
@@ -305,6 +307,8 @@ Public Class ADOTools
         ' or values stop lining up with columns.
         Dim SkipInsertIntoCols As Boolean = False
         If pProgressBar IsNot Nothing Then pProgressBar.Value = 0
+        ' Reset to Ok so that a status left by an earlier call neither blocks nor fails the first row.
+        Background_Execute_Return = enBackground_Execute_Return.Ok
         Dim sbTextSQL As New StringBuilder
         While Not ADOrs.EOF
             If SkipInsertIntoCols = False Then
@@ -313,7 +317,7 @@ Public Class ADOTools
             sbTextSQL.Remove(0, sbTextSQL.Length)
             sbTextSQL.Append(") VALUES (")
             For pos = 0 To Nb_Col
-                If ADOrs.Fields(pos).Type <> 128 And ADOrs.Fields(pos).Type <> 204 Then
+                If ADOrs.Fields(pos).Type <> 128 And ADOrs.Fields(pos).Type <> 204 And ADOrs.Fields(pos).Type <> 205 Then
                     NomCol = Objets.CleanNomChamp(ADOrs.Fields(pos).Name)
                     If NomCol.Length > 0 Then
                         If SkipInsertIntoCols = False Then
@@ -376,7 +380,12 @@ Public Class ADOTools
                                     End If
                                 End If
                             Case Else
-                                MsgBox("ATTENTION: type " & Str(ADOrs.Fields(pos).Type) & " inconnu !  -champ " & ADOrs.Fields(pos).Name & " ignoré- ", MsgBoxStyle.Exclamation)
+                                ' The field is left out: on the first row its name, just appended with
+                                ' its brackets and ", ", goes again, and the message shows once.
+                                If SkipInsertIntoCols = False Then
+                                    MsgBox("ATTENTION: type " & Str(ADOrs.Fields(pos).Type) & " inconnu !  -champ " & ADOrs.Fields(pos).Name & " ignoré- ", MsgBoxStyle.Exclamation)
+                                    SqlRequest = Left(SqlRequest, Len(SqlRequest) - Len(NomCol.Trim) - If(pDoNotUseBrackets, 2, 5))
+                                End If
                         End Select
                     End If
                 End If
@@ -384,15 +393,21 @@ Public Class ADOTools
             ' Trims the trailing ", " from the column list, once for the first row only.
             If SkipInsertIntoCols = False Then SqlRequest = Left(SqlRequest, Len(SqlRequest) - 2)
             SkipInsertIntoCols = True
+            ' In background mode the previous row's insert is awaited before SqlInsert moves on, so
+            ' its failure reaches GestionErreur with its own statement.
+            While Background_Execute_Return = enBackground_Execute_Return.Running
+                Application.DoEvents()
+            End While
+            If Background_Execute_Return = enBackground_Execute_Return.Failed Then Throw New Exception(LastErrorString)
             ' Drops the trailing comma of the last value before closing the parenthesis.
             SqlInsert = SqlRequest & sbTextSQL.ToString(0, sbTextSQL.Length - 1) & ")"
 
             If pForceMonoThread = True Then
                 ADOdestination.Execute(SqlInsert, , ADODB.ExecuteOptionEnum.adExecuteNoRecords + ADODB.CommandTypeEnum.adCmdText)
             Else
-                ' In background mode the insert is queued without waiting, and CopyTable never
-                ' reads Background_Execute_Return. A failed background insert still counts in
-                ' NbIter and the progress bar.
+                ' In background mode the insert runs while the next row is read; at most one is in
+                ' flight.
+                Background_Execute_Return = enBackground_Execute_Return.Running
                 Background_Execute.BeginInvoke(ADOdestination, SqlInsert, Nothing, Nothing)
             End If
             NbIter = NbIter + 1
@@ -402,6 +417,11 @@ Public Class ADOTools
             Application.DoEvents()
             ADOrs.MoveNext()
         End While
+        ' The last background insert is awaited before the copy counts as done.
+        While Background_Execute_Return = enBackground_Execute_Return.Running
+            Application.DoEvents()
+        End While
+        If Background_Execute_Return = enBackground_Execute_Return.Failed Then Throw New Exception(LastErrorString)
         ADOrs.Close()
         CopyTable = True
         Exit Function

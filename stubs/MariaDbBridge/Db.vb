@@ -35,7 +35,7 @@ Namespace MariaDbBridge
         End Property
 
         ''' <summary>Opens a connection to that server and database (created from schema.sql when missing),
-        ''' in sql_mode MSSQL. Empty user or password take the stand-ins' own login (SBO_DB_USER, SBO_DB_PASSWORD).</summary>
+        ''' in sql_mode MSSQL (REAL_AS_FLOAT: a real is 4 bytes, as SQL Server's). Empty user or password take the stand-ins' own login (SBO_DB_USER, SBO_DB_PASSWORD).</summary>
         Public Function Open(server As String, database As String, Optional user As String = "", Optional password As String = "") As MySqlConnection
             Dim b As New MySqlConnectionStringBuilder()
             b.Server = If(String.IsNullOrEmpty(server), DefaultServer, server)
@@ -48,7 +48,7 @@ Namespace MariaDbBridge
             b.Pooling = False
             Dim cn As New MySqlConnection(b.ConnectionString)
             cn.Open()
-            Execute(cn, "SET SESSION sql_mode='MSSQL,NO_BACKSLASH_ESCAPES'")
+            Execute(cn, "SET SESSION sql_mode='MSSQL,NO_BACKSLASH_ESCAPES,REAL_AS_FLOAT'")
             If Not String.IsNullOrEmpty(database) Then
                 EnsureDatabase(cn, database)
                 cn.ChangeDatabase(database)

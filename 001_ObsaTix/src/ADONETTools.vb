@@ -15,7 +15,8 @@ Public Class ADONETTools
         If pIgnoreErreurs Then On Error Resume Next
         Dim R As StreamReader = Nothing
         Dim RS As StringBuilder = Nothing
-        Dim L As String = ""
+        ' Nothing, so that with errors ignored a script that cannot be opened ends both loops at once.
+        Dim L As String = Nothing
         R = New StreamReader(pFichierScript)
         L = R.ReadLine
         Do While Not L Is Nothing

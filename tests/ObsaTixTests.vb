@@ -35,6 +35,11 @@ Public Class ObsaTixTests
         Dim stopped = c.Value
         Thread.Sleep(50)
         Assert.Equal(stopped, c.Value)
+        ' Stopped within the clock tick it started in: stopped all the same.
+        For i = 1 To 10000
+            c.Start() : c.Stop()
+            Assert.Equal((c.StopTime - c.StartTime).Ticks, c.Value)
+        Next
     End Sub
 
     <Fact>
@@ -81,6 +86,7 @@ Public Class ObsaTixTests
                 Sub(f)
                     If pass = 1 Then
                         Ctl(Of CheckBox)(f, "chDefineRegulAv").Checked = True
+                        Ctl(Of DataGridView)(f, "lHoraires").Rows.Add() ' a blank first row
                         Ctl(Of DataGridView)(f, "lHoraires").Rows.Add("14:00", "18:00")
                     End If
                     Ctl(Of Button)(f, "bValider").PerformClick()
@@ -244,6 +250,10 @@ Public Class ObsaTixTests
             tm.Dispose()
             Assert.Equal("D4|B2|A1|A1|C3", Cells(g, "Code"))
             Assert.False(told)
+            ' An image on the clipboard: nothing to paste.
+            Clipboard.SetImage(New Drawing.Bitmap(1, 1))
+            DataGridViewTools.ClipBoardTools.InsertBeforeSelectedRow(g)
+            Assert.Equal("D4|B2|A1|A1|C3", Cells(g, "Code"))
         Finally
             g.FindForm.Dispose()
         End Try

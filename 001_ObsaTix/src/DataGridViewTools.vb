@@ -27,7 +27,7 @@ Public Class DataGridViewTools
 
     ''' <summary>
     ''' An empty column name searches every column, and an empty search text matches every cell in
-    ''' scope. Matching is case-sensitive.
+    ''' scope; in-text replacing then changes nothing. Matching is case-sensitive.
     ''' </summary>
     Public Shared Sub SearchAndReplace(pDG As DataGridView, pSelectionLignes As enSelectionLignes, pSelectionColonne As String, pRecherche As String, pRemplace As String, Optional pMethodeRemplace As enTypeRemplace = enTypeRemplace.RemplaceContenuCelluleEntier)
         Dim lesLignes As IEnumerable
@@ -42,7 +42,7 @@ Public Class DataGridViewTools
                     If pRecherche = "" OrElse (Not _c.Value Is Nothing AndAlso _c.Value.ToString().IndexOf(pRecherche) >= 0) Then
                         If pMethodeRemplace = enTypeRemplace.RemplaceContenuCelluleEntier Then
                             _c.Value = pRemplace
-                        Else
+                        ElseIf pRecherche <> "" Then
                             _c.Value = _c.Value.ToString().Replace(pRecherche, pRemplace)
                         End If
                     End If
@@ -93,7 +93,7 @@ Public Class DataGridViewTools
             Dim lStr As String = ""
             i = 0
             j = pRow.Cells.Count
-            While (i < j) AndAlso lStr.Replace(",", "").Replace(".", "").Replace("0", "") = ""
+            While (i < j) AndAlso lStr.Replace(",", "").Replace(".", "").Replace("0", "").Trim() = ""
                 lStr += Objets.GetStr(pRow.Cells(i).Value, False)
                 i += 1
             End While
@@ -124,6 +124,8 @@ Public Class DataGridViewTools
             Dim iData As IDataObject = Clipboard.GetDataObject()
 
             Dim clipText As String = CStr(iData.GetData(DataFormats.Text))
+            ' Without text (an image, for example) there is nothing to paste.
+            If clipText Is Nothing Then Exit Sub
             Dim lesLignes As String() = clipText.Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
             Dim rowChampsV As String()
             Dim idx As Integer = pDataGridView.SelectedCells.Item(0).RowIndex

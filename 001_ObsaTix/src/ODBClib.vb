@@ -75,6 +75,8 @@ Public Class ODBClib
                 DSNDesc.Value = Space(1024) ' Allocate space for string
                 DriverDesc.Value = Space(1024) ' Allocate space for string
 
+                ' SQL_ERROR stays when the call itself fails, which ends the loop.
+                retcode = -1
                 retcode = SQLDataSources(hEnv, FuncOption, DSNDesc.Value, 1024, DSNDescLength, DriverDesc.Value, 1024, DriverDescLength) ' Get the first entry
                 ' Lengths are in characters and exclude the terminator. For a DSN "Stock" the
                 ' length is 5, so Left keeps "Stock" and drops the remaining 1019 blanks.

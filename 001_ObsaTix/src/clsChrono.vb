@@ -5,6 +5,7 @@ Public Class clsChrono
     Private _StartTime As DateTime
     Private _StopTime As DateTime
     Private _AutoReset As Boolean = False
+    Private _Stopped As Boolean = False
 
     Sub New(Optional ByVal pAutoStart As Boolean = False, Optional ByVal pAutoReset As Boolean = False)
         AutoReset = pAutoReset
@@ -13,18 +14,20 @@ Public Class clsChrono
 
     Public Sub Start()
         _StartTime = DateTime.Now
-        ' Equal start and stop times mark a running timer, so Value reads up to the current time.
+        ' Until Stop, Value reads up to the current time.
         _StopTime = _StartTime
+        _Stopped = False
     End Sub
 
     Public Sub [Stop]()
         _StopTime = Now
+        _Stopped = True
     End Sub
 
     ReadOnly Property Value() As Long
         Get
             Dim _length As DateTime = Date.Now
-            If _StopTime <> _StartTime Then
+            If _Stopped Then
                 _length = _StopTime
             End If
             Dim rep As Long = _length.Ticks - _StartTime.Ticks

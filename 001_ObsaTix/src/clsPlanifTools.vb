@@ -85,14 +85,15 @@ Public Class clsPlanifTools
 
     Public Function ShowParamsWindows() As Boolean
         getObjectProperties()
-        Dim Frm As New frmPlanifParams()
-        Frm.Prop = execProp
-        ' Only OK replaces and saves the properties; Cancel leaves the stored setting untouched.
-        If Frm.ShowDialog() = DialogResult.OK Then
-            execProp = Frm.Prop
-            SaveObjectProperties()
-            Return True
-        End If
+        Using Frm As New frmPlanifParams()
+            Frm.Prop = execProp
+            ' Only OK replaces and saves the properties; Cancel leaves the stored setting untouched.
+            If Frm.ShowDialog() = DialogResult.OK Then
+                execProp = Frm.Prop
+                SaveObjectProperties()
+                Return True
+            End If
+        End Using
         Return False
     End Function
 

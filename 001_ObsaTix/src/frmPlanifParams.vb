@@ -36,6 +36,7 @@ Public Class frmPlanifParams
             DebH.HeaderText = "Début"
             FinH.HeaderText = "Fin"
             FinH.Visible = True
+            lHoraires.Height = 90
         Else
             lPlanif.Visible = True
             cPlanifName.Visible = True
@@ -210,7 +211,7 @@ Public Class frmPlanifParams
                                 MsgBox("Le format des heures doit être HH:mm", MsgBoxStyle.Exclamation, Text)
                                 Exit Sub
                             End If
-                            If i > 0 Then TimeStr += "|"
+                            If TimeStr <> "" Then TimeStr += "|"
                             TimeStr += JourS + "-"
                             JourS = lHoraires("FinH", i).Value
                             If JourS.Length <> 5 OrElse
@@ -254,7 +255,7 @@ Public Class frmPlanifParams
                         MsgBox("Le format des heures doit être HH:mm", MsgBoxStyle.Exclamation, Text)
                         Exit Sub
                     End If
-                    If i > 0 Then
+                    If TimeStr <> "" Then
                         TimeStr += "|"
                     End If
                     TimeStr += JourS

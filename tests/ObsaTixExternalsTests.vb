@@ -66,6 +66,9 @@ Public Class ObsaTixExternalsTests
         Assert.Equal(GoogleMap.enXMLStatus.ZERO_RESULTS, GoogleMap.XMLGetStatus(g))
         Assert.Equal("0", GoogleMap.XMLGetLatitude(g))
         Assert.Equal(GoogleMap.enXMLStatus.INVALID_REQUEST, GoogleMap.XMLGetStatus(GoogleMap.GetGeoCodeXML("")))
+        Dim u As New Xml.XmlDocument
+        u.LoadXml("<GeocodeResponse><status>UNKNOWN_ERROR</status></GeocodeResponse>")
+        Assert.Equal(GoogleMap.enXMLStatus.INVALID_XML, GoogleMap.XMLGetStatus(u))
 
         Dim y = YahooMap.GetGeoCodeXML("5 quai des Chartrons, 33000 Bordeaux")
         Assert.Equal(YahooMap.enXMLStatus.OK, YahooMap.XMLGetStatus(y))

@@ -30,8 +30,11 @@ Public Class DirectPrint
 
         ' With OPEN_EXISTING the port must already exist, since CreateFile never creates it.
         _hPort = CreateFile(printerPath, GENERIC_WRITE, FILE_SHARE_WRITE, myAttr, OPEN_EXISTING, 0, 0)
+        ' -1 is INVALID_HANDLE_VALUE: the path is missing or busy.
+        If _hPort = -1 Then Throw New IOException("Impossible d'ouvrir " & printerPath, Marshal.GetHRForLastWin32Error())
         hspFile = New IntPtr(_hPort)
-        _outFile = New FileStream(hspFile, FileAccess.Write)
+        ' The stream does not own the handle: EndWrite closes it once, with CloseHandle.
+        _outFile = New FileStream(New Microsoft.Win32.SafeHandles.SafeFileHandle(hspFile, False), FileAccess.Write)
         ' StreamWriter encodes as UTF-8, so non-ASCII characters reach the printer as multibyte
         ' sequences.
         _fileWriter = New StreamWriter(_outFile)

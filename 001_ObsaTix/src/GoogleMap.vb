@@ -30,6 +30,8 @@ Public Class GoogleMap
         ' Trim drops leading whitespace, which would otherwise invalidate an XML declaration when
         ' InnerXml parses it.
         vXMLString = vStreamReader.ReadToEnd.Trim
+        vStreamReader.Close()
+        vResponse.Close()
         vRetour.InnerXml = vXMLString
 
         Return vRetour
@@ -54,6 +56,9 @@ Public Class GoogleMap
                 Return enXMLStatus.REQUEST_DENIED
             ElseIf vStatus = "INVALID_REQUEST" Then
                 Return enXMLStatus.INVALID_REQUEST
+            Else
+                ' Any other status, such as UNKNOWN_ERROR, is no success.
+                Return enXMLStatus.INVALID_XML
             End If
 
         Catch ex As Exception

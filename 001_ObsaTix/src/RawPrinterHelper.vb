@@ -89,7 +89,7 @@ Structure DOCINFOW
     Public Shared Function SendFileToPrinter(ByVal szPrinterName As String, ByVal szFileName As String) As Boolean
 
         ' Opening fails if the file is missing. The whole file is read into memory before sending.
-        Dim fs As New FileStream(szFileName, FileMode.Open) ' Open the file in binary mode.
+        Dim fs As New FileStream(szFileName, FileMode.Open, FileAccess.Read) ' Open the file in binary mode.
         Dim br As New BinaryReader(fs) ' Create a BinaryReader on the file.
         Dim bytes(fs.Length) As Byte ' Dim an array of bytes large enough to hold the file's contents.
         Dim bSuccess As Boolean

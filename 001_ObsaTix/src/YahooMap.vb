@@ -52,6 +52,8 @@ Public Class YahooMap
         Dim LStreamReader As StreamReader = New StreamReader(LHttpWebResponse.GetResponseStream(), System.Text.Encoding.GetEncoding("iso-8859-1"))
 
         myUri = LStreamReader.ReadToEnd().Trim()
+        LStreamReader.Close()
+        LHttpWebResponse.Close()
 
         ' Text that is not well-formed XML throws an XmlException here.
         MyXML.InnerXml = myUri

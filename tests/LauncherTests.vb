@@ -75,9 +75,8 @@ Public Class LauncherTests
         End Using
     End Sub
 
-    ''' <summary>Runs the launcher; message boxes are answered (their captions go to pBoxes). Gives the
-    ''' texts of its splash screen: update line, up-to-date line.</summary>
-    Private Shared Function Launch(pBoxes As List(Of String)) As String()
+    ''' <summary>Runs pAction; message boxes are answered (their captions go to pBoxes).</summary>
+    Private Shared Sub Answering(pBoxes As List(Of String), pAction As Action)
         Dim tm As New System.Windows.Forms.Timer With {.Interval = 50}
         AddHandler tm.Tick, Sub()
                                 For Each f In System.Windows.Forms.Application.OpenForms.Cast(Of Form).Where(Function(x) x.Visible AndAlso TypeOf x IsNot FrmSplashScreen).ToArray()
@@ -87,10 +86,16 @@ Public Class LauncherTests
                             End Sub
         tm.Start()
         Try
-            clsAddOnLauncher.LanceAddon(App, New LauncherApp)
+            pAction()
         Finally
             tm.Dispose()
         End Try
+    End Sub
+
+    ''' <summary>Runs the launcher (see Answering). Gives the texts of its splash screen: update line,
+    ''' up-to-date line.</summary>
+    Private Shared Function Launch(pBoxes As List(Of String)) As String()
+        Answering(pBoxes, Sub() clsAddOnLauncher.LanceAddon(App, New LauncherApp))
         Using splash = System.Windows.Forms.Application.OpenForms.OfType(Of FrmSplashScreen).Single()
             Return {Ctl(splash, "tUpdate"), Ctl(splash, "tUptoDate")}
         End Using
@@ -122,7 +127,8 @@ Public Class LauncherTests
             Assert.True(File.Exists(temp & App & ".exe"))
             Assert.False(File.Exists(record))
 
-            ' A new version in the share: the temp copy is updated and the add-on started.
+            ' A new version in the share: the temp copy is updated (its zip wholly extracted, though the temp
+            ' folder already holds the version file and the zip) and the add-on started.
             Publish(shareApp, exe, "2.0")
             s = Launch(boxes)
             Assert.Equal({"Mise à jour en version 2.0", "L'add-on est à jour (version 2.0)"}, s)
@@ -162,7 +168,7 @@ Public Class LauncherTests
         Finally
             Console.SetOut(out)
         End Try
-        Dim save = Path.Combine(shr, "Save_2_0")
+        Dim save = Path.Combine(shr, "Save_1_0")
         Assert.Equal("1.0", File.ReadAllText(Path.Combine(save, App & ".ver")))
         Assert.Equal("old", File.ReadAllText(Path.Combine(save, "a.dll")))
         Assert.True(Directory.Exists(Path.Combine(save, "Docs")))
@@ -170,6 +176,31 @@ Public Class LauncherTests
         Assert.Equal("new", File.ReadAllText(Path.Combine(shr, "b.dll")))
         Assert.Equal("2.0", File.ReadAllText(Path.Combine(shr, App & ".ver")))
         Assert.Equal({"[message box] Le fichier ""a.dll"" n'est pas à jour. Souhaiter vous le mettre à jour ? "}, said.ToString.Split({vbLf, vbCrLf}, StringSplitOptions.RemoveEmptyEntries))
+    End Sub
+
+    <Fact>
+    Public Sub UpdateSharedDirectory_RetriedAfterAFailure_KeepsTheBackupAndUpdates()
+        Environment.SetEnvironmentVariable("SBO_COMPANY_DB", "i15_launcher")
+        Assert.True(SBOTools.Connect("i15"), SBOTools.LastErrorString)
+        Dim shr = Path.Combine(Work, "shr"), build = Path.Combine(Work, "build")
+        Directory.CreateDirectory(Path.Combine(shr, "Docs"))
+        Directory.CreateDirectory(build)
+        File.WriteAllText(Path.Combine(shr, App & ".ver"), "1.0")
+        File.WriteAllText(Path.Combine(shr, "a.dll"), "old")
+        File.WriteAllText(Path.Combine(build, "a.dll"), "new")
+        Dim out = Console.Out, boxes As New List(Of String)
+        Console.SetOut(New StringWriter)
+        Try
+            ' The first try stops at a file missing from the build (and says so); the second completes it.
+            Answering(boxes, Sub() VersionFilesLib.UpdateSharedDirectory(shr, New Collection From {Path.Combine(build, "a.dll"), Path.Combine(build, "c.dll")}, "2.0", App))
+            Answering(boxes, Sub() VersionFilesLib.UpdateSharedDirectory(shr, New Collection From {Path.Combine(build, "a.dll")}, "2.0", App))
+        Finally
+            Console.SetOut(out)
+        End Try
+        Assert.Single(boxes)
+        Assert.Equal("old", File.ReadAllText(Path.Combine(shr, "Save_1_0", "a.dll")))
+        Assert.True(Directory.Exists(Path.Combine(shr, "Save_1_0", "Docs")))
+        Assert.Equal("2.0", File.ReadAllText(Path.Combine(shr, App & ".ver")))
     End Sub
 
     <Fact>

@@ -57,26 +57,27 @@ Public Class VersionFilesLib
                     Dim dirList() As String = IO.Directory.GetDirectories(SharedDirectory)
                     '       On recupère le chemin de tous les fichiers du sharedDirectory
                     Dim filesOfSharedDirectory() As String = IO.Directory.GetFiles(SharedDirectory)
-                    '       On crée le repertoire sharedDirectory\SaveVersion\
-                    IO.Directory.CreateDirectory(SharedDirectory & "\Save_" & VersionNumber.Replace(".", "_") & "\")
-                    '       on deplace tous les repertoires du [sharedDirectory] dans [sharedDirectory]\SaveVersion
+                    '       On crée le repertoire sharedDirectory\SaveVersion\ (SaveVersion : la version actuelle, avant la mise à jour)
+                    Dim SaveDir As String = "Save_" & GetSharedDirectoryVer(SharedDirectory, AppName).Replace(".", "_")
+                    IO.Directory.CreateDirectory(SharedDirectory & "\" & SaveDir & "\")
+                    '       on deplace tous les repertoires du [sharedDirectory] dans [sharedDirectory]\SaveVersion (sauf celui-ci, déjà là si une mise à jour a échoué)
                     Dim SharedName As String
                     Dim sharedDirList As Integer
 
                     For sharedDirList = 0 To dirList.Length - 1
                         SharedName = dirList(sharedDirList).Replace("/", "\")
-                        IO.Directory.Move(dirList(sharedDirList), SharedDirectory & "\Save_" & VersionNumber.Replace(".", "_") & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
+                        If SharedName.Substring(SharedName.LastIndexOf("\") + 1) <> SaveDir Then IO.Directory.Move(dirList(sharedDirList), SharedDirectory & "\" & SaveDir & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
                     Next
 
                     '       On deplace le fichier sharedDirectory\[ProductName] dans SaveVersion et on renomme le fichier avec le numero de version actuel
-                    '       On copie tous les fichiers du sharedDirectory dans SaveVersion
+                    '       On copie tous les fichiers du sharedDirectory dans SaveVersion (sans écraser ceux qu'une mise à jour échouée y a déjà sauvés)
                     Dim i As Integer
                     For i = 0 To filesOfSharedDirectory.Length - 1
                         SharedName = filesOfSharedDirectory(i).Replace("/", "\")
                         If filesOfSharedDirectory(i) = sVerFileDestination Then
-                            IO.File.Move(filesOfSharedDirectory(i), SharedDirectory & "\Save_" & VersionNumber.Replace(".", "_") & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
-                        Else
-                            IO.File.Copy(filesOfSharedDirectory(i), SharedDirectory & "\Save_" & VersionNumber.Replace(".", "_") & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
+                            IO.File.Move(filesOfSharedDirectory(i), SharedDirectory & "\" & SaveDir & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
+                        ElseIf Not IO.File.Exists(SharedDirectory & "\" & SaveDir & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1)) Then
+                            IO.File.Copy(filesOfSharedDirectory(i), SharedDirectory & "\" & SaveDir & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
                         End If
                     Next
 

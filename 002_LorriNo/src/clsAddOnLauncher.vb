@@ -133,12 +133,14 @@ Public Class clsAddOnLauncher
         FSrc = objShell.NameSpace(repSrc.Replace("/", "\"))
         FDest = objShell.NameSpace(FileDest.Replace("/", "\"))
         fSourceItems = FSrc.Items
+        ' the destination may already hold files (the version file and the zip itself)
+        Dim nDestFileCount As Integer = FDest.Items.Count
 
         FDest.CopyHere(CType(fSourceItems, Object), 20)
 
         ' wait for files to be copied 
         Dim nSourceFileCount As Integer
-        nSourceFileCount = FSrc.Items.Count
+        nSourceFileCount = FSrc.Items.Count + nDestFileCount
         While FDest.Items.Count < nSourceFileCount
             Thread.Sleep(1000)
         End While

@@ -44,9 +44,16 @@ Namespace Shell32
         End Function
 
         ' vOptions (no progress, yes to all, ...) change nothing here: existing files are overwritten.
+        ' As the shell does, it returns at once and extracts in the background (here after 1.5 s).
         Public Sub CopyHere(ByVal vItem As Object, Optional ByVal vOptions As Object = Nothing)
             Dim its As FolderItems = CType(vItem, FolderItems)
             If Not its.Parent.IsZip Then Throw New NotSupportedException("CopyHere: only the items of a zip file")
+            Dim t As New Threading.Thread(Sub() Extract(its)) With {.IsBackground = True}
+            t.Start()
+        End Sub
+
+        Private Sub Extract(ByVal its As FolderItems)
+            Threading.Thread.Sleep(1500)
             Using z = ZipFile.OpenRead(its.Parent.Location)
                 For Each e In z.Entries
                     Dim name = e.FullName.Replace("\"c, "/"c)

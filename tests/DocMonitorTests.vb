@@ -255,6 +255,12 @@ Public Class DocMonitorTests
             Assert.Equal("", clsDocMonitor.GetOpenState(1, "101", 20))
             Assert.Equal("", clsDocMonitor.GetOpenState(2, "101", -1, False))
         Next
+        ' Init without a refresh period leaves a new timer stopped: its Interval sets no age limit.
+        clsDocMonitor.TimerAutoActu.Dispose()
+        clsDocMonitor.TimerAutoActu = Nothing
+        Start(timer:=-1)
+        Other("SAP", 101, age:=30)
+        Assert.NotEqual("", clsDocMonitor.GetOpenState(1, "101"))
     End Sub
 
 End Class

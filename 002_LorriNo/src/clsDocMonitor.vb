@@ -496,12 +496,12 @@ Public Class clsDocMonitor
                 ' database server's clock, so any difference between the two clocks shifts the
                 ' measured age.
                 sqlstr &= " AND DATEDIFF(s,U_LastSeen,GetDate())<" & pSecondsMax.ToString
-            ElseIf pGetSecondsMaxFromTimer AndAlso TimerAutoActu IsNot Nothing Then
+            ElseIf pGetSecondsMaxFromTimer AndAlso TimerAutoActu IsNot Nothing AndAlso TimerAutoActu.Enabled Then
                 ' Interval is in milliseconds, so a 30000 ms timer keeps only rows refreshed in
                 ' the last 30 seconds, and older rows count as closed. The division gives a
-                ' Double, so 1500 ms becomes "1.5". The timer object exists even when it is
-                ' stopped, so its Interval is still used here.
-                sqlstr &= " AND DATEDIFF(s,U_LastSeen,GetDate())<" & (TimerAutoActu.Interval / 1000).ToString
+                ' Double, so 1500 ms becomes "1.5" (in any culture). A stopped timer refreshes
+                ' no row, so then no age limit applies.
+                sqlstr &= " AND DATEDIFF(s,U_LastSeen,GetDate())<" & (TimerAutoActu.Interval / 1000).ToString(Globalization.CultureInfo.InvariantCulture)
             End If
             If UseADOcnx = True Then
                 Dim oRecordSet As New ADODB.Recordset

@@ -77,8 +77,10 @@ Partial Public Class SBOTools
                 Cnx.Execute("SET SCHEMA """ & SBOcomp.CompanyDB & """")
                 Return Cnx
             Catch ex As Exception
-                ' Every failure returns Nothing, just like a missing or inactive row, so callers
-                ' cannot tell these cases apart.
+                ' A failure also returns Nothing, like a missing or inactive row, but with
+                ' LastErrorNum -1 and its cause in LastErrorString.
+                LastErrorNum = -1
+                LastErrorString = ex.Message
                 Return Nothing
             End Try
         Else
@@ -399,8 +401,8 @@ Partial Public Class SBOTools
 
         Try
             ' A fourth field of 1 turns a DocNum into a DocEntry by querying the document table. A
-            ' value of 0 returns the key unchanged. Any other value, and any missing key, reaches
-            ' the Catch and is reported as not defined.
+            ' value of 0 returns the key unchanged. Any other value, or a failed query, is reported
+            ' as such; a missing key reaches the Catch and is reported as not defined.
             Select Case TabObjectTypesReal.Item(pStrObjectString).ToString().Split("|")(1)
                 Case 1
                     ' The table name is "O" followed by the third field; if that field is "RDR",
@@ -411,7 +413,7 @@ Partial Public Class SBOTools
                 Case Else
                     Throw New Exception("GetObjectKeyFromStrings : L'objType " & pStrObjectString & " n'a pas de statut de document (0 ou 1) dans le fichier.")
             End Select
-        Catch ex As Exception
+        Catch ex As NullReferenceException
             Throw New Exception("GetObjectKeyFromStrings : L'objType " & pStrObjectString & " n'est pas définit dans le fichier")
         End Try
 

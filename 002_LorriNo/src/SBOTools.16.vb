@@ -209,9 +209,12 @@ Partial Public Class SBOTools
                         ' OUTB, the given Item becomes the column, and Item is set to "3".
                         rsTable.DoQuery("SELECT CAST(11000+TblNum AS VARCHAR(5)) AS FormID FROM OUTB WHERE TableName='" & Objets.StrClean(Form.Substring(1)) & "'")
                         If rsTable.EoF Then
+                            Marshal.ReleaseComObject(rsTable)
+                            Marshal.ReleaseComObject(rs)
                             Throw New Exception("Impossible d'affecter la requête " & QueryName & " à la table " & Form & " : Table utilisateur inexistante")
                         End If
                         Form = rsTable.Fields.Item(0).Value
+                        Marshal.ReleaseComObject(rsTable)
                         Col = Item
                         Item = "3"
                     End If

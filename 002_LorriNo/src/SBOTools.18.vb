@@ -23,114 +23,116 @@ Partial Public Class SBOTools
                 Dim asr As StreamReader
 
                 asr = New StreamReader(pFileName, System.Text.Encoding.UTF8)
+                Try
+                    Me.Init_ds()
 
-                Me.Init_ds()
+                    ' A TABLE header line must come before any data line, because aColName stays
+                    ' Nothing until the first header is read.
+                    Dim aColName As Hashtable 'Stock les noms des colonnes à renseigner (prise en compte de l'ordre dans la def !!!)
 
-                ' A TABLE header line must come before any data line, because aColName stays
-                ' Nothing until the first header is read.
-                Dim aColName As Hashtable 'Stock les noms des colonnes à renseigner (prise en compte de l'ordre dans la def !!!)
+                    aColName = Nothing
 
-                aColName = Nothing
+                    Do While Not asr.EndOfStream
 
-                Do While Not asr.EndOfStream
+                        aCurrentLine = asr.ReadLine
 
-                    aCurrentLine = asr.ReadLine
+                        ArrDatas = ObsaTix.Objets.StrSplitWithDblQuote(aCurrentLine, ";")
 
-                    ArrDatas = ObsaTix.Objets.StrSplitWithDblQuote(aCurrentLine, ";")
+                        ' Lines with fewer than five fields, including short TABLE headers, are
+                        ' skipped silently.
+                        If ArrDatas.Length > 4 Then 'Pour éviter les erreurs dans le fichier
 
-                    ' Lines with fewer than five fields, including short TABLE headers, are
-                    ' skipped silently.
-                    If ArrDatas.Length > 4 Then 'Pour éviter les erreurs dans le fichier
+                            Select Case ArrDatas(0)
 
-                        Select Case ArrDatas(0)
+                                Case "TABLE"
+                                    aColName = New Hashtable
 
-                            Case "TABLE"
-                                aColName = New Hashtable
+                                    ' Header keys are the field positions as strings ("1", "2", ...),
+                                    ' so data field 3 goes to the column named in header field 3,
+                                    ' until the next TABLE line.
+                                    For idx As Integer = 1 To ArrDatas.Length - 1
+                                        aColName.Add(idx.ToString, ArrDatas(idx))
+                                    Next
 
-                                ' Header keys are the field positions as strings ("1", "2", ...),
-                                ' so data field 3 goes to the column named in header field 3,
-                                ' until the next TABLE line.
-                                For idx As Integer = 1 To ArrDatas.Length - 1
-                                    aColName.Add(idx.ToString, ArrDatas(idx))
-                                Next
+                                    ' A header line only sets the column mapping and never adds a row.
+                                    Continue Do
 
-                                ' A header line only sets the column mapping and never adds a row.
-                                Continue Do
+                                Case "OUTB"
 
-                            Case "OUTB"
+                                    aTable = ds.Tables("OUTB")
 
-                                aTable = ds.Tables("OUTB")
+                                    aRow = aTable.Rows.Add
 
-                                aRow = aTable.Rows.Add
+                                    For idx As Integer = 1 To ArrDatas.Length - 1
+                                        ' Header names that are not columns of the target DataTable
+                                        ' are ignored, so extra fields in the file do no harm.
+                                        If aColName(idx.ToString()) IsNot Nothing AndAlso aTable.Columns.Contains(aColName(idx.ToString())) Then
+                                            aRow(aColName(idx.ToString())) = ArrDatas(idx)
+                                        End If
 
-                                For idx As Integer = 1 To ArrDatas.Length - 1
-                                    ' Header names that are not columns of the target DataTable
-                                    ' are ignored, so extra fields in the file do no harm.
-                                    If aTable.Columns.Contains(aColName(idx.ToString())) Then
-                                        aRow(aColName(idx.ToString())) = ArrDatas(idx)
-                                    End If
+                                    Next
 
-                                Next
+                                Case "CUFD"
 
-                            Case "CUFD"
+                                    aTable = ds.Tables("CUFD")
 
-                                aTable = ds.Tables("CUFD")
+                                    aRow = aTable.Rows.Add
 
-                                aRow = aTable.Rows.Add
+                                    For idx As Integer = 1 To ArrDatas.Length - 1
+                                        If aColName(idx.ToString()) IsNot Nothing AndAlso aTable.Columns.Contains(aColName(idx.ToString())) Then
+                                            aRow(aColName(idx.ToString())) = ArrDatas(idx)
+                                        End If
 
-                                For idx As Integer = 1 To ArrDatas.Length - 1
-                                    If aTable.Columns.Contains(aColName(idx.ToString())) Then
-                                        aRow(aColName(idx.ToString())) = ArrDatas(idx)
-                                    End If
+                                    Next
 
-                                Next
+                                Case "UFD1"
 
-                            Case "UFD1"
+                                    aTable = ds.Tables("UFD1")
 
-                                aTable = ds.Tables("UFD1")
+                                    aRow = aTable.Rows.Add
 
-                                aRow = aTable.Rows.Add
+                                    For idx As Integer = 1 To ArrDatas.Length - 1
+                                        If aColName(idx.ToString()) IsNot Nothing AndAlso aTable.Columns.Contains(aColName(idx.ToString())) Then
+                                            aRow(aColName(idx.ToString())) = ArrDatas(idx)
+                                        End If
 
-                                For idx As Integer = 1 To ArrDatas.Length - 1
-                                    If aTable.Columns.Contains(aColName(idx.ToString())) Then
-                                        aRow(aColName(idx.ToString())) = ArrDatas(idx)
-                                    End If
+                                    Next
 
-                                Next
+                                Case "OUKD"
 
-                            Case "OUKD"
+                                    aTable = ds.Tables("OUKD")
 
-                                aTable = ds.Tables("OUKD")
+                                    aRow = aTable.Rows.Add
 
-                                aRow = aTable.Rows.Add
+                                    For idx As Integer = 1 To ArrDatas.Length - 1
+                                        If aColName(idx.ToString()) IsNot Nothing AndAlso aTable.Columns.Contains(aColName(idx.ToString())) Then
+                                            aRow(aColName(idx.ToString())) = ArrDatas(idx)
+                                        End If
 
-                                For idx As Integer = 1 To ArrDatas.Length - 1
-                                    If aTable.Columns.Contains(aColName(idx.ToString())) Then
-                                        aRow(aColName(idx.ToString())) = ArrDatas(idx)
-                                    End If
+                                    Next
 
-                                Next
+                                Case "UKD1"
 
-                            Case "UKD1"
+                                    aTable = ds.Tables("UKD1")
 
-                                aTable = ds.Tables("UKD1")
+                                    aRow = aTable.Rows.Add
 
-                                aRow = aTable.Rows.Add
+                                    For idx As Integer = 1 To ArrDatas.Length - 1
+                                        If aColName(idx.ToString()) IsNot Nothing AndAlso aTable.Columns.Contains(aColName(idx.ToString())) Then
+                                            aRow(aColName(idx.ToString())) = ArrDatas(idx)
+                                        End If
 
-                                For idx As Integer = 1 To ArrDatas.Length - 1
-                                    If aTable.Columns.Contains(aColName(idx.ToString())) Then
-                                        aRow(aColName(idx.ToString())) = ArrDatas(idx)
-                                    End If
+                                    Next
 
-                                Next
+                            End Select
 
-                        End Select
+                        End If
 
-                    End If
+                    Loop
 
-                Loop
-
-                asr.Close()
+                Finally
+                    asr.Close()
+                End Try
 
             End Sub
 
@@ -159,85 +161,87 @@ Partial Public Class SBOTools
                 Dim i As Integer
 
 
-                ' Table
-                aTable = ds.Tables("OUTB")
+                Try
+                    ' Table
+                    aTable = ds.Tables("OUTB")
 
-                For i = 0 To aTable.Rows.Count - 1
+                    For i = 0 To aTable.Rows.Count - 1
 
-                    TableId = CStr(aTable.Rows(i)("TableName"))
+                        TableId = CStr(aTable.Rows(i)("TableName"))
 
-                    aSelect = "SELECT 1 FROM OUTB WHERE ""TableName""='" & ObsaTix.Objets.StrClean(TableId.ToUpper) & "'"
-                    aResult = GetSelect(aSelect)
+                        aSelect = "SELECT 1 FROM OUTB WHERE ""TableName""='" & ObsaTix.Objets.StrClean(TableId.ToUpper) & "'"
+                        aResult = GetSelect(aSelect)
 
-                    ' An empty result from GetSelect is taken to mean the table is not in OUTB.
-                    If aResult = "" Then
-                        ' The table name is also the collection key, so a TableName listed twice
-                        ' in OUTB raises an error here.
-                        ColTablesToCreate.Add(TableId, TableId)
-                    End If
-
-                Next
-
-
-                ' User Fields
-                aTable = ds.Tables("CUFD")
-                aTable.DefaultView.Sort = "TableID, AliasID"
-
-
-                For i = 0 To aTable.Rows.Count - 1
-
-                    TableId = CStr(aTable.Rows(i)("TableID"))
-                    AliasID = CStr(aTable.Rows(i)("AliasID"))
-
-                    ' Table names are stored without "@", so the prefix is stripped to match.
-                    ' Fields of a table that is still to be created are listed without querying
-                    ' it.
-                    If ColTablesToCreate.Contains(TableId.Replace("@", "")) Then
-                        ColFieldsToCreate.Add(TableId & "." & AliasID)
-                    Else
-
-                        ' The empty result set (WHERE 1=2) is queried only when TableID differs
-                        ' from the previous row, so its columns are reused for consecutive rows of
-                        ' the same table.
-                        If TableId <> PrevTable Then
-                            aRst.DoQuery("SELECT * FROM """ & TableId.ToUpper & """ WHERE 1=2")
-                            ' Self-closing tags are opened so that a field turns up in the same
-                            ' form either way; "<U_REF/>" becomes "<U_REF>" and matches the test
-                            ' below.
-                            aResult = aRst.GetAsXML.Replace("/>", ">")
-                            PrevTable = TableId
+                        ' An empty result from GetSelect is taken to mean the table is not in OUTB.
+                        If aResult = "" Then
+                            ' The table name is also the collection key, so a TableName listed twice
+                            ' in OUTB raises an error here.
+                            ColTablesToCreate.Add(TableId, TableId)
                         End If
 
-                        If aResult.Contains("<U_" & AliasID & ">") = False Then
+                    Next
+
+
+                    ' User Fields
+                    aTable = ds.Tables("CUFD")
+                    aTable.DefaultView.Sort = "TableID, AliasID"
+
+
+                    For i = 0 To aTable.Rows.Count - 1
+
+                        TableId = CStr(aTable.Rows(i)("TableID"))
+                        AliasID = CStr(aTable.Rows(i)("AliasID"))
+
+                        ' Table names are stored without "@", so the prefix is stripped to match.
+                        ' Fields of a table that is still to be created are listed without querying
+                        ' it.
+                        If ColTablesToCreate.Contains(TableId.Replace("@", "")) Then
                             ColFieldsToCreate.Add(TableId & "." & AliasID)
+                        Else
+
+                            ' The empty result set (WHERE 1=2) is queried only when TableID differs
+                            ' from the previous row, so its columns are reused for consecutive rows of
+                            ' the same table.
+                            If TableId <> PrevTable Then
+                                aRst.DoQuery("SELECT * FROM """ & TableId.ToUpper & """ WHERE 1=2")
+                                ' Self-closing tags are opened so that a field turns up in the same
+                                ' form either way; "<U_REF/>" becomes "<U_REF>" and matches the test
+                                ' below.
+                                aResult = aRst.GetAsXML.Replace("/>", ">")
+                                PrevTable = TableId
+                            End If
+
+                            If aResult.Contains("<U_" & AliasID & ">") = False Then
+                                ColFieldsToCreate.Add(TableId & "." & AliasID)
+                            End If
+
                         End If
 
-                    End If
-
-                Next
+                    Next
 
 
-                ' Index
-                aTable = ds.Tables("OUKD")
+                    ' Index
+                    aTable = ds.Tables("OUKD")
 
-                For i = 0 To aTable.Rows.Count - 1
+                    For i = 0 To aTable.Rows.Count - 1
 
-                    TableId = CStr(aTable.Rows(i)("TableName"))
-                    KeyName = CStr(aTable.Rows(i)("KeyName"))
+                        TableId = CStr(aTable.Rows(i)("TableName"))
+                        KeyName = CStr(aTable.Rows(i)("KeyName"))
 
-                    ' Only the table name is upper-cased; KeyName is compared as written in the
-                    ' file.
-                    aSelect = "SELECT 1 FROM OUKD WHERE ""TableName""='" & ObsaTix.Objets.StrClean(TableId.ToUpper) & "' AND ""KeyName""='" & ObsaTix.Objets.StrClean(KeyName) & "'"
-                    aResult = GetSelect(aSelect)
+                        ' Only the table name is upper-cased; KeyName is compared as written in the
+                        ' file.
+                        aSelect = "SELECT 1 FROM OUKD WHERE ""TableName""='" & ObsaTix.Objets.StrClean(TableId.ToUpper) & "' AND ""KeyName""='" & ObsaTix.Objets.StrClean(KeyName) & "'"
+                        aResult = GetSelect(aSelect)
 
-                    If aResult = "" Then
-                        ColIndexsToCreate.Add(TableId & "." & KeyName)
-                    End If
+                        If aResult = "" Then
+                            ColIndexsToCreate.Add(TableId & "." & KeyName)
+                        End If
 
-                Next
-
-                Marshal.ReleaseComObject(aRst)
-                aRst = Nothing
+                    Next
+                Finally
+                    Marshal.ReleaseComObject(aRst)
+                    aRst = Nothing
+                End Try
 
                 ' False means the database already matches the definitions and no confirmation is
                 ' needed.
@@ -279,6 +283,7 @@ Partial Public Class SBOTools
 
 
                 aFrm.ShowDialog()
+                aFrm.Dispose()
 
 
                 ' Application.Exit does not stop this method, so the Return below still runs and

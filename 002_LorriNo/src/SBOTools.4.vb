@@ -313,8 +313,8 @@ Partial Public Class SBOTools
     ''' <param name="pBindAlias">Alias de la source de données concernée</param>
     ''' <param name="pValue">Valeur à insérer dans la source de données</param>
     Public Shared Sub SetValDataSource(ByVal pFormUID As String, ByVal pBindAlias As String, ByVal pValue As Object, Optional ByVal pShowError As Boolean = True)
-        Dim oobob As SAPbobsCOM.SBObob
-        Dim oRset As SAPbobsCOM.Recordset
+        Dim oobob As SAPbobsCOM.SBObob = Nothing
+        Dim oRset As SAPbobsCOM.Recordset = Nothing
         Try
             ' The data type of the source decides how the value is written. Text, date and percent
             ' sources take pValue as it is through ValueEx.
@@ -328,17 +328,17 @@ Partial Public Class SBOTools
                     ' Format_MoneyToString. The result comes back as a Recordset whose first field
                     ' holds the formatted text.
                     oobob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
-                    oRset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                     oRset = oobob.Format_MoneyToString(pValue, SAPbobsCOM.BoMoneyPrecisionTypes.mpt_Price)
                     SBOforms.Item(pFormUID).DataSources.UserDataSources.Item(pBindAlias).ValueEx = oRset.Fields.Item(0).Value.ToString
-                    Marshal.ReleaseComObject(oobob)
-                    Marshal.ReleaseComObject(oRset)
             End Select
         Catch ex As Exception
             LastErrorNum = -1
             LastErrorString = ex.Message
             LastErrorSource = "SBOTools.SetValDataSource(" & pFormUID & "," & pBindAlias & "," & pValue.ToString & ")"
             If pShowError Then StatusBarSetText(LastErrorSource & " : " & LastErrorString, SAPbouiCOM.BoMessageTime.bmt_Short, SAPbouiCOM.BoStatusBarMessageType.smt_Error)
+        Finally
+            If oobob IsNot Nothing Then Marshal.ReleaseComObject(oobob)
+            If oRset IsNot Nothing Then Marshal.ReleaseComObject(oRset)
         End Try
     End Sub
 

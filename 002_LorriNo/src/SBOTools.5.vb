@@ -67,6 +67,7 @@ Partial Public Class SBOTools
         Else
             GetSelectFromWhere = Rs.Fields.Item(0).Value.ToString
         End If
+        Marshal.ReleaseComObject(Rs)
     End Function
     Public Shared Function GetSelect(ByVal pReqSql As String) As String
         Dim Rs As SAPbobsCOM.Recordset = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
@@ -215,6 +216,8 @@ Partial Public Class SBOTools
         If Not Rs.EoF Then
             If Not SBOq.GetByKey(Rs.Fields.Item(0).Value, PN) Then
                 'On a trouve une requette avec le bon nom mais on a pas su la lire!
+                Marshal.ReleaseComObject(SBOq)
+                Marshal.ReleaseComObject(Rs)
                 Throw New Exception("La requête '" + QueryName + "' existe bien dans la base mais son accès est impossible.")
             End If
         End If
@@ -252,12 +255,16 @@ Partial Public Class SBOTools
                 TmpRs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
                 TmpRs.DoQuery("SELECT CAST(11000+""TblNum"" AS VARCHAR(5)) AS ""FormID"" FROM ""OUTB"" WHERE ""TableName""='" + StrClean(Form.Substring(1)) + "'")
                 If TmpRs.EoF Then
+                    Marshal.ReleaseComObject(TmpRs)
+                    Marshal.ReleaseComObject(SBOq)
+                    Marshal.ReleaseComObject(Rs)
                     Throw New Exception("Impossible d'affecter la requête " & QueryName & " à la table " & Form & " : Table utilisateur inexistante")
                 Else
                     Form = TmpRs.Fields.Item(0).Value
                     Col = Item
                     Item = "3"
                 End If
+                Marshal.ReleaseComObject(TmpRs)
             End If
             SBOfs = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oFormattedSearches)
             If Col <> "-1" Then
@@ -347,9 +354,12 @@ Partial Public Class SBOTools
                 SBOupt.UserPermissionForms.FormType = "110" & tmpRs.Fields.Item("TblNum").Value.ToString
                 SBOupt.Options = SAPbobsCOM.BoUPTOptions.bou_FullReadNone
                 Marshal.ReleaseComObject(tmpRs)
-                Return SBOupt.Add
+                CheckAuth = SBOupt.Add
+                Marshal.ReleaseComObject(SBOupt)
+                Exit Function
             End If
             Marshal.ReleaseComObject(tmpRs)
+            Marshal.ReleaseComObject(SBOupt)
             Return 0
         Else
             Marshal.ReleaseComObject(tmpRs)

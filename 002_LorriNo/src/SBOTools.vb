@@ -212,10 +212,11 @@ Partial Public Class SBOTools
             oUserTable.TableDescription = "Paramètres IXVINOR_SBOTOOLS"
             oUserTable.TableType = SAPbobsCOM.BoUTBTableType.bott_NoObject
             ret = oUserTable.Add()
+            Marshal.ReleaseComObject(oUserTable)
             If ret <> 0 Then
                 Throw New Exception("Impossible de créer la table 'IXVINOR_SBOTPARAMS' : " & SBOcomp.GetLastErrorDescription())
             End If
-            Marshal.ReleaseComObject(oUserTable)
+            pmodif = True
         End If
 
         ' The field is checked separately from the table, so it is also added to an existing table
@@ -227,10 +228,11 @@ Partial Public Class SBOTools
             oUserField.Description = "Excl. nom. corrigedoc"
             oUserField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
             ret = oUserField.Add()
+            Marshal.ReleaseComObject(oUserField)
             If ret <> 0 Then
                 Throw New Exception("Impossible de créer le champ 'CORRDOC_EXCL' pour la table 'IXVINOR_SBOTPARAMS' : " & SBOcomp.GetLastErrorDescription())
             End If
-            Marshal.ReleaseComObject(oUserField)
+            pmodif = True
         End If
     End Sub
 #End Region

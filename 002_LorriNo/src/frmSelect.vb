@@ -140,6 +140,7 @@ Public Class frmSelect
                             ' Keys are read before Close, and handlers run after the dialog is
                             ' gone.
                             item.sboform.Close()
+                            colForms.Remove(pformUID)
                             RaiseEvent SelectCompleted(item.parentformUID, Cols)
                         End If
                     End If
@@ -150,6 +151,7 @@ Public Class frmSelect
                         If Not item Is Nothing Then
                             Dim Cols As New Collection
                             item.sboform.Close()
+                            colForms.Remove(pformUID)
                             RaiseEvent SelectCompleted(item.parentformUID, Cols)
                             pbubbleEvent = False
                         End If

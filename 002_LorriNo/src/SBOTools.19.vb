@@ -50,260 +50,253 @@ Partial Public Class SBOTools
                     pWinFormProgressBar.Maximum = vMaxval
                 End If
 
-                Dim drs As DataRow
-                Dim drsLines() As DataRow
-                Dim tbl As System.Data.DataTable = ds.Tables("OUTB")
+                Try
+                    ' Whether the run ends or a refused Add throws, the progress bar is stopped and
+                    ' auto refresh restored in the Finally.
+                    Dim drs As DataRow
+                    Dim drsLines() As DataRow
+                    Dim tbl As System.Data.DataTable = ds.Tables("OUTB")
 
 
-                For Each vableName In ColTablesToCreate
-                    vTableName = "Création de la table utilisateur " & vableName
+                    For Each vableName In ColTablesToCreate
+                        vTableName = "Création de la table utilisateur " & vableName
 
-                    If DoSboUIActions AndAlso pUseB1StatusBar Then
-                        SBOapp.StatusBar.SetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-                    End If
+                        If DoSboUIActions AndAlso pUseB1StatusBar Then
+                            SBOapp.StatusBar.SetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                        End If
 
-                    If Not pWinFormLabel Is Nothing Then
-                        pWinFormLabel.Text = vTableName
-                    End If
+                        If Not pWinFormLabel Is Nothing Then
+                            pWinFormLabel.Text = vTableName
+                        End If
 
-                    ' Every name in ColTablesToCreate must have a row in OUTB. Otherwise the (0)
-                    ' index throws before any DI call.
-                    drs = tbl.Select("TableName='" & Objets.StrClean(vableName) & "'")(0)
+                        ' Every name in ColTablesToCreate must have a row in OUTB. Otherwise the (0)
+                        ' index throws before any DI call.
+                        drs = tbl.Select("TableName='" & Objets.StrClean(vableName) & "'")(0)
 
-                    Dim newTable As SAPbobsCOM.UserTablesMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
+                        Dim newTable As SAPbobsCOM.UserTablesMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
 
-                    newTable.TableName = CType(drs("TableName"), String)
-                    newTable.TableDescription = CType(drs("Descr"), String)
-                    newTable.TableType = CType(drs("ObjectType"), Integer)
-                    ' Only "Y" makes the table archivable. Any other value gives tNO.
-                    newTable.Archivable = IIf(drs("Archivable") = "Y", SAPbobsCOM.BoYesNoEnum.tYES, SAPbobsCOM.BoYesNoEnum.tNO)
-                    Dim ret As Integer = newTable.Add()
-                    ' Add returns 0 on success. Any non-zero code counts as True here and aborts
-                    ' the whole run.
-                    If ret Then
-                        ' The object and the progress bar are released and auto refresh is restored before
-                        ' the throw, as at the end of a full run.
+                        newTable.TableName = CType(drs("TableName"), String)
+                        newTable.TableDescription = CType(drs("Descr"), String)
+                        newTable.TableType = CType(drs("ObjectType"), Integer)
+                        ' Only "Y" makes the table archivable. Any other value gives tNO.
+                        newTable.Archivable = IIf(drs("Archivable") = "Y", SAPbobsCOM.BoYesNoEnum.tYES, SAPbobsCOM.BoYesNoEnum.tNO)
+                        Dim ret As Integer = newTable.Add()
+                        ' Each metadata object is released before the next one is created. The DI API
+                        ' does not accept a new metadata object while a previous one is still
+                        ' referenced.
                         Marshal.ReleaseComObject(newTable)
-                        If B1ProgressBar IsNot Nothing Then B1ProgressBar.Stop() : Marshal.ReleaseComObject(B1ProgressBar)
-                        If vMetaDataAutoRefresh Then SBOapp.MetadataAutoRefresh = True
-                        Throw New Exception("Impossible de créer la table " & vableName & " : " & SBOcomp.GetLastErrorDescription)
-                    End If
-                    ' Each metadata object is released before the next one is created. The DI API
-                    ' does not accept a new metadata object while a previous one is still
-                    ' referenced.
-                    Marshal.ReleaseComObject(newTable)
+                        ' Add returns 0 on success. Any non-zero code counts as True here and aborts
+                        ' the whole run.
+                        If ret Then
+                            Throw New Exception("Impossible de créer la table " & vableName & " : " & SBOcomp.GetLastErrorDescription)
+                        End If
 
-                    vCurVal += 1
-                    If DoSboUIActions AndAlso pUseB1ProgressBar Then
-                        B1ProgressBar.Value = vCurVal
-                    End If
-                    If Not pWinFormProgressBar Is Nothing Then
-                        pWinFormProgressBar.Value = vCurVal
-                    End If
-                Next
-
-
-
-                tbl = ds.Tables("CUFD")
-
-                Dim tbl1 As System.Data.DataTable = ds.Tables("UFD1")
-                tbl1.DefaultView.Sort = "TableID, FieldID, IndexID"
-
-                Dim val
-                Dim curValDesc As String
-                For Each uFieldName In ColFieldsToCreate
-                    vTableName = "Création du champ utilisateur " & uFieldName
-
-                    If DoSboUIActions AndAlso pUseB1StatusBar Then
-                        StatusBarSetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-                    End If
-                    If Not pWinFormLabel Is Nothing Then
-                        pWinFormLabel.Text = vTableName
-                    End If
-
-                    ' Entries are "Table.Alias", split at the first dot, so "ORDR.Zone" gives
-                    ' "ORDR" and "Zone". An entry without a dot throws here.
-                    vableName = uFieldName.Substring(0, uFieldName.IndexOf("."))
-                    uKeyName = uFieldName.Substring(uFieldName.IndexOf(".") + 1)
-
-                    ' There must be exactly one matching CUFD row to use. A missing row throws on
-                    ' (0).
-                    drs = tbl.Select("TableID='" & vableName & "' AND AliasID='" & uKeyName & "'")(0)
-
-                    Dim newUField As SAPbobsCOM.UserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
-
-                    newUField.TableName = drs("TableID")
-                    newUField.Name = drs("AliasID")
-                    newUField.Description = drs("Descr")
-
-                    val = drs("TypeID")
-                    ' A type letter not listed here leaves the field with the object's default
-                    ' type.
-                    If val = "A" Then
-                        newUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
-                    ElseIf val = "D" Then
-                        newUField.Type = SAPbobsCOM.BoFieldTypes.db_Date
-                    ElseIf val = "B" Then
-                        newUField.Type = SAPbobsCOM.BoFieldTypes.db_Float
-                    ElseIf val = "M" Then
-                        newUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
-                    ElseIf val = "N" Then
-                        newUField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
-                    End If
-
-                    curValDesc = Objets.GetStr(drs("EditType"), False)
-                    ' An empty edit type means no subtype. An unknown letter leaves the default
-                    ' subtype.
-                    If curValDesc = "" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_None
-                    ElseIf curValDesc = "?" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Address
-                    ElseIf curValDesc = "Q" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
-                    ElseIf curValDesc = "%" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Percentage
-                    ElseIf curValDesc = "I" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Image
-                    ElseIf curValDesc = "B" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Link
-                    ElseIf curValDesc = "M" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Measurement
-                    ElseIf curValDesc = "#" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Phone
-                    ElseIf curValDesc = "P" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
-                    ElseIf curValDesc = "T" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Time
-                    ElseIf curValDesc = "R" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Rate
-                    ElseIf curValDesc = "S" Then
-                        newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Sum
-                    End If
-
-                    newUField.Size = Objets.GetVal(drs("SizeID"), 0)
-                    newUField.EditSize = Objets.GetVal(drs("EditSize"), 0)
-
-                    If Objets.GetStr(drs("Dflt"), False) <> "" Then
-                        newUField.DefaultValue = Objets.GetStr(drs("Dflt"), False)
-                    End If
-
-
-                    ' Any value other than "N", including an empty one, makes the field mandatory.
-                    If Objets.GetStr(drs("NotNull"), False) <> "N" Then
-                        newUField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
-                    End If
-
-                    If Objets.GetStr(drs("RTable"), False) <> "" Then
-                        newUField.LinkedTable = Objets.GetStr(drs("RTable"), False)
-                    End If
-
-                    ' Valid values are matched on TableID and the numeric FieldID. The FieldID is
-                    ' not quoted in the filter.
-                    Dim vFilter As String = _
-                        "TableID='" + drs("TableID") + "' AND FieldID=" + Objets.GetVal(drs("FieldID"), 0).ToString
-                    drsLines = tbl1.Select(vFilter)
-
-
-                    Dim z As Integer
-                    ' The ValidValues collection already holds one current entry. Add is called
-                    ' only between rows so that no empty trailing value is sent. For example, 3
-                    ' rows lead to 2 Add calls. With no rows, the field gets no valid values.
-                    For z = 0 To drsLines.Length - 1
-                        newUField.ValidValues.Value = drsLines(z)("FldValue")
-                        newUField.ValidValues.Description = drsLines(z)("Descr")
-                        If z < drsLines.Length - 1 Then
-                            newUField.ValidValues.Add
+                        vCurVal += 1
+                        If DoSboUIActions AndAlso pUseB1ProgressBar Then
+                            B1ProgressBar.Value = vCurVal
+                        End If
+                        If Not pWinFormProgressBar Is Nothing Then
+                            pWinFormProgressBar.Value = vCurVal
                         End If
                     Next
 
-                    Dim ret As Integer = newUField.Add()
 
-                    If ret Then
+
+                    tbl = ds.Tables("CUFD")
+
+                    Dim tbl1 As System.Data.DataTable = ds.Tables("UFD1")
+                    tbl1.DefaultView.Sort = "TableID, FieldID, IndexID"
+
+                    Dim val
+                    Dim curValDesc As String
+                    For Each uFieldName In ColFieldsToCreate
+                        vTableName = "Création du champ utilisateur " & uFieldName
+
+                        If DoSboUIActions AndAlso pUseB1StatusBar Then
+                            StatusBarSetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                        End If
+                        If Not pWinFormLabel Is Nothing Then
+                            pWinFormLabel.Text = vTableName
+                        End If
+
+                        ' Entries are "Table.Alias", split at the first dot, so "ORDR.Zone" gives
+                        ' "ORDR" and "Zone". An entry without a dot throws here.
+                        vableName = uFieldName.Substring(0, uFieldName.IndexOf("."))
+                        uKeyName = uFieldName.Substring(uFieldName.IndexOf(".") + 1)
+
+                        ' There must be exactly one matching CUFD row to use. A missing row throws on
+                        ' (0).
+                        drs = tbl.Select("TableID='" & vableName & "' AND AliasID='" & uKeyName & "'")(0)
+
+                        Dim newUField As SAPbobsCOM.UserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
+
+                        newUField.TableName = drs("TableID")
+                        newUField.Name = drs("AliasID")
+                        newUField.Description = drs("Descr")
+
+                        val = drs("TypeID")
+                        ' A type letter not listed here leaves the field with the object's default
+                        ' type.
+                        If val = "A" Then
+                            newUField.Type = SAPbobsCOM.BoFieldTypes.db_Alpha
+                        ElseIf val = "D" Then
+                            newUField.Type = SAPbobsCOM.BoFieldTypes.db_Date
+                        ElseIf val = "B" Then
+                            newUField.Type = SAPbobsCOM.BoFieldTypes.db_Float
+                        ElseIf val = "M" Then
+                            newUField.Type = SAPbobsCOM.BoFieldTypes.db_Memo
+                        ElseIf val = "N" Then
+                            newUField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
+                        End If
+
+                        curValDesc = Objets.GetStr(drs("EditType"), False)
+                        ' An empty edit type means no subtype. An unknown letter leaves the default
+                        ' subtype.
+                        If curValDesc = "" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_None
+                        ElseIf curValDesc = "?" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Address
+                        ElseIf curValDesc = "Q" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
+                        ElseIf curValDesc = "%" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Percentage
+                        ElseIf curValDesc = "I" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Image
+                        ElseIf curValDesc = "B" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Link
+                        ElseIf curValDesc = "M" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Measurement
+                        ElseIf curValDesc = "#" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Phone
+                        ElseIf curValDesc = "P" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
+                        ElseIf curValDesc = "T" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Time
+                        ElseIf curValDesc = "R" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Rate
+                        ElseIf curValDesc = "S" Then
+                            newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Sum
+                        End If
+
+                        newUField.Size = Objets.GetVal(drs("SizeID"), 0)
+                        newUField.EditSize = Objets.GetVal(drs("EditSize"), 0)
+
+                        If Objets.GetStr(drs("Dflt"), False) <> "" Then
+                            newUField.DefaultValue = Objets.GetStr(drs("Dflt"), False)
+                        End If
+
+
+                        ' Any value other than "N", including an empty one, makes the field mandatory.
+                        If Objets.GetStr(drs("NotNull"), False) <> "N" Then
+                            newUField.Mandatory = SAPbobsCOM.BoYesNoEnum.tYES
+                        End If
+
+                        If Objets.GetStr(drs("RTable"), False) <> "" Then
+                            newUField.LinkedTable = Objets.GetStr(drs("RTable"), False)
+                        End If
+
+                        ' Valid values are matched on TableID and the numeric FieldID. The FieldID is
+                        ' not quoted in the filter.
+                        Dim vFilter As String = _
+                            "TableID='" + drs("TableID") + "' AND FieldID=" + Objets.GetVal(drs("FieldID"), 0).ToString
+                        drsLines = tbl1.Select(vFilter)
+
+
+                        Dim z As Integer
+                        ' The ValidValues collection already holds one current entry. Add is called
+                        ' only between rows so that no empty trailing value is sent. For example, 3
+                        ' rows lead to 2 Add calls. With no rows, the field gets no valid values.
+                        For z = 0 To drsLines.Length - 1
+                            newUField.ValidValues.Value = drsLines(z)("FldValue")
+                            newUField.ValidValues.Description = drsLines(z)("Descr")
+                            If z < drsLines.Length - 1 Then
+                                newUField.ValidValues.Add
+                            End If
+                        Next
+
+                        Dim ret As Integer = newUField.Add()
+
                         Marshal.ReleaseComObject(newUField)
-                        If B1ProgressBar IsNot Nothing Then B1ProgressBar.Stop() : Marshal.ReleaseComObject(B1ProgressBar)
-                        If vMetaDataAutoRefresh Then SBOapp.MetadataAutoRefresh = True
-                        Throw New Exception("Impossible de créer le champ " & uFieldName & " : " & SBOcomp.GetLastErrorDescription)
-                    End If
-                    Marshal.ReleaseComObject(newUField)
+                        If ret Then
+                            Throw New Exception("Impossible de créer le champ " & uFieldName & " : " & SBOcomp.GetLastErrorDescription)
+                        End If
 
-                    vCurVal += 1
-                    If DoSboUIActions AndAlso pUseB1ProgressBar Then
-                        B1ProgressBar.Value = vCurVal
-                    End If
-                    If Not pWinFormProgressBar Is Nothing Then
-                        pWinFormProgressBar.Value = vCurVal
-                    End If
-                Next
-                tbl = ds.Tables("OUKD")
-                tbl1 = ds.Tables("UKD1")
-                tbl1.DefaultView.Sort = "TableName, KeyID, SubKeyID"
-                For Each uKeyName In ColIndexsToCreate
-                    vTableName = "Création de l'index utilisateur " & uKeyName
-                    If DoSboUIActions AndAlso pUseB1StatusBar Then
-                        StatusBarSetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
-                    End If
-                    If Not pWinFormLabel Is Nothing Then
-                        pWinFormLabel.Text = vTableName
-                    End If
-
-                    ' Entries are "Table.KeyName". vTableName is reused here to hold the key name.
-                    vableName = uKeyName.Substring(0, uKeyName.IndexOf("."))
-                    vTableName = uKeyName.Substring(uKeyName.IndexOf(".") + 1)
-
-                    drs = tbl.Select("TableName='" & vableName & "' AND KeyName='" & vTableName & "'")(0)
-
-                    Dim oUserKeysMD As SAPbobsCOM.UserKeysMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserKeys)
-
-                    ' The table name is upper-cased for the DI object, but the OUKD lookup above
-                    ' uses it as given.
-                    oUserKeysMD.TableName = vableName.ToUpper
-                    oUserKeysMD.KeyName = CType(vTableName, String)
-                    oUserKeysMD.Unique = IIf(drs("UniqueKey") = "Y", SAPbobsCOM.BoYesNoEnum.tYES, SAPbobsCOM.BoYesNoEnum.tNO)
-
-                    Dim vFilter As String = "TableName='" + drs("TableName") + "' AND KeyID=" + Objets.GetVal(drs("KeyID"), 0).ToString
-                    drsLines = tbl1.Select(vFilter)
-                    Dim z As Integer
-                    ' Same pattern as valid values: one ColAlias per UKD1 row, with Add only
-                    ' between rows.
-                    For z = 0 To drsLines.Length - 1
-                        oUserKeysMD.Elements.ColumnAlias = CType(drsLines(z)("ColAlias"), String)
-                        If z < drsLines.Length - 1 Then
-                            oUserKeysMD.Elements.Add()
+                        vCurVal += 1
+                        If DoSboUIActions AndAlso pUseB1ProgressBar Then
+                            B1ProgressBar.Value = vCurVal
+                        End If
+                        If Not pWinFormProgressBar Is Nothing Then
+                            pWinFormProgressBar.Value = vCurVal
                         End If
                     Next
+                    tbl = ds.Tables("OUKD")
+                    tbl1 = ds.Tables("UKD1")
+                    tbl1.DefaultView.Sort = "TableName, KeyID, SubKeyID"
+                    For Each uKeyName In ColIndexsToCreate
+                        vTableName = "Création de l'index utilisateur " & uKeyName
+                        If DoSboUIActions AndAlso pUseB1StatusBar Then
+                            StatusBarSetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                        End If
+                        If Not pWinFormLabel Is Nothing Then
+                            pWinFormLabel.Text = vTableName
+                        End If
 
-                    Dim ret As Integer = oUserKeysMD.Add
+                        ' Entries are "Table.KeyName". vTableName is reused here to hold the key name.
+                        vableName = uKeyName.Substring(0, uKeyName.IndexOf("."))
+                        vTableName = uKeyName.Substring(uKeyName.IndexOf(".") + 1)
 
-                    If ret Then
+                        drs = tbl.Select("TableName='" & vableName & "' AND KeyName='" & vTableName & "'")(0)
+
+                        Dim oUserKeysMD As SAPbobsCOM.UserKeysMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserKeys)
+
+                        ' The table name is upper-cased for the DI object, but the OUKD lookup above
+                        ' uses it as given.
+                        oUserKeysMD.TableName = vableName.ToUpper
+                        oUserKeysMD.KeyName = CType(vTableName, String)
+                        oUserKeysMD.Unique = IIf(drs("UniqueKey") = "Y", SAPbobsCOM.BoYesNoEnum.tYES, SAPbobsCOM.BoYesNoEnum.tNO)
+
+                        Dim vFilter As String = "TableName='" + drs("TableName") + "' AND KeyID=" + Objets.GetVal(drs("KeyID"), 0).ToString
+                        drsLines = tbl1.Select(vFilter)
+                        Dim z As Integer
+                        ' Same pattern as valid values: one ColAlias per UKD1 row, with Add only
+                        ' between rows.
+                        For z = 0 To drsLines.Length - 1
+                            oUserKeysMD.Elements.ColumnAlias = CType(drsLines(z)("ColAlias"), String)
+                            If z < drsLines.Length - 1 Then
+                                oUserKeysMD.Elements.Add()
+                            End If
+                        Next
+
+                        Dim ret As Integer = oUserKeysMD.Add
+
                         Marshal.ReleaseComObject(oUserKeysMD)
-                        If B1ProgressBar IsNot Nothing Then B1ProgressBar.Stop() : Marshal.ReleaseComObject(B1ProgressBar)
-                        If vMetaDataAutoRefresh Then SBOapp.MetadataAutoRefresh = True
-                        Throw New Exception("Impossible de créer l'index " & uKeyName & " : " & SBOcomp.GetLastErrorDescription)
-                    End If
-                    Marshal.ReleaseComObject(oUserKeysMD)
+                        If ret Then
+                            Throw New Exception("Impossible de créer l'index " & uKeyName & " : " & SBOcomp.GetLastErrorDescription)
+                        End If
 
-                    vCurVal += 1
+                        vCurVal += 1
+                        If DoSboUIActions AndAlso pUseB1ProgressBar Then
+                            B1ProgressBar.Value = vCurVal
+                        End If
+                        If Not pWinFormProgressBar Is Nothing Then
+                            pWinFormProgressBar.Value = vCurVal
+                        End If
+
+                    Next
+                Finally
                     If DoSboUIActions AndAlso pUseB1ProgressBar Then
-                        B1ProgressBar.Value = vCurVal
+                        ' The bar is stopped before release so the status bar does not keep showing
+                        ' it.
+                        B1ProgressBar.Stop()
+                        Marshal.ReleaseComObject(B1ProgressBar)
                     End If
-                    If Not pWinFormProgressBar Is Nothing Then
-                        pWinFormProgressBar.Value = vCurVal
+                    If DoSboUIActions Then
+                        ' If auto refresh was off on entry, it is left off here.
+                        If vMetaDataAutoRefresh Then
+                            SBOapp.MetadataAutoRefresh = vMetaDataAutoRefresh
+                        End If
                     End If
-
-                Next
-
-                If DoSboUIActions AndAlso pUseB1ProgressBar Then
-                    ' The bar is stopped before release so the status bar does not keep showing
-                    ' it.
-                    B1ProgressBar.Stop()
-                    Marshal.ReleaseComObject(B1ProgressBar)
-                End If
-                If DoSboUIActions Then
-                    ' If auto refresh was off on entry, it is left off here.
-                    If vMetaDataAutoRefresh Then
-                        SBOapp.MetadataAutoRefresh = vMetaDataAutoRefresh
-                    End If
-                End If
+                End Try
             End Sub
 
             ''' <summary>

@@ -101,11 +101,8 @@ Partial Public Class SBOTools
                         AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Update : ret=" & Ret.ToString, BoLogsSeverity.logMidinf)
                     End If
                     ' A non-zero result is the DI API error code, returned as is. The correction
-                    ' step is skipped, and a transaction this method started is rolled back.
+                    ' step is skipped, and a transaction this method started is rolled back below.
                     If Ret <> 0 Then
-                        If TransStarted AndAlso SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
-                        ReleaseComObject(oDoc_ini)
-                        ReleaseComObject(oDoc)
                         Return Ret
                     End If
 
@@ -147,24 +144,19 @@ Partial Public Class SBOTools
                         Ret = oDoc.Update()
                         If Ret <> 0 Then
                             oDoc.SaveXML(System.Environment.GetEnvironmentVariable("TEMP") & "\errdoc.xml")
-                            If TransStarted AndAlso SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
-                            ReleaseComObject(oDoc_ini)
-                            ReleaseComObject(oDoc)
                             Return Ret
                         End If
                     End If
                     If TransStarted Then
                         SBOcomp.EndTransaction(BoWfTransOpt.wf_Commit)
                     End If
-
+                    Return Ret
+                Finally
+                    ' A refused Add or Update, or any exception (which goes on to the caller), rolls
+                    ' back the transaction this method started and that is still open.
+                    If TransStarted AndAlso SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
                     If Not oDoc_ini Is Nothing Then ReleaseComObject(oDoc_ini)
                     If Not oDoc Is Nothing Then ReleaseComObject(oDoc)
-                    Return Ret
-                Catch ex As Exception
-                    ' Any exception rolls back the transaction this method started and is rethrown
-                    ' to the caller.
-                    If TransStarted AndAlso SBOcomp.InTransaction Then SBOcomp.EndTransaction(BoWfTransOpt.wf_RollBack)
-                    Throw
                 End Try
             End Function
 

@@ -171,6 +171,13 @@ Public Class ADOTools
     ''' Background_Execute_Return and LastErrorString.
     ''' </summary>
     Public Shared Background_Execute As New Delegate_Background_Execute(AddressOf Proc_Background_Execute)
+    ''' <summary>Waits for the background insert in flight, if any; True when it failed.</summary>
+    Private Shared Function Background_Execute_Failed() As Boolean
+        While Background_Execute_Return = enBackground_Execute_Return.Running
+            Application.DoEvents()
+        End While
+        Return Background_Execute_Return = enBackground_Execute_Return.Failed
+    End Function
 
     ''' <summary>
     ''' Copies a table row by row as literal INSERT statements. "*" reuses the source name, and
@@ -395,10 +402,7 @@ Public Class ADOTools
             SkipInsertIntoCols = True
             ' In background mode the previous row's insert is awaited before SqlInsert moves on, so
             ' its failure reaches GestionErreur with its own statement.
-            While Background_Execute_Return = enBackground_Execute_Return.Running
-                Application.DoEvents()
-            End While
-            If Background_Execute_Return = enBackground_Execute_Return.Failed Then Throw New Exception(LastErrorString)
+            If Background_Execute_Failed() Then Throw New Exception(LastErrorString)
             ' Drops the trailing comma of the last value before closing the parenthesis.
             SqlInsert = SqlRequest & sbTextSQL.ToString(0, sbTextSQL.Length - 1) & ")"
 
@@ -418,10 +422,7 @@ Public Class ADOTools
             ADOrs.MoveNext()
         End While
         ' The last background insert is awaited before the copy counts as done.
-        While Background_Execute_Return = enBackground_Execute_Return.Running
-            Application.DoEvents()
-        End While
-        If Background_Execute_Return = enBackground_Execute_Return.Failed Then Throw New Exception(LastErrorString)
+        If Background_Execute_Failed() Then Throw New Exception(LastErrorString)
         ADOrs.Close()
         CopyTable = True
         Exit Function
@@ -708,10 +709,7 @@ GestionErreur:
                 ' At most one background insert is in flight: each row waits for the previous one.
                 ' A failure stops the load, but the message shows the statement about to be queued
                 ' rather than the one that failed.
-                While Background_Execute_Return = enBackground_Execute_Return.Running
-                    Application.DoEvents()
-                End While
-                If Background_Execute_Return = enBackground_Execute_Return.Failed Then
+                If Background_Execute_Failed() Then
                     Throw New Exception(LastErrorString & vbCrLf & _
                         "LastInsert : " & ErrorSourceInfo)
                 End If
@@ -722,10 +720,7 @@ GestionErreur:
             Next
             ' Wait for the last queued insert before closing and committing, so the commit covers
             ' every row.
-            While Background_Execute_Return = enBackground_Execute_Return.Running
-                Application.DoEvents()
-            End While
-            If Background_Execute_Return = enBackground_Execute_Return.Failed Then
+            If Background_Execute_Failed() Then
                 Throw New Exception(LastErrorString & vbCrLf & _
                     "LastInsert : " & ErrorSourceInfo)
             End If

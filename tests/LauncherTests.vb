@@ -150,16 +150,22 @@ Public Class LauncherTests
         End Try
     End Sub
 
-    <Fact>
-    Public Sub UpdateSharedDirectory_ManagerBacksUpThenCopiesAfterConfirmation()
+    ''' <summary>Connects as the manager; the share pShr, in version 1.0, holds the folder Docs and a.dll
+    ''' "old", the build pBuild a.dll "new".</summary>
+    Private Shared Sub ShareInVersion1(pShr As String, pBuild As String)
         Environment.SetEnvironmentVariable("SBO_COMPANY_DB", "i15_launcher")
         Assert.True(SBOTools.Connect("i15"), SBOTools.LastErrorString)
+        Directory.CreateDirectory(Path.Combine(pShr, "Docs"))
+        Directory.CreateDirectory(pBuild)
+        File.WriteAllText(Path.Combine(pShr, App & ".ver"), "1.0")
+        File.WriteAllText(Path.Combine(pShr, "a.dll"), "old")
+        File.WriteAllText(Path.Combine(pBuild, "a.dll"), "new")
+    End Sub
+
+    <Fact>
+    Public Sub UpdateSharedDirectory_ManagerBacksUpThenCopiesAfterConfirmation()
         Dim shr = Path.Combine(Work, "shr"), build = Path.Combine(Work, "build")
-        Directory.CreateDirectory(Path.Combine(shr, "Docs"))
-        Directory.CreateDirectory(build)
-        File.WriteAllText(Path.Combine(shr, App & ".ver"), "1.0")
-        File.WriteAllText(Path.Combine(shr, "a.dll"), "old")
-        File.WriteAllText(Path.Combine(build, "a.dll"), "new")
+        ShareInVersion1(shr, build)
         File.WriteAllText(Path.Combine(build, "b.dll"), "new")
         Dim out = Console.Out, said As New StringWriter
         Console.SetOut(said)
@@ -180,14 +186,8 @@ Public Class LauncherTests
 
     <Fact>
     Public Sub UpdateSharedDirectory_RetriedAfterAFailure_KeepsTheBackupAndUpdates()
-        Environment.SetEnvironmentVariable("SBO_COMPANY_DB", "i15_launcher")
-        Assert.True(SBOTools.Connect("i15"), SBOTools.LastErrorString)
         Dim shr = Path.Combine(Work, "shr"), build = Path.Combine(Work, "build")
-        Directory.CreateDirectory(Path.Combine(shr, "Docs"))
-        Directory.CreateDirectory(build)
-        File.WriteAllText(Path.Combine(shr, App & ".ver"), "1.0")
-        File.WriteAllText(Path.Combine(shr, "a.dll"), "old")
-        File.WriteAllText(Path.Combine(build, "a.dll"), "new")
+        ShareInVersion1(shr, build)
         Dim out = Console.Out, boxes As New List(Of String)
         Console.SetOut(New StringWriter)
         Try

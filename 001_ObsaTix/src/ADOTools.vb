@@ -252,7 +252,7 @@ Public Class ADOTools
                 For pos = 0 To Nb_Col
                     ' Binary fields (types 128, 204 and 205) are left out here and in the INSERT loop
                     ' alike, so the CREATE and the INSERT column lists match.
-                    If ADOrs.Fields(pos).Type <> 128 And ADOrs.Fields(pos).Type <> 204 And ADOrs.Fields(pos).Type <> 205 _
+                    If ADOrs.Fields(pos).Type <> ADODB.DataTypeEnum.adBinary And ADOrs.Fields(pos).Type <> ADODB.DataTypeEnum.adVarBinary And ADOrs.Fields(pos).Type <> ADODB.DataTypeEnum.adLongVarBinary _
                         Then
                         ' An empty cleaned name skips the column both here and in the INSERT loop,
                         ' for the same reason.
@@ -274,13 +274,13 @@ Public Class ADOTools
                                     Else
                                         chaineType = chaineType & " varchar(" & Str(Objets.Min(ADOrs.Fields(pos).DefinedSize, 8000)) & ")"
                                     End If
-                                Case ADODB.DataTypeEnum.adDate, 133, 134, 135
+                                Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime, ADODB.DataTypeEnum.adDBTimeStamp
                                     If ModeCompatibilite = "Access" Then
                                         chaineType = chaineType & " date"
                                     Else
                                         chaineType = chaineType & " smalldatetime"
                                     End If
-                                Case ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adInteger, 16, 17, 18, 19, 20, 21
+                                Case ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adTinyInt, 17, 18, 19, ADODB.DataTypeEnum.adBigInt, 21
                                     chaineType = chaineType & " integer"
                                 Case ADODB.DataTypeEnum.adSingle, ADODB.DataTypeEnum.adDouble, ADODB.DataTypeEnum.adVarNumeric, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adDecimal
                                     If ModeCompatibilite = "Access" Then
@@ -324,7 +324,7 @@ Public Class ADOTools
             sbTextSQL.Remove(0, sbTextSQL.Length)
             sbTextSQL.Append(") VALUES (")
             For pos = 0 To Nb_Col
-                If ADOrs.Fields(pos).Type <> 128 And ADOrs.Fields(pos).Type <> 204 And ADOrs.Fields(pos).Type <> 205 Then
+                If ADOrs.Fields(pos).Type <> ADODB.DataTypeEnum.adBinary And ADOrs.Fields(pos).Type <> ADODB.DataTypeEnum.adVarBinary And ADOrs.Fields(pos).Type <> ADODB.DataTypeEnum.adLongVarBinary Then
                     NomCol = Objets.CleanNomChamp(ADOrs.Fields(pos).Name)
                     If NomCol.Length > 0 Then
                         If SkipInsertIntoCols = False Then
@@ -344,7 +344,7 @@ Public Class ADOTools
                                     sbTextSQL.Append(ADOrs.Fields(pos).Value.Replace("'", "''"))
                                     sbTextSQL.Append("',")
                                 End If
-                            Case ADODB.DataTypeEnum.adDate, 133, 134, 135
+                            Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime, ADODB.DataTypeEnum.adDBTimeStamp
                                 If IsDBNull(ADOrs.Fields(pos).Value) Then
                                     sbTextSQL.Append("NULL,")
                                 Else
@@ -361,7 +361,7 @@ Public Class ADOTools
                                 End If
                             ' A null number is written as 0, not NULL. Str always uses a period as
                             ' decimal separator whatever the culture.
-                            Case 2, 3, 16, 17, 18, 19, 20, 21, ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adVarNumeric
+                            Case ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adTinyInt, 17, 18, 19, ADODB.DataTypeEnum.adBigInt, 21, ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adVarNumeric
                                 If IsDBNull(ADOrs.Fields(pos).Value) Then
                                     sbTextSQL.Append("0,")
                                 Else
@@ -628,7 +628,7 @@ GestionErreur:
                     Select Case (ADOrs.Fields(Champ).Type)
                         ' Dates are quoted in the delete key, while the insert decides date
                         ' quoting separately below.
-                        Case 200, 129, 201, 203, 202, 130, 8192, ADODB.DataTypeEnum.adBSTR, 135, 205, 138, 204, ADODB.DataTypeEnum.adVariant, ADODB.DataTypeEnum.adDate, 133, 134
+                        Case ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adLongVarWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adWChar, 8192, ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adDBTimeStamp, ADODB.DataTypeEnum.adLongVarBinary, 138, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adVariant, ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime
                             Row_Where_Delete_key(pos) = Row_Where_Delete_key(pos) & "'"
                             Row_Where_Delete_Value(pos) = "'"
                         Case Else
@@ -664,7 +664,7 @@ GestionErreur:
                 For pos2 = 1 To colonnes.Count
                     Champ = colonnes.Item(pos2)
                     Select Case (ADOrs.Fields(Champ).Type)
-                        Case 200, 129, 201, 203, 202, 130, 8192, ADODB.DataTypeEnum.adBSTR, 135, 205, 138, 204, ADODB.DataTypeEnum.adVariant
+                        Case ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adLongVarWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adWChar, 8192, ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adDBTimeStamp, ADODB.DataTypeEnum.adLongVarBinary, 138, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adVariant
                             Try
                                 sbTextSQL.Append("'")
                                 sbTextSQL.Append(Objets.StrClean(ListeLignes(pos).Item(Champ).ToString))
@@ -674,7 +674,7 @@ GestionErreur:
                                 ' value becomes an empty string literal.
                                 sbTextSQL.Append("',")
                             End Try
-                        Case ADODB.DataTypeEnum.adDate, 133, 134
+                        Case ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime
                             Try
                                 Dim DateTraitment As String
                                 DateTraitment = Objets.StrClean(ListeLignes(pos).Item(Champ).ToString)

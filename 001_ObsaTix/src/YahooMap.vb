@@ -39,7 +39,7 @@ Public Class YahooMap
         ' With no resolver, parsing never fetches external DTDs or entities.
         MyXML.XmlResolver = Nothing
 
-        Dim myUri As String
+        Dim myXMLString As String
         ' The address is URL-encoded so that spaces and & do not break the query; "1 rue X"
         ' becomes "1+rue+X".
         Dim myHttpWebRequest As HttpWebRequest = Net.WebRequest.Create("http://where.yahooapis.com/geocode?q=" & HttpUtility.UrlEncode(pAdresse))
@@ -51,12 +51,12 @@ Public Class YahooMap
         ' The body is always decoded as ISO-8859-1, whatever the response header says.
         Dim LStreamReader As StreamReader = New StreamReader(LHttpWebResponse.GetResponseStream(), System.Text.Encoding.GetEncoding("iso-8859-1"))
 
-        myUri = LStreamReader.ReadToEnd().Trim()
+        myXMLString = LStreamReader.ReadToEnd().Trim()
         LStreamReader.Close()
         LHttpWebResponse.Close()
 
         ' Text that is not well-formed XML throws an XmlException here.
-        MyXML.InnerXml = myUri
+        MyXML.InnerXml = myXMLString
 
         Return MyXML
 

@@ -26,11 +26,11 @@ Public Class clsChrono
 
     ReadOnly Property Value() As Long
         Get
-            Dim _length As DateTime = Date.Now
+            Dim _end As DateTime = Date.Now
             If _Stopped Then
-                _length = _StopTime
+                _end = _StopTime
             End If
-            Dim rep As Long = _length.Ticks - _StartTime.Ticks
+            Dim rep As Long = _end.Ticks - _StartTime.Ticks
             ' With AutoReset each read restarts timing, so the next read covers only the time
             ' since this one.
             If _AutoReset Then Start()

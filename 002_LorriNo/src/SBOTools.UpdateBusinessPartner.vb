@@ -26,8 +26,8 @@ Partial Public Class SBOTools
 
             ObjN = "BusinessPartners"
 
-            ObjN2 = DirectCast(pBP2, BusinessPartners).CardCode
-            ObjN1 = DirectCast(pBP1, BusinessPartners).CardCode
+            ObjN2 = pBP2.CardCode
+            ObjN1 = pBP1.CardCode
             dFirst = Now
             dLast = Now
             exc = New ArrayList()
@@ -38,11 +38,11 @@ Partial Public Class SBOTools
             End If
 
             'mise à jour du type de partenaire
-            If DirectCast(pBP1, BusinessPartners).CardType <> DirectCast(pBP2, BusinessPartners).CardType Then
-                DirectCast(pBP2, BusinessPartners).CardType = DirectCast(pBP1, BusinessPartners).CardType
+            If pBP1.CardType <> pBP2.CardType Then
+                pBP2.CardType = pBP1.CardType
 
                 ' The partner type is saved on its own before any sub-object is copied.
-                If DirectCast(pBP2, BusinessPartners).Update() <> 0 Then
+                If pBP2.Update() <> 0 Then
                     LastErrorNum = -1
                     LastErrorString = "Echec de la mise à jour du type du partenaire"
                     Exit Sub
@@ -88,58 +88,58 @@ Partial Public Class SBOTools
                         Select Case p.Name
                             Case "ContactEmployees"
                                 ' The main contact is copied together with the contact lines.
-                                DirectCast(pBP2, BusinessPartners).ContactPerson = DirectCast(pBP1, BusinessPartners).ContactPerson
-                                DirectCast(DirectCast(pBP1, BusinessPartners).ContactEmployees, ContactEmployees).SetCurrentLine(0)
+                                pBP2.ContactPerson = pBP1.ContactPerson
+                                pBP1.ContactEmployees.SetCurrentLine(0)
                                 ' When the source has fewer contacts than the destination, or its
                                 ' first contact has an empty name, the destination list is cut
                                 ' down. This only runs when SBOcomp.Version is above 800200.
                                 ' Example: with 2 source contacts and 5 destination contacts, i is
                                 ' 1, so the last line is deleted until the destination holds 2.
-                                If (DirectCast(DirectCast(pBP1, BusinessPartners).ContactEmployees, ContactEmployees).Count < DirectCast(DirectCast(pBP2, BusinessPartners).ContactEmployees, ContactEmployees).Count Or DirectCast(DirectCast(pBP1, BusinessPartners).ContactEmployees, ContactEmployees).Name = "") And SBOcomp.Version > 800200 Then
-                                    Dim i As Integer = DirectCast(DirectCast(pBP1, BusinessPartners).ContactEmployees, ContactEmployees).Count - 1
-                                    While i <> DirectCast(DirectCast(pBP2, BusinessPartners).ContactEmployees, ContactEmployees).Count - 1
+                                If (pBP1.ContactEmployees.Count < pBP2.ContactEmployees.Count Or pBP1.ContactEmployees.Name = "") And SBOcomp.Version > 800200 Then
+                                    Dim i As Integer = pBP1.ContactEmployees.Count - 1
+                                    While i <> pBP2.ContactEmployees.Count - 1
 
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).ContactEmployees, ContactEmployees).SetCurrentLine(DirectCast(DirectCast(pBP2, BusinessPartners).ContactEmployees, ContactEmployees).Count - 1)
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).ContactEmployees, ContactEmployees).Delete()
+                                        pBP2.ContactEmployees.SetCurrentLine(pBP2.ContactEmployees.Count - 1)
+                                        pBP2.ContactEmployees.Delete()
 
                                     End While
-                                    DirectCast(DirectCast(pBP1, BusinessPartners).ContactEmployees, ContactEmployees).SetCurrentLine(0)
+                                    pBP1.ContactEmployees.SetCurrentLine(0)
                                     ' An empty name on the first source line is treated as "no
                                     ' contacts", so the remaining first destination line is
                                     ' deleted too.
-                                    If DirectCast(DirectCast(pBP1, BusinessPartners).ContactEmployees, ContactEmployees).Name = "" Then
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).ContactEmployees, ContactEmployees).SetCurrentLine(0)
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).ContactEmployees, ContactEmployees).Delete()
+                                    If pBP1.ContactEmployees.Name = "" Then
+                                        pBP2.ContactEmployees.SetCurrentLine(0)
+                                        pBP2.ContactEmployees.Delete()
                                     End If
                                 End If
                             Case "Addresses"
                                 ' The default ship-to and bill-to names are copied together with
                                 ' the addresses.
-                                DirectCast(pBP2, BusinessPartners).ShipToDefault = DirectCast(pBP1, BusinessPartners).ShipToDefault
-                                DirectCast(pBP2, BusinessPartners).BilltoDefault = DirectCast(pBP1, BusinessPartners).BilltoDefault
-                                DirectCast(DirectCast(pBP1, BusinessPartners).Addresses, BPAddresses).SetCurrentLine(0)
+                                pBP2.ShipToDefault = pBP1.ShipToDefault
+                                pBP2.BilltoDefault = pBP1.BilltoDefault
+                                pBP1.Addresses.SetCurrentLine(0)
                                 ' The same trimming as for contacts, keyed on AddressName.
                                 ' Example: with 1 source address and 3 destination addresses, two
                                 ' are deleted.
-                                If (DirectCast(DirectCast(pBP1, BusinessPartners).Addresses, BPAddresses).Count < DirectCast(DirectCast(pBP2, BusinessPartners).Addresses, BPAddresses).Count Or DirectCast(DirectCast(pBP1, BusinessPartners).Addresses, BPAddresses).AddressName = "") And SBOcomp.Version > 800200 Then
-                                    Dim i As Integer = DirectCast(DirectCast(pBP1, BusinessPartners).Addresses, BPAddresses).Count - 1
-                                    While i <> DirectCast(DirectCast(pBP2, BusinessPartners).Addresses, BPAddresses).Count - 1
+                                If (pBP1.Addresses.Count < pBP2.Addresses.Count Or pBP1.Addresses.AddressName = "") And SBOcomp.Version > 800200 Then
+                                    Dim i As Integer = pBP1.Addresses.Count - 1
+                                    While i <> pBP2.Addresses.Count - 1
 
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).Addresses, BPAddresses).SetCurrentLine(DirectCast(DirectCast(pBP2, BusinessPartners).Addresses, BPAddresses).Count - 1)
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).Addresses, BPAddresses).Delete()
+                                        pBP2.Addresses.SetCurrentLine(pBP2.Addresses.Count - 1)
+                                        pBP2.Addresses.Delete()
 
                                     End While
-                                    DirectCast(DirectCast(pBP1, BusinessPartners).Addresses, BPAddresses).SetCurrentLine(0)
-                                    If DirectCast(DirectCast(pBP1, BusinessPartners).Addresses, BPAddresses).AddressName = "" Then
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).Addresses, BPAddresses).SetCurrentLine(0)
-                                        DirectCast(DirectCast(pBP2, BusinessPartners).Addresses, BPAddresses).Delete()
+                                    pBP1.Addresses.SetCurrentLine(0)
+                                    If pBP1.Addresses.AddressName = "" Then
+                                        pBP2.Addresses.SetCurrentLine(0)
+                                        pBP2.Addresses.Delete()
                                     End If
                                 End If
 
                             Case "BPPaymentMethods"
-                                DirectCast(pBP2, BusinessPartners).PeymentMethodCode = DirectCast(pBP1, BusinessPartners).PeymentMethodCode
-                                DirectCast(pBP2, BusinessPartners).PaymentBlock = DirectCast(pBP1, BusinessPartners).PaymentBlock
-                                DirectCast(pBP2, BusinessPartners).PaymentBlockDescription = DirectCast(pBP1, BusinessPartners).PaymentBlockDescription
+                                pBP2.PeymentMethodCode = pBP1.PeymentMethodCode
+                                pBP2.PaymentBlock = pBP1.PaymentBlock
+                                pBP2.PaymentBlockDescription = pBP1.PaymentBlockDescription
                         End Select
 
                     Catch ex As Exception
@@ -151,7 +151,7 @@ Partial Public Class SBOTools
                     End If
                     CleanBP(pBP2)
                     dLast = Now
-                    If DirectCast(pBP2, BusinessPartners).Update() <> 0 Then
+                    If pBP2.Update() <> 0 Then
                         LastErrorNum = -1
                         LastErrorString = "Echec de la mise à jour du sous objet " + p.PropertyType.ToString.Substring("SAPbobsCOM.".Length)
                         Exit Sub
@@ -173,20 +173,20 @@ Partial Public Class SBOTools
                 ' The loop runs once per source bank account and does nothing when there are none.
                 ' Each pass copies the first line that differs (BPCode is the destination's own and
                 ' is not copied), then saves and reloads pBP2.
-                For i As Integer = 1 To DirectCast(pBP1, BusinessPartners).BPBankAccounts.Count
-                    SubObjt1 = DirectCast(pBP1, BusinessPartners).BPBankAccounts
-                    SubObjt2 = DirectCast(pBP2, BusinessPartners).BPBankAccounts
+                For i As Integer = 1 To pBP1.BPBankAccounts.Count
+                    SubObjt1 = pBP1.BPBankAccounts
+                    SubObjt2 = pBP2.BPBankAccounts
                     UpdateSboObjectFromAnother(SubObjt1, SubObjt2, "BPBankAccounts", New ArrayList(exc) From {"BPCode"}, ofileLog, True, linkedObjectListSource, linkedObjectListDest)
                     ' The default bank fields come from the destination's current bank account
                     ' line after the copy.
-                    DirectCast(pBP2, BusinessPartners).DefaultBankCode = DirectCast(DirectCast(pBP2, BusinessPartners).BPBankAccounts, BPBankAccounts).BankCode
+                    pBP2.DefaultBankCode = pBP2.BPBankAccounts.BankCode
 
-                    DirectCast(DirectCast(pBP2, BusinessPartners).BPBankAccounts, BPBankAccounts).BPCode = DirectCast(pBP2, BusinessPartners).CardCode
-                    DirectCast(pBP2, BusinessPartners).DefaultBranch = DirectCast(DirectCast(pBP2, BusinessPartners).BPBankAccounts, BPBankAccounts).Branch
-                    DirectCast(pBP2, BusinessPartners).BankCountry = DirectCast(DirectCast(pBP2, BusinessPartners).BPBankAccounts, BPBankAccounts).Country
-                    DirectCast(pBP2, BusinessPartners).DefaultAccount = DirectCast(DirectCast(pBP2, BusinessPartners).BPBankAccounts, BPBankAccounts).AccountNo
+                    pBP2.BPBankAccounts.BPCode = pBP2.CardCode
+                    pBP2.DefaultBranch = pBP2.BPBankAccounts.Branch
+                    pBP2.BankCountry = pBP2.BPBankAccounts.Country
+                    pBP2.DefaultAccount = pBP2.BPBankAccounts.AccountNo
                     CleanBP(pBP2)
-                    If DirectCast(pBP2, BusinessPartners).Update() <> 0 Then
+                    If pBP2.Update() <> 0 Then
                         LastErrorNum = -1
                         LastErrorString = "Echec de la mise à jour du sous objet BPBankAccounts"
                         Exit Sub
@@ -208,9 +208,9 @@ Partial Public Class SBOTools
             UpdateSboObjectFromAnother(pBP1, pBP2, ObjN, exc, ofileLog, False, linkedObjectListSource, linkedObjectListDest)
             CleanBP(pBP2)
             ' There is no reload after this last save.
-            If DirectCast(pBP2, BusinessPartners).Update() <> 0 Then
+            If pBP2.Update() <> 0 Then
                 LastErrorNum = -1
-                LastErrorString = "Echec de la mise à jour des membres de " + DirectCast(pBP2, BusinessPartners).CardCode
+                LastErrorString = "Echec de la mise à jour des membres de " + pBP2.CardCode
                 Exit Sub
             End If
 

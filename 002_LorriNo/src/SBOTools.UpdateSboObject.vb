@@ -16,7 +16,7 @@ Partial Public Class SBOTools
             Dim v_TypeObject_Interface As Type
             Dim v_TypeObj As Type
             Dim vHash As Hashtable
-            Dim vFashDst As Hashtable
+            Dim vHashDst As Hashtable
             Dim vInfoProperty As System.Reflection.PropertyInfo
             Dim i As Integer
             Dim ie As Integer
@@ -74,13 +74,13 @@ Partial Public Class SBOTools
                                 If vInfoProperty.GetValue(pObjectDest, Nothing) <> vInfoProperty.GetValue(pObjectSource, Nothing) Then vInfoProperty.SetValue(pObjectDest, vInfoProperty.GetValue(pObjectSource, Nothing), Nothing)
                             Else
                                 vHash = DirectCast(pConcordanceSrc.Item(vInfoProperty.Name), Hashtable)
-                                vFashDst = DirectCast(pConcordanceDst.Item(vInfoProperty.Name), Hashtable)
+                                vHashDst = DirectCast(pConcordanceDst.Item(vInfoProperty.Name), Hashtable)
                                 ' With a mapping, source "2" may give key "A" through the source
                                 ' table, and the destination table may turn "A" into "5". That
                                 ' last value is what gets written.
                                 If vInfoProperty.GetValue(pObjectSource, Nothing).ToString <> "" Then
                                     valueConverted = vHash(vInfoProperty.GetValue(pObjectSource, Nothing).ToString)
-                                    vValueReturn = vFashDst(valueConverted.ToString)
+                                    vValueReturn = vHashDst(valueConverted.ToString)
                                     ' A key missing from the destination table is the only failure
                                     ' that leaves this block. The catch below turns it into a
                                     ' message naming the member, and the whole copy stops. Any
@@ -125,9 +125,9 @@ Partial Public Class SBOTools
                         ' destination line holds that list, the source line is skipped.
                         If pTypeObjSBO.EndsWith("Items_Prices") AndAlso Not pConcordanceSrc("PriceList") Is Nothing AndAlso Not pConcordanceDst("PriceList") Is Nothing Then
                             vHash = DirectCast(pConcordanceSrc.Item("PriceList"), Hashtable)
-                            vFashDst = DirectCast(pConcordanceDst.Item("PriceList"), Hashtable)
+                            vHashDst = DirectCast(pConcordanceDst.Item("PriceList"), Hashtable)
                             valueConverted = vHash(v_TypeObject_Interface.GetProperty("PriceList").GetValue(pObjectSource, Nothing).ToString)
-                            idx = vFashDst(valueConverted.ToString)
+                            idx = vHashDst(valueConverted.ToString)
                             ValueToSet = New Object()
                             ValueToSet = New Object(0) {}
                             For ie2 = 1 To v_TypeObject_Interface.GetProperty("Count").GetValue(pObjectDest, Nothing)
@@ -167,11 +167,11 @@ Partial Public Class SBOTools
                                             End If
                                         Else
                                             vHash = DirectCast(pConcordanceSrc.Item(vInfoProperty.Name), Hashtable)
-                                            vFashDst = DirectCast(pConcordanceDst.Item(vInfoProperty.Name), Hashtable)
+                                            vHashDst = DirectCast(pConcordanceDst.Item(vInfoProperty.Name), Hashtable)
                                             If vInfoProperty.GetValue(pObjectSource, Nothing).ToString <> "" Then
                                                 valueConverted = vHash(vInfoProperty.GetValue(pObjectSource, Nothing).ToString)
 
-                                                vValueReturn = vFashDst(valueConverted.ToString)
+                                                vValueReturn = vHashDst(valueConverted.ToString)
 
                                                 If vValueReturn Is Nothing Then Throw New Exception("Index")
 

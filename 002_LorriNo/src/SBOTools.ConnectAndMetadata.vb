@@ -23,16 +23,16 @@ Partial Public Class SBOTools
                 SBO_GUI_API.Connect(pConnectionString)
                 SBOapp = SBO_GUI_API.GetApplication(-1)
                 SBOcomp = New SAPbobsCOM.CompanyClass
-                Dim corecoCookie As String
+                Dim connectionContext As String
                 Dim contextCookie As String
                 ' The new company's cookie is exchanged with the UI for a connection context.
                 ' Setting that login context before Connect lets the DI company log in as the
                 ' current client session. Any existing connection is closed first.
                 contextCookie = SBOcomp.GetContextCookie()
-                corecoCookie = SBOapp.Company.GetConnectionContext(contextCookie)
+                connectionContext = SBOapp.Company.GetConnectionContext(contextCookie)
                 If SBOcomp.Connected Then SBOcomp.Disconnect()
                 Dim vResult As Integer
-                vResult = SBOcomp.SetSboLoginContext(corecoCookie)
+                vResult = SBOcomp.SetSboLoginContext(connectionContext)
                 If vResult <> 0 Then
                     Return False
                 End If

@@ -92,11 +92,8 @@ Partial Public Class SBOTools
 
 #Region "Dates"
     Public Shared Function DStr2Date(ByVal pStr As String) As Date
-        Dim dd As System.DateTime
-
         If pStr.Length > 6 Then
-            dd = New DateTime(CInt(pStr.Substring(0, 4)), CInt(pStr.Substring(4, 2)), CInt(pStr.Substring(6)))
-            Return dd
+            Return New DateTime(CInt(pStr.Substring(0, 4)), CInt(pStr.Substring(4, 2)), CInt(pStr.Substring(6)))
         Else
             Return Nothing
         End If

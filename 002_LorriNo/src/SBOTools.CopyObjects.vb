@@ -246,7 +246,7 @@ Partial Public Class SBOTools
 
         ' The recordset and contract are released on every return path below.
         oRS = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoRecordset)
-        AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ")", 5)
+        AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ")", BoLogsSeverity.logMidinf)
         oSC = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oServiceContracts)
         If Not oSC.GetByKey(CInt(pContractID)) Then
             LastErrorNum = -1
@@ -260,7 +260,7 @@ Partial Public Class SBOTools
         ' Item-group and customer contracts return True with no backup stored, so nothing can be
         ' restored for them.
         If oSC.ContractType = SAPbobsCOM.BoContractTypes.ct_ItemGroup Or oSC.ContractType = SAPbobsCOM.BoContractTypes.ct_Customer Then
-            AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") : Contrat déjà de type groupe d'article ou client ; délinkage inutile", 5)
+            AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") : Contrat déjà de type groupe d'article ou client ; délinkage inutile", BoLogsSeverity.logMidinf)
             ReleaseComObject(oRS)
             ReleaseComObject(oSC)
             Return True
@@ -291,7 +291,7 @@ Partial Public Class SBOTools
                     oTmpCSBackup.ContractLines.Add(oTmpCSLineBackup)
                 Next
             Else
-                AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") : Infos : Aucune FE à délinker, le contrat sera simplement passé en type ""groupe d'articles""", 5)
+                AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") : Infos : Aucune FE à délinker, le contrat sera simplement passé en type ""groupe d'articles""", BoLogsSeverity.logMidinf)
             End If
             ' The Collection key is the contract ID. Adding a contract already in the collection
             ' throws. The backup is stored before Update, so it stays even when the update fails.
@@ -312,14 +312,14 @@ Partial Public Class SBOTools
                 oRS.DoQuery("Update ""CTR1"" set ""ManufSN""=null, ""InternalSN""=null, ""ItemCode""=Null,""ItemName""=null,""InsID""=null WHERE ""ContractID""=" & CInt(pContractID).ToString) 'Pour finir de nettoyer ce que le SDK n'aurait peut-être pas fait
                 oRS.DoQuery("DELETE FROM ""CTR1"" WHERE ""ContractID""=" & CInt(pContractID).ToString & " and Line>1") 'Supprime les lignes 2+
 
-                AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") Ok", 5)
+                AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") Ok", BoLogsSeverity.logMidinf)
                 ReleaseComObject(oRS)
                 ReleaseComObject(oSC)
                 Return True
             Else
                 SBOcomp.GetLastError(LastErrorNum, LastErrorString)
                 LastErrorSource = "UnLinkServiceContract"
-                AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") FAILED : " & LastErrorString, 0)
+                AddLog("SBOTools:UnLinkServiceContract(" & pContractID.ToString & ") FAILED : " & LastErrorString, BoLogsSeverity.logCritic)
                 ReleaseComObject(oRS)
                 ReleaseComObject(oSC)
                 Return False

@@ -389,7 +389,7 @@ Partial Public Class SBOTools
     ''' </summary>
     Public Shared Sub StartTransaction()
         If Not InTransaction Then
-            AddLog("Début de transaction", 5)
+            AddLog("Début de transaction", BoLogsSeverity.logMidinf)
             CopyCol(colBackupLinkCustomerEquipmentCard, SAVcolBackupLinkCustomerEquipmentCard)
             CopyCol(colBackupLinkServiceContract, SAVcolBackupLinkServiceContract)
             InTransaction = True

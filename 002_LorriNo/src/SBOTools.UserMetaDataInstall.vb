@@ -24,10 +24,10 @@ Partial Public Class SBOTools
                 Dim vMetaDataAutoRefresh As Boolean = False
 
 
-                Dim vableName As String
+                Dim vTableName As String
                 Dim uFieldName As String
                 Dim uKeyName As String
-                Dim vTableName As String
+                Dim vStatusText As String
                 ' Without a UI application, only the optional WinForms controls show progress, so
                 ' this can run from a standalone tool.
                 Dim DoSboUIActions As Boolean = (SBOapp IsNot Nothing)
@@ -58,20 +58,20 @@ Partial Public Class SBOTools
                     Dim tbl As System.Data.DataTable = ds.Tables("OUTB")
 
 
-                    For Each vableName In ColTablesToCreate
-                        vTableName = "Création de la table utilisateur " & vableName
+                    For Each vTableName In ColTablesToCreate
+                        vStatusText = "Création de la table utilisateur " & vTableName
 
                         If DoSboUIActions AndAlso pUseB1StatusBar Then
-                            SBOapp.StatusBar.SetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                            SBOapp.StatusBar.SetText(vStatusText, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                         End If
 
                         If Not pWinFormLabel Is Nothing Then
-                            pWinFormLabel.Text = vTableName
+                            pWinFormLabel.Text = vStatusText
                         End If
 
                         ' Every name in ColTablesToCreate must have a row in OUTB. Otherwise the (0)
                         ' index throws before any DI call.
-                        drs = tbl.Select("TableName='" & Objets.StrClean(vableName) & "'")(0)
+                        drs = tbl.Select("TableName='" & Objets.StrClean(vTableName) & "'")(0)
 
                         Dim newTable As SAPbobsCOM.UserTablesMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserTables)
 
@@ -88,7 +88,7 @@ Partial Public Class SBOTools
                         ' Add returns 0 on success. Any non-zero code counts as True here and aborts
                         ' the whole run.
                         If ret Then
-                            Throw New Exception("Impossible de créer la table " & vableName & " : " & SBOcomp.GetLastErrorDescription)
+                            Throw New Exception("Impossible de créer la table " & vTableName & " : " & SBOcomp.GetLastErrorDescription)
                         End If
 
                         vCurVal += 1
@@ -110,23 +110,23 @@ Partial Public Class SBOTools
                     Dim val
                     Dim curValDesc As String
                     For Each uFieldName In ColFieldsToCreate
-                        vTableName = "Création du champ utilisateur " & uFieldName
+                        vStatusText = "Création du champ utilisateur " & uFieldName
 
                         If DoSboUIActions AndAlso pUseB1StatusBar Then
-                            StatusBarSetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                            StatusBarSetText(vStatusText, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                         End If
                         If Not pWinFormLabel Is Nothing Then
-                            pWinFormLabel.Text = vTableName
+                            pWinFormLabel.Text = vStatusText
                         End If
 
                         ' Entries are "Table.Alias", split at the first dot, so "ORDR.Zone" gives
                         ' "ORDR" and "Zone". An entry without a dot throws here.
-                        vableName = uFieldName.Substring(0, uFieldName.IndexOf("."))
+                        vTableName = uFieldName.Substring(0, uFieldName.IndexOf("."))
                         uKeyName = uFieldName.Substring(uFieldName.IndexOf(".") + 1)
 
                         ' There must be exactly one matching CUFD row to use. A missing row throws on
                         ' (0).
-                        drs = tbl.Select("TableID='" & vableName & "' AND AliasID='" & uKeyName & "'")(0)
+                        drs = tbl.Select("TableID='" & vTableName & "' AND AliasID='" & uKeyName & "'")(0)
 
                         Dim newUField As SAPbobsCOM.UserFieldsMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserFields)
 
@@ -233,26 +233,26 @@ Partial Public Class SBOTools
                     tbl1 = ds.Tables("UKD1")
                     tbl1.DefaultView.Sort = "TableName, KeyID, SubKeyID"
                     For Each uKeyName In ColIndexsToCreate
-                        vTableName = "Création de l'index utilisateur " & uKeyName
+                        vStatusText = "Création de l'index utilisateur " & uKeyName
                         If DoSboUIActions AndAlso pUseB1StatusBar Then
-                            StatusBarSetText(vTableName, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
+                            StatusBarSetText(vStatusText, SAPbouiCOM.BoMessageTime.bmt_Medium, SAPbouiCOM.BoStatusBarMessageType.smt_Success)
                         End If
                         If Not pWinFormLabel Is Nothing Then
-                            pWinFormLabel.Text = vTableName
+                            pWinFormLabel.Text = vStatusText
                         End If
 
-                        ' Entries are "Table.KeyName". vTableName is reused here to hold the key name.
-                        vableName = uKeyName.Substring(0, uKeyName.IndexOf("."))
-                        vTableName = uKeyName.Substring(uKeyName.IndexOf(".") + 1)
+                        ' Entries are "Table.KeyName". vStatusText is reused here to hold the key name.
+                        vTableName = uKeyName.Substring(0, uKeyName.IndexOf("."))
+                        vStatusText = uKeyName.Substring(uKeyName.IndexOf(".") + 1)
 
-                        drs = tbl.Select("TableName='" & vableName & "' AND KeyName='" & vTableName & "'")(0)
+                        drs = tbl.Select("TableName='" & vTableName & "' AND KeyName='" & vStatusText & "'")(0)
 
                         Dim oUserKeysMD As SAPbobsCOM.UserKeysMD = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oUserKeys)
 
                         ' The table name is upper-cased for the DI object, but the OUKD lookup above
                         ' uses it as given.
-                        oUserKeysMD.TableName = vableName.ToUpper
-                        oUserKeysMD.KeyName = CType(vTableName, String)
+                        oUserKeysMD.TableName = vTableName.ToUpper
+                        oUserKeysMD.KeyName = CType(vStatusText, String)
                         oUserKeysMD.Unique = IIf(drs("UniqueKey") = "Y", SAPbobsCOM.BoYesNoEnum.tYES, SAPbobsCOM.BoYesNoEnum.tNO)
 
                         Dim vFilter As String = "TableName='" + drs("TableName") + "' AND KeyID=" + Objets.GetVal(drs("KeyID"), 0).ToString

@@ -108,7 +108,7 @@ Partial Public Class SBOTools
                     tbl1.DefaultView.Sort = "TableID, FieldID, IndexID"
 
                     Dim val
-                    Dim curValDesc As String
+                    Dim vEditType As String
                     For Each uFieldName In ColFieldsToCreate
                         vStatusText = "Création du champ utilisateur " & uFieldName
 
@@ -149,32 +149,32 @@ Partial Public Class SBOTools
                             newUField.Type = SAPbobsCOM.BoFieldTypes.db_Numeric
                         End If
 
-                        curValDesc = Objets.GetStr(drs("EditType"), False)
+                        vEditType = Objets.GetStr(drs("EditType"), False)
                         ' An empty edit type means no subtype. An unknown letter leaves the default
                         ' subtype.
-                        If curValDesc = "" Then
+                        If vEditType = "" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_None
-                        ElseIf curValDesc = "?" Then
+                        ElseIf vEditType = "?" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Address
-                        ElseIf curValDesc = "Q" Then
+                        ElseIf vEditType = "Q" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Quantity
-                        ElseIf curValDesc = "%" Then
+                        ElseIf vEditType = "%" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Percentage
-                        ElseIf curValDesc = "I" Then
+                        ElseIf vEditType = "I" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Image
-                        ElseIf curValDesc = "B" Then
+                        ElseIf vEditType = "B" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Link
-                        ElseIf curValDesc = "M" Then
+                        ElseIf vEditType = "M" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Measurement
-                        ElseIf curValDesc = "#" Then
+                        ElseIf vEditType = "#" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Phone
-                        ElseIf curValDesc = "P" Then
+                        ElseIf vEditType = "P" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Price
-                        ElseIf curValDesc = "T" Then
+                        ElseIf vEditType = "T" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Time
-                        ElseIf curValDesc = "R" Then
+                        ElseIf vEditType = "R" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Rate
-                        ElseIf curValDesc = "S" Then
+                        ElseIf vEditType = "S" Then
                             newUField.SubType = SAPbobsCOM.BoFldSubTypes.st_Sum
                         End If
 

@@ -252,7 +252,7 @@ Partial Public Class SBOTools
                         ' The table name is upper-cased for the DI object, but the OUKD lookup above
                         ' uses it as given.
                         oUserKeysMD.TableName = vTableName.ToUpper
-                        oUserKeysMD.KeyName = CType(vStatusText, String)
+                        oUserKeysMD.KeyName = vStatusText
                         oUserKeysMD.Unique = IIf(drs("UniqueKey") = "Y", SAPbobsCOM.BoYesNoEnum.tYES, SAPbobsCOM.BoYesNoEnum.tNO)
 
                         Dim vFilter As String = "TableName='" + drs("TableName") + "' AND KeyID=" + Objets.GetVal(drs("KeyID"), 0).ToString

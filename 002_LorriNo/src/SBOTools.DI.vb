@@ -54,7 +54,7 @@ Partial Public Class SBOTools
             ''' <returns>0 si ok, sinon le code d'erreur SBO</returns>
             ''' <remarks>utilisation d'un fichier xml temporaire dans le répertoire TEMP pour contourner le problème d'empty date du BO</remarks>
             Private Shared Function AddOrUpdate(pDoc As SAPbobsCOM.Documents, pAddOrUpdate As enumAddOrUpdateMethode) As Integer
-                Dim DocNum As Integer
+                Dim DocEntry As Integer
                 Dim Ret As Integer
                 Dim TransStarted As Boolean = False
                 Dim oDoc As SAPbobsCOM.Documents = Nothing
@@ -92,11 +92,11 @@ Partial Public Class SBOTools
                             ' GetNewObjectKey gives the key of the document just added. It is
                             ' needed to reload the document with GetByKey. For Update, the
                             ' DocEntry of the passed document is used instead.
-                            DocNum = CInt(SBOcomp.GetNewObjectKey)
+                            DocEntry = CInt(SBOcomp.GetNewObjectKey)
                         End If
-                        AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Add : ret=" & Ret.ToString & ", DocEntry=" & DocNum.ToString, BoLogsSeverity.logMidinf)
+                        AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Add : ret=" & Ret.ToString & ", DocEntry=" & DocEntry.ToString, BoLogsSeverity.logMidinf)
                     Else
-                        DocNum = pDoc.DocEntry
+                        DocEntry = pDoc.DocEntry
                         Ret = pDoc.Update
                         AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Update : ret=" & Ret.ToString, BoLogsSeverity.logMidinf)
                     End If
@@ -107,7 +107,7 @@ Partial Public Class SBOTools
                     End If
 
                     Dim Success As Boolean
-                    oDoc.GetByKey(DocNum)
+                    oDoc.GetByKey(DocEntry)
                     ' The saved document needs correcting when its line count differs from the
                     ' copy taken before saving. Otherwise each line is compared below, and the
                     ' first difference stops the loop.

@@ -106,41 +106,41 @@ Partial Public Class SBOTools
                         Return Ret
                     End If
 
-                    Dim Success As Boolean
+                    Dim NeedsCorrection As Boolean
                     oDoc.GetByKey(DocEntry)
                     ' The saved document needs correcting when its line count differs from the
                     ' copy taken before saving. Otherwise each line is compared below, and the
                     ' first difference stops the loop.
-                    Success = (oDoc.Lines.Count <> oDoc_ini.Lines.Count)
+                    NeedsCorrection = (oDoc.Lines.Count <> oDoc_ini.Lines.Count)
                     Dim i As Integer = 0
-                    While Not Success AndAlso i < oDoc_ini.Lines.Count
+                    While Not NeedsCorrection AndAlso i < oDoc_ini.Lines.Count
                         oDoc_ini.Lines.SetCurrentLine(i)
                         oDoc.Lines.SetCurrentLine(i)
                         ' Only values set in the submitted copy are compared. A zero there means
                         ' the caller left it to the ERP, so whatever the ERP computed is kept.
                         If (oDoc_ini.Lines.UnitPrice <> 0) Then
                             If (oDoc_ini.Lines.UnitPrice <> oDoc.Lines.UnitPrice) Then
-                                Success = True
+                                NeedsCorrection = True
                                 Exit While
                             End If
                         End If
                         If (oDoc_ini.Lines.LineTotal <> 0) AndAlso (oDoc_ini.Lines.LineTotal <> oDoc.Lines.LineTotal) Then
-                            Success = True
+                            NeedsCorrection = True
                             Exit While
                         End If
                         If (oDoc_ini.Lines.Price <> 0) AndAlso (oDoc_ini.Lines.Price <> oDoc.Lines.Price) Then
-                            Success = True
+                            NeedsCorrection = True
                             Exit While
                         End If
                         If (oDoc_ini.Lines.DiscountPercent <> 0) AndAlso (oDoc_ini.Lines.DiscountPercent <> oDoc.Lines.DiscountPercent) Then
-                            Success = True
+                            NeedsCorrection = True
                             Exit While
                         End If
                         i = i + 1
                     End While
                     ' The saved document is updated a second time only if the correction actually
                     ' changed something.
-                    If Success AndAlso CorrigeDocFromSource(oDoc_ini, oDoc) Then
+                    If NeedsCorrection AndAlso CorrigeDocFromSource(oDoc_ini, oDoc) Then
                         Ret = oDoc.Update()
                         If Ret <> 0 Then
                             oDoc.SaveXML(System.Environment.GetEnvironmentVariable("TEMP") & "\errdoc.xml")

@@ -239,7 +239,7 @@ Partial Public Class SBOTools
                                             Optional ByVal pForceNouveauDevis As Boolean = False, _
                                             Optional ByVal pUDF2name As String = "", _
                                             Optional ByVal pUDF2value As String = "") As String
-        Dim UpdateStockLevel As Boolean
+        Dim SameCustomer As Boolean
         Dim oDIobject, oDIdocument As SAPbobsCOM.Documents
         Dim oXDoc As New Xml.XmlDocument
         Dim oXNode1, oXNode2, oXNode3 As XmlNode
@@ -256,13 +256,13 @@ Partial Public Class SBOTools
             Return ""
         Else
             ' True means the customer is unchanged.
-            UpdateStockLevel = (oDIobject.CardCode = pNewCardCode)
+            SameCustomer = (oDIobject.CardCode = pNewCardCode)
         End If
 
         ' The quotation is kept in place only when no new one is forced, the customer is the same
         ' and the series is unchanged. Every other case builds a new quotation from an XML copy.
         If pForceNouveauDevis = False AndAlso _
-            (UpdateStockLevel = True AndAlso _
+            (SameCustomer = True AndAlso _
             (pNewSouche = -1 OrElse _
             pNewSouche = oDIobject.Series)) Then
             If pInitDate = True Then
@@ -307,7 +307,7 @@ Partial Public Class SBOTools
             ' field, which comes before the lines.
             oXDoc.SelectSingleNode("//row").SelectSingleNode("//Series").InnerText = pNewSouche.ToString
         End If
-        If UpdateStockLevel = False Then
+        If SameCustomer = False Then
             ' The name, addresses, pay-to code and contact of the original customer are dropped so
             ' that they are not carried over to the new customer.
             oXDoc.SelectSingleNode("//row").SelectSingleNode("//CardCode").InnerText = pNewCardCode
@@ -332,7 +332,7 @@ Partial Public Class SBOTools
             oXDoc.SelectSingleNode("//row").RemoveChild(oXDoc.SelectSingleNode("//DocNum"))
         End If
         If pShipTo = "<N/A>" Then 'Pas de destination definie
-            If UpdateStockLevel = False Then
+            If SameCustomer = False Then
                 oXDoc.SelectSingleNode("//row").RemoveChild(oXDoc.SelectSingleNode("//ShipToCode"))
                 ' This still searches the whole document, so it clears the ShipToCode of every
                 ' line. The quotation must have at least one line, or SelectSingleNode returns

@@ -216,7 +216,7 @@ Partial Public Class SBOTools
 
     ' True only when the form sits exactly at the centered position. With pOnlyIfNotCentered,
     ' geometry is then not written and earlier values stay.
-    Dim vNotCentered As Boolean = vFormX = vDefaultX And vFormY = vDefaultY
+    Dim vCentered As Boolean = vFormX = vDefaultX And vFormY = vDefaultY
 
     If vForm.State = SAPbouiCOM.BoFormStateEnum.fs_Minimized Then Exit Sub
 
@@ -228,7 +228,7 @@ Partial Public Class SBOTools
 
       If vForm.State = SAPbouiCOM.BoFormStateEnum.fs_Maximized Then Exit Sub
 
-      If pOnlyIfNotCentered = False Or vNotCentered = False Then
+      If pOnlyIfNotCentered = False Or vCentered = False Then
         GlobalSaveSetting(pAppName, "FormsSettings", vFormType & ".X", vFormX, Nothing)
         GlobalSaveSetting(pAppName, "FormsSettings", vFormType & ".Y", vFormY, Nothing)
         GlobalSaveSetting(pAppName, "FormsSettings", vFormType & ".W", vFormW, Nothing)
@@ -241,7 +241,7 @@ Partial Public Class SBOTools
 
       If vForm.State = SAPbouiCOM.BoFormStateEnum.fs_Maximized Then Exit Sub
 
-      If pOnlyIfNotCentered = False Or vNotCentered = False Then
+      If pOnlyIfNotCentered = False Or vCentered = False Then
         LocalSaveSetting(pAppName, "FormsSettings", vFormType & ".X", vFormX)
         LocalSaveSetting(pAppName, "FormsSettings", vFormType & ".Y", vFormY)
         LocalSaveSetting(pAppName, "FormsSettings", vFormType & ".W", vFormW)

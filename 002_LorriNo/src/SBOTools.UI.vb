@@ -186,7 +186,7 @@ Partial Public Class SBOTools
                         ' already comes. The form type is recorded below either way.
                         If oFilters.Count > 0 Then
                             Dim oFilter As SAPbouiCOM.EventFilter
-                            oFilter = oFilters.Add(CType(0, BoEventTypes))
+                            oFilter = oFilters.Add(BoEventTypes.et_ALL_EVENTS)
                             oFilter.AddEx(Tmp_htKey)
                             SBOApp.SetFilter(oFilters)
                         End If

@@ -10,18 +10,18 @@ Partial Public Class SBOTools
         Get
             Select Case SQLSaveMode
                 Case enSQLSaveMode.Global_Registre
-                    Return CType(Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", "", Nothing), String)
+                    Return Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", "", Nothing)
                 Case enSQLSaveMode.Local_Registre
-                    Return CType(Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", ""), String)
+                    Return Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", "")
                 Case enSQLSaveMode.Database
                     Return GetSelect("SELECT ""U_SQLLogin"" FROM ""@IXVINOR_SBOTSQL""")
                 Case Else
                     ' Auto reads the local registry first, then the global registry, and only then
                     ' the user table. A local value therefore hides whatever the setter later
                     ' stores in the table.
-                    Dim sRes As String = CType(Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", ""), String)
+                    Dim sRes As String = Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", "")
                     If sRes = "" Then
-                        sRes = CType(Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", "", Nothing), String)
+                        sRes = Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "User", "", Nothing)
                     End If
                     If sRes = "" AndAlso SBOcomp IsNot Nothing AndAlso SBOcomp.Connected Then
                         ' A failed table creation is only reported; the query below still runs.

@@ -25,7 +25,7 @@ Partial Public Class SBOTools
     oTargetDoc = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.oQuotations)
 
     If Not oSourceDoc.GetByKey(CInt(pDocEntry)) Then
-      LastErrorNum = 0L
+      LastErrorNum = 0
       LastErrorString = "Devis " & pDocEntry & " inaccessible."
       Marshal.ReleaseComObject(oSourceDoc)
       Marshal.ReleaseComObject(oTargetDoc)

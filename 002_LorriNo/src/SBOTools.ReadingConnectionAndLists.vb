@@ -17,7 +17,7 @@ Partial Public Class SBOTools
             FormUID = XML.SelectSingleNode("/Application/forms/action/form/@uid").Value
 
             ' The form stays hidden while the batch loads and its settings are applied, and is
-            ' only shown at 29. Showing it earlier would display it before the settings take
+            ' only shown at the end. Showing it earlier would display it before the settings take
             ' effect.
             SBOTools.FormXMLSetVisible(XML, False)
             SBOTools.SBOapp.LoadBatchActions(XML.InnerXml)
@@ -117,7 +117,7 @@ Partial Public Class SBOTools
             '20141226 : On ne teste plus le présence du driver mais la présence du mot 64-bit dans l'OS
             If CLrs.Fields(0).Value.ToString.Contains("64-bit") Then
                 ' If the edition text contains "64-bit", the 64-bit HANA driver is used; otherwise
-                ' the 32-bit one at 105 is used.
+                ' the 32-bit one is used.
                 Adocn.Execute("EXEC master.dbo.sp_addlinkedserver @server = N'" & StrClean(LinkedServerName) & "', @srvproduct=N'" & StrClean(LinkedServerName) & "', @provider=N'MSDASQL', @provstr=N'DRIVER={HDBODBC};UID=" & StrClean(SBOrs.Fields.Item("U_Login").Value.ToString) & ";PWD=" & StrClean(StrDecrypt(SBOrs.Fields.Item("U_Password").Value.ToString, pass, False)) & ";SERVERNODE= " & SBOrs.Fields.Item("U_Server").Value.ToString & ":" & SBOrs.Fields.Item("U_Port").Value.ToString & ";DATABASE=" & StrClean(SBOcomp.CompanyDB) & "'")
             Else
                 Adocn.Execute("EXEC master.dbo.sp_addlinkedserver @server = N'" & StrClean(LinkedServerName) & "', @srvproduct=N'" & StrClean(LinkedServerName) & "', @provider=N'MSDASQL', @provstr=N'DRIVER={HDBODBC32};UID=" & StrClean(SBOrs.Fields.Item("U_Login").Value.ToString) & ";PWD=" & StrClean(StrDecrypt(SBOrs.Fields.Item("U_Password").Value.ToString, pass, False)) & ";SERVERNODE= " & SBOrs.Fields.Item("U_Server").Value.ToString & ":" & SBOrs.Fields.Item("U_Port").Value.ToString & ";DATABASE=" & StrClean(SBOcomp.CompanyDB) & "'")
@@ -152,7 +152,7 @@ Partial Public Class SBOTools
 
     ''' <summary>
     ''' The combo is only filled when empty, so repeated calls do not add duplicates. Substring(4)
-    ''' drops the "dst_" prefix, so "dst_MSSQL2012" becomes "MSSQL2012". Str2ServerType at 226 adds
+    ''' drops the "dst_" prefix, so "dst_MSSQL2012" becomes "MSSQL2012". Str2ServerType adds
     ''' it back, so both must stay in step.
     ''' </summary>
     Shared Shadows Sub CBLoadServerType(ByVal pCB As System.Windows.Forms.ComboBox, Optional ByVal pSuppServType As SupportedServerType = SupportedServerType.MSSQL)
@@ -392,7 +392,7 @@ Partial Public Class SBOTools
             While Ligne <> ""
                 Champs = Ligne.Split(";")
                 ' This maps the first field to the third and fourth fields joined by "|". Neither
-                ' field may contain "|" or the split at 352 would read the wrong parts.
+                ' field may contain "|" or the split below would read the wrong parts.
                 TabObjectTypesReal.Add(Champs(0), Champs(2) & "|" & Champs(3))
                 Ligne = Flux.ReadLine
             End While

@@ -18,9 +18,9 @@ Public Class clsAsynchronous
                 Threading.Thread.Sleep(DelayBeforeSet)
             End If
             If ColUID <> "" Then
-                DirectCast(DirectCast(DirectCast(DirectCast(DirectCast(DirectCast(SBOforms.Item(FormUID), SAPbouiCOM.IForm).Items.Item(ItemUID), SAPbouiCOM.IItem).Specific, SAPbouiCOM.Matrix).Columns.Item(ColUID), SAPbouiCOM.IColumn).Cells.Item(RowUID), SAPbouiCOM.ICell).Specific, SAPbouiCOM.EditText).Value = Val
+                DirectCast(DirectCast(SBOforms.Item(FormUID).Items.Item(ItemUID).Specific, SAPbouiCOM.Matrix).Columns.Item(ColUID).Cells.Item(RowUID).Specific, SAPbouiCOM.EditText).Value = Val
             Else
-                DirectCast(DirectCast(DirectCast(SBOforms.Item(FormUID), SAPbouiCOM.IForm).Items.Item(ItemUID), SAPbouiCOM.IItem).Specific, SAPbouiCOM.EditText).Value = Val
+                DirectCast(SBOforms.Item(FormUID).Items.Item(ItemUID).Specific, SAPbouiCOM.EditText).Value = Val
             End If
         Catch ex As Exception
             SetStatusBarMessage("Asynchronous SetVal Exception : " & ex.Message & " Stacktrace=" & ex.StackTrace & " FormUID=" & FormUID & ", ItemUID=" & ItemUID & " ColUID=" & ColUID & ", RowUID=" & RowUID.ToString, CType(20, SAPbouiCOM.BoMessageTime), True)

@@ -204,7 +204,7 @@ Public MustInherit Class clsSBOForms
                     ' skipped so the rest still clear.
                     Select Case DS.DataType
                         Case SAPbouiCOM.BoDataType.dt_LONG_NUMBER, SAPbouiCOM.BoDataType.dt_SHORT_NUMBER, SAPbouiCOM.BoDataType.dt_QUANTITY, SAPbouiCOM.BoDataType.dt_PRICE, SAPbouiCOM.BoDataType.dt_RATE, SAPbouiCOM.BoDataType.dt_MEASURE, SAPbouiCOM.BoDataType.dt_SUM, SAPbouiCOM.BoDataType.dt_PERCENT
-                            DS.ValueEx = CStr(0)
+                            DS.ValueEx = "0"
                         Case Else
                             DS.ValueEx = ""
                     End Select
@@ -450,10 +450,10 @@ Public MustInherit Class clsSBOForms
                     it = itms.Item(CptItem)
                     Select Case it.Type
                         Case SAPbouiCOM.BoFormItemTypes.it_EDIT
-                            sR = CStr(CType(it.Specific, SAPbouiCOM.EditText).DataBind.Alias)
+                            sR = CType(it.Specific, SAPbouiCOM.EditText).DataBind.Alias
                             bOK = (sR = Me.KeyField)
                         Case SAPbouiCOM.BoFormItemTypes.it_COMBO_BOX
-                            sR = CStr(CType(it.Specific, SAPbouiCOM.ComboBox).DataBind.Alias)
+                            sR = CType(it.Specific, SAPbouiCOM.ComboBox).DataBind.Alias
                             bOK = (sR = Me.KeyField)
                     End Select
                     CptItem += 1
@@ -491,7 +491,7 @@ Public MustInherit Class clsSBOForms
             If Me.KeyField <> "Code" And Me.KeyField <> "Name" Then
                 KF = "U_" & Me.KeyField
             End If
-            Dim Q As String = "SELECT MAX([" & KF & "]) FROM [@" & Me.UserTable & "] WHERE [" & KF & "]<'" & ObsaTix.Objets.StrClean(CStr(MyForm.SBOForm.DataSources.UserDataSources.Item(Me.KeyField).ValueEx)) & "'"
+            Dim Q As String = "SELECT MAX([" & KF & "]) FROM [@" & Me.UserTable & "] WHERE [" & KF & "]<'" & ObsaTix.Objets.StrClean(MyForm.SBOForm.DataSources.UserDataSources.Item(Me.KeyField).ValueEx) & "'"
             Dim RC As String = SBOTools.GetSelect(Q)
             ' With no smaller key, browsing wraps to the last record. An empty current key also
             ' lands here.
@@ -507,7 +507,7 @@ Public MustInherit Class clsSBOForms
             If Me.KeyField <> "Code" And Me.KeyField <> "Name" Then
                 KF = "U_" & Me.KeyField
             End If
-            Dim Q As String = "SELECT MIN([" & KF & "]) FROM [@" & Me.UserTable & "] WHERE [" & KF & "]>'" & ObsaTix.Objets.StrClean(CStr(MyForm.SBOForm.DataSources.UserDataSources.Item(Me.KeyField).ValueEx)) & "'"
+            Dim Q As String = "SELECT MIN([" & KF & "]) FROM [@" & Me.UserTable & "] WHERE [" & KF & "]>'" & ObsaTix.Objets.StrClean(MyForm.SBOForm.DataSources.UserDataSources.Item(Me.KeyField).ValueEx) & "'"
             Dim RC As String = SBOTools.GetSelect(Q)
             ' With no larger key, browsing wraps to the first record.
             If RC <> "" Then

@@ -70,7 +70,7 @@ Public Class frmSearch
         ' The value must match a ValidValue added just above, so the Add calls have to come first;
         ' the default is "Egale".
         CType(Form.Items.Item("cMethode").Specific, ComboBox).Select(LocalGetSetting(My.Application.Info.ProductName, "Search", "LastMet", "Egale"), BoSearchKey.psk_ByValue)
-        Dim Col As String = CStr(LocalGetSetting(My.Application.Info.ProductName, "Search", "LastCol", ""))
+        Dim Col As String = LocalGetSetting(My.Application.Info.ProductName, "Search", "LastCol", "")
 
         ' Only visible EditText and ComboBox columns are offered; ColUids maps each UniqueID to
         ' its column type.

@@ -136,7 +136,7 @@ Public Class clsAddOnLauncher
         ' the destination may already hold files (the version file and the zip itself)
         Dim nDestFileCount As Integer = FDest.Items.Count
 
-        FDest.CopyHere(CType(fSourceItems, Object), 20)
+        FDest.CopyHere(fSourceItems, 20)
 
         ' wait for files to be copied 
         Dim nSourceFileCount As Integer

@@ -62,11 +62,11 @@ Public Class VersionFilesLib
                     IO.Directory.CreateDirectory(SharedDirectory & "\" & SaveDir & "\")
                     '       on deplace tous les repertoires du [sharedDirectory] dans [sharedDirectory]\SaveVersion (sauf celui-ci, déjà là si une mise à jour a échoué)
                     Dim SharedName As String
-                    Dim sharedDirList As Integer
+                    Dim iDir As Integer
 
-                    For sharedDirList = 0 To dirList.Length - 1
-                        SharedName = dirList(sharedDirList).Replace("/", "\")
-                        If SharedName.Substring(SharedName.LastIndexOf("\") + 1) <> SaveDir Then IO.Directory.Move(dirList(sharedDirList), SharedDirectory & "\" & SaveDir & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
+                    For iDir = 0 To dirList.Length - 1
+                        SharedName = dirList(iDir).Replace("/", "\")
+                        If SharedName.Substring(SharedName.LastIndexOf("\") + 1) <> SaveDir Then IO.Directory.Move(dirList(iDir), SharedDirectory & "\" & SaveDir & "\" & SharedName.Substring(SharedName.LastIndexOf("\") + 1))
                     Next
 
                     '       On deplace le fichier sharedDirectory\[ProductName] dans SaveVersion et on renomme le fichier avec le numero de version actuel

@@ -429,7 +429,7 @@ Public Class clsDocMonitor
             For i = 0 To oforms.Count - 1
                 Try
                     oForm = oforms.Item(i)
-                    If oForm.TypeEx = "149" Then
+                    If oForm.TypeEx = SBOTools.FormStrings.FormDevis Then
                         ' Forms in add or find mode are not recorded, only the modes in which an
                         ' existing document is displayed.
                         If oForm.Mode = SAPbouiCOM.BoFormMode.fm_OK_MODE OrElse _
@@ -538,7 +538,7 @@ Public Class clsDocMonitor
         If Enabled = True Then
             Try
                 Try
-                    If BusinessObjectInfo.FormTypeEx = "149" AndAlso BusinessObjectInfo.EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD Then
+                    If BusinessObjectInfo.FormTypeEx = SBOTools.FormStrings.FormDevis AndAlso BusinessObjectInfo.EventType = SAPbouiCOM.BoEventTypes.et_FORM_DATA_LOAD Then
                         Dim oForm As SAPbouiCOM.Form = SBOapp.Forms.Item(BusinessObjectInfo.FormUID)
                         Dim intSeries As Integer = xVal(CType(oForm.Items.Item("88").Specific, ComboBox).Value)
                         Dim lngDocNum As Long = xVal(CType(oForm.Items.Item("8").Specific, EditText).Value)
@@ -611,7 +611,7 @@ Public Class clsDocMonitor
                 Try
                     ' Handled before the close so the form's fields can still be read. A form with
                     ' no document number, such as an unsaved new document, has no row to remove.
-                    If pVal.FormTypeEx = "149" AndAlso ((pVal.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE OrElse pVal.EventType = SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD) And pVal.BeforeAction) Then
+                    If pVal.FormTypeEx = SBOTools.FormStrings.FormDevis AndAlso ((pVal.EventType = SAPbouiCOM.BoEventTypes.et_FORM_CLOSE OrElse pVal.EventType = SAPbouiCOM.BoEventTypes.et_FORM_UNLOAD) And pVal.BeforeAction) Then
                         Dim oForm As SAPbouiCOM.Form = SBOapp.Forms.Item(pVal.FormUID)
                         If CType(oForm.Items.Item("8").Specific, EditText).Value IsNot Nothing AndAlso CType(oForm.Items.Item("8").Specific, EditText).Value <> "" Then
                             WriteClose(CType(oForm.Items.Item("88").Specific, ComboBox).Value, CType(oForm.Items.Item("8").Specific, EditText).Value, "SAP")
@@ -637,9 +637,9 @@ Public Class clsDocMonitor
                     If pVal.BeforeAction = True Then
                         ' Handled before the menu acts, while the active form still holds the
                         ' document being left.
-                        If pVal.MenuUID = "1282" OrElse pVal.MenuUID = "1281" Then
+                        If pVal.MenuUID = SBOTools.MenuStrings.MenuNouveau OrElse pVal.MenuUID = SBOTools.MenuStrings.MenuCherche Then
                             Dim oForms As SAPbouiCOM.Forms = SBOapp.Forms
-                            If oForms.ActiveForm IsNot Nothing AndAlso oForms.ActiveForm.TypeEx = "149" Then
+                            If oForms.ActiveForm IsNot Nothing AndAlso oForms.ActiveForm.TypeEx = SBOTools.FormStrings.FormDevis Then
                                 Dim oForm As SAPbouiCOM.Form = oForms.ActiveForm
                                 WriteClose(CType(oForm.Items.Item("88").Specific, ComboBox).Value, CType(oForm.Items.Item("8").Specific, EditText).Value, "SAP")
                             End If

@@ -470,10 +470,10 @@ Public MustInherit Class clsSBOForms
         End Sub
 
         Public Sub EnableBrowseMenus(Optional ByVal pEnable As Boolean = True)
-            MyForm.SBOForm.EnableMenu("1290", pEnable)
-            MyForm.SBOForm.EnableMenu("1289", pEnable)
-            MyForm.SBOForm.EnableMenu("1288", pEnable)
-            MyForm.SBOForm.EnableMenu("1291", pEnable)
+            MyForm.SBOForm.EnableMenu(SBOTools.MenuStrings.MenuPremier, pEnable)
+            MyForm.SBOForm.EnableMenu(SBOTools.MenuStrings.MenuPrecedent, pEnable)
+            MyForm.SBOForm.EnableMenu(SBOTools.MenuStrings.MenuSuivant, pEnable)
+            MyForm.SBOForm.EnableMenu(SBOTools.MenuStrings.MenuDernier, pEnable)
         End Sub
 
         Public Sub MoveFirst()

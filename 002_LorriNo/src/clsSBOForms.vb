@@ -429,7 +429,7 @@ Public MustInherit Class clsSBOForms
                 Next
                 itms = Nothing
                 Dim jQuery As String = jListeChamps & jFrom
-                SBOTools.AddLog(My.Application.Info.ProductName & " : (re)Build " & nFT & " = " & jQuery, 5)
+                SBOTools.AddLog(My.Application.Info.ProductName & " : (re)Build " & nFT & " = " & jQuery, SBOTools.BoLogsSeverity.logMidinf)
 
                 SBOTools.CheckFormatedSearch("IXVINOR_SBOTools", nFT, jQuery, Me.FormType, Me.KeyField_ItemName, "-1", Nothing, pForceRebuild)
             End If

@@ -54,7 +54,7 @@ Partial Public Class SBOTools
             ''' <returns>0 si ok, sinon le code d'erreur SBO</returns>
             ''' <remarks>utilisation d'un fichier xml temporaire dans le répertoire TEMP pour contourner le problème d'empty date du BO</remarks>
             Private Shared Function AddOrUpdate(pDoc As SAPbobsCOM.Documents, pAddOrUpdate As enumAddOrUpdateMethode) As Integer
-                Dim DocNum As Integer
+                Dim DocEntry As Integer
                 Dim Ret As Integer
                 Dim TransStarted As Boolean = False
                 Dim oDoc As SAPbobsCOM.Documents = Nothing
@@ -92,11 +92,11 @@ Partial Public Class SBOTools
                             ' GetNewObjectKey gives the key of the document just added. It is
                             ' needed to reload the document with GetByKey. For Update, the
                             ' DocEntry of the passed document is used instead.
-                            DocNum = CInt(SBOcomp.GetNewObjectKey)
+                            DocEntry = CInt(SBOcomp.GetNewObjectKey)
                         End If
-                        AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Add : ret=" & Ret.ToString & ", DocEntry=" & DocNum.ToString, BoLogsSeverity.logMidinf)
+                        AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Add : ret=" & Ret.ToString & ", DocEntry=" & DocEntry.ToString, BoLogsSeverity.logMidinf)
                     Else
-                        DocNum = pDoc.DocEntry
+                        DocEntry = pDoc.DocEntry
                         Ret = pDoc.Update
                         AddLog(My.Application.Info.ProductName & " : AddOrUpdate : Update : ret=" & Ret.ToString, BoLogsSeverity.logMidinf)
                     End If
@@ -106,41 +106,41 @@ Partial Public Class SBOTools
                         Return Ret
                     End If
 
-                    Dim Success As Boolean
-                    oDoc.GetByKey(DocNum)
+                    Dim NeedsCorrection As Boolean
+                    oDoc.GetByKey(DocEntry)
                     ' The saved document needs correcting when its line count differs from the
                     ' copy taken before saving. Otherwise each line is compared below, and the
                     ' first difference stops the loop.
-                    Success = (oDoc.Lines.Count <> oDoc_ini.Lines.Count)
+                    NeedsCorrection = (oDoc.Lines.Count <> oDoc_ini.Lines.Count)
                     Dim i As Integer = 0
-                    While Not Success AndAlso i < oDoc_ini.Lines.Count
+                    While Not NeedsCorrection AndAlso i < oDoc_ini.Lines.Count
                         oDoc_ini.Lines.SetCurrentLine(i)
                         oDoc.Lines.SetCurrentLine(i)
                         ' Only values set in the submitted copy are compared. A zero there means
                         ' the caller left it to the ERP, so whatever the ERP computed is kept.
                         If (oDoc_ini.Lines.UnitPrice <> 0) Then
                             If (oDoc_ini.Lines.UnitPrice <> oDoc.Lines.UnitPrice) Then
-                                Success = True
+                                NeedsCorrection = True
                                 Exit While
                             End If
                         End If
                         If (oDoc_ini.Lines.LineTotal <> 0) AndAlso (oDoc_ini.Lines.LineTotal <> oDoc.Lines.LineTotal) Then
-                            Success = True
+                            NeedsCorrection = True
                             Exit While
                         End If
                         If (oDoc_ini.Lines.Price <> 0) AndAlso (oDoc_ini.Lines.Price <> oDoc.Lines.Price) Then
-                            Success = True
+                            NeedsCorrection = True
                             Exit While
                         End If
                         If (oDoc_ini.Lines.DiscountPercent <> 0) AndAlso (oDoc_ini.Lines.DiscountPercent <> oDoc.Lines.DiscountPercent) Then
-                            Success = True
+                            NeedsCorrection = True
                             Exit While
                         End If
                         i = i + 1
                     End While
                     ' The saved document is updated a second time only if the correction actually
                     ' changed something.
-                    If Success AndAlso CorrigeDocFromSource(oDoc_ini, oDoc) Then
+                    If NeedsCorrection AndAlso CorrigeDocFromSource(oDoc_ini, oDoc) Then
                         Ret = oDoc.Update()
                         If Ret <> 0 Then
                             oDoc.SaveXML(System.Environment.GetEnvironmentVariable("TEMP") & "\errdoc.xml")

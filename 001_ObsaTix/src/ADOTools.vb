@@ -280,7 +280,7 @@ Public Class ADOTools
                                     Else
                                         chaineType = chaineType & " smalldatetime"
                                     End If
-                                Case ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adTinyInt, 17, 18, 19, ADODB.DataTypeEnum.adBigInt, 21
+                                Case ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adTinyInt, ADODB.DataTypeEnum.adUnsignedTinyInt, ADODB.DataTypeEnum.adUnsignedSmallInt, ADODB.DataTypeEnum.adUnsignedInt, ADODB.DataTypeEnum.adBigInt, ADODB.DataTypeEnum.adUnsignedBigInt
                                     chaineType = chaineType & " integer"
                                 Case ADODB.DataTypeEnum.adSingle, ADODB.DataTypeEnum.adDouble, ADODB.DataTypeEnum.adVarNumeric, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adDecimal
                                     If ModeCompatibilite = "Access" Then
@@ -361,7 +361,7 @@ Public Class ADOTools
                                 End If
                             ' A null number is written as 0, not NULL. Str always uses a period as
                             ' decimal separator whatever the culture.
-                            Case ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adTinyInt, 17, 18, 19, ADODB.DataTypeEnum.adBigInt, 21, ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adVarNumeric
+                            Case ADODB.DataTypeEnum.adSmallInt, ADODB.DataTypeEnum.adInteger, ADODB.DataTypeEnum.adTinyInt, ADODB.DataTypeEnum.adUnsignedTinyInt, ADODB.DataTypeEnum.adUnsignedSmallInt, ADODB.DataTypeEnum.adUnsignedInt, ADODB.DataTypeEnum.adBigInt, ADODB.DataTypeEnum.adUnsignedBigInt, ADODB.DataTypeEnum.adBinary, ADODB.DataTypeEnum.adNumeric, ADODB.DataTypeEnum.adVarNumeric
                                 If IsDBNull(ADOrs.Fields(pos).Value) Then
                                     sbTextSQL.Append("0,")
                                 Else
@@ -628,7 +628,7 @@ GestionErreur:
                     Select Case (ADOrs.Fields(Champ).Type)
                         ' Dates are quoted in the delete key, while the insert decides date
                         ' quoting separately below.
-                        Case ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adLongVarWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adWChar, 8192, ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adDBTimeStamp, ADODB.DataTypeEnum.adLongVarBinary, 138, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adVariant, ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime
+                        Case ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adLongVarWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adWChar, ADODB.DataTypeEnum.adArray, ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adDBTimeStamp, ADODB.DataTypeEnum.adLongVarBinary, ADODB.DataTypeEnum.adPropVariant, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adVariant, ADODB.DataTypeEnum.adDate, ADODB.DataTypeEnum.adDBDate, ADODB.DataTypeEnum.adDBTime
                             Row_Where_Delete_key(pos) = Row_Where_Delete_key(pos) & "'"
                             Row_Where_Delete_Value(pos) = "'"
                         Case Else
@@ -664,7 +664,7 @@ GestionErreur:
                 For pos2 = 1 To colonnes.Count
                     Champ = colonnes.Item(pos2)
                     Select Case (ADOrs.Fields(Champ).Type)
-                        Case ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adLongVarWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adWChar, 8192, ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adDBTimeStamp, ADODB.DataTypeEnum.adLongVarBinary, 138, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adVariant
+                        Case ADODB.DataTypeEnum.adVarChar, ADODB.DataTypeEnum.adChar, ADODB.DataTypeEnum.adLongVarChar, ADODB.DataTypeEnum.adLongVarWChar, ADODB.DataTypeEnum.adVarWChar, ADODB.DataTypeEnum.adWChar, ADODB.DataTypeEnum.adArray, ADODB.DataTypeEnum.adBSTR, ADODB.DataTypeEnum.adDBTimeStamp, ADODB.DataTypeEnum.adLongVarBinary, ADODB.DataTypeEnum.adPropVariant, ADODB.DataTypeEnum.adVarBinary, ADODB.DataTypeEnum.adVariant
                             Try
                                 sbTextSQL.Append("'")
                                 sbTextSQL.Append(Objets.StrClean(ListeLignes(pos).Item(Champ).ToString))

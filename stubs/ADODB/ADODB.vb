@@ -37,7 +37,11 @@ Namespace ADODB
         adVariant = 12
         adDecimal = 14
         adTinyInt = 16
+        adUnsignedTinyInt = 17
+        adUnsignedSmallInt = 18
+        adUnsignedInt = 19
         adBigInt = 20
+        adUnsignedBigInt = 21
         adBinary = 128
         adChar = 129
         adWChar = 130
@@ -45,6 +49,7 @@ Namespace ADODB
         adDBDate = 133
         adDBTime = 134
         adDBTimeStamp = 135
+        adPropVariant = 138
         adVarNumeric = 139
         adVarChar = 200
         adLongVarChar = 201
@@ -52,6 +57,7 @@ Namespace ADODB
         adLongVarWChar = 203
         adVarBinary = 204
         adLongVarBinary = 205
+        adArray = 8192
     End Enum
 
     Public Enum StreamTypeEnum

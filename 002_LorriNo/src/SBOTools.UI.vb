@@ -48,26 +48,26 @@ Partial Public Class SBOTools
 
                                         Select Case pVal.MenuUID
 
-                                            Case "1282", "1281"
+                                            Case MenuStrings.MenuNouveau, MenuStrings.MenuCherche
                                                 If TmpForm.AutoManage.AutoNew Then
                                                     TmpForm.AutoManage.Clear()
                                                     ' The key field must exist on the form. It is
                                                     ' re-enabled so a key can be entered after clearing.
                                                     TmpForm.SBOForm.Items.Item(TmpForm.AutoManage.KeyField_ItemName).Enabled = True
                                                 End If
-                                            Case "1290"
+                                            Case MenuStrings.MenuPremier
                                                 If TmpForm.AutoManage.AutoBrowse Then
                                                     TmpForm.AutoManage.MoveFirst()
                                                 End If
-                                            Case "1289"
+                                            Case MenuStrings.MenuPrecedent
                                                 If TmpForm.AutoManage.AutoBrowse Then
                                                     TmpForm.AutoManage.MovePrevious()
                                                 End If
-                                            Case "1288"
+                                            Case MenuStrings.MenuSuivant
                                                 If TmpForm.AutoManage.AutoBrowse Then
                                                     TmpForm.AutoManage.MoveNext()
                                                 End If
-                                            Case "1291"
+                                            Case MenuStrings.MenuDernier
                                                 If TmpForm.AutoManage.AutoBrowse Then
                                                     TmpForm.AutoManage.MoveLast()
                                                 End If

@@ -69,9 +69,9 @@ Partial Public Class SBOTools
             Dim sCrpt As String
             Select Case SQLSaveMode
                 Case enSQLSaveMode.Global_Registre
-                    sCrpt = CType(Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", "", Nothing), String)
+                    sCrpt = Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", "", Nothing)
                 Case enSQLSaveMode.Local_Registre
-                    sCrpt = CType(Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", ""), String)
+                    sCrpt = Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", "")
                 Case enSQLSaveMode.Database
                     sCrpt = GetSelect("SELECT ""U_SQLPass"" FROM ""@IXVINOR_SBOTSQL""")
                     ' Passwords in the user table use a key derived from _K, while registry
@@ -79,9 +79,9 @@ Partial Public Class SBOTools
                     ' store to the other will therefore not decrypt.
                     sKey = Objets.MD5(_K, False)
                 Case Else
-                    sCrpt = CType(Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", ""), String)
+                    sCrpt = Objets.LocalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", "")
                     If sCrpt = "" Then
-                        sCrpt = CType(Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", "", Nothing), String)
+                        sCrpt = Objets.GlobalGetSetting(My.Application.Info.ProductName, "AuthSQL", "Password", "", Nothing)
                     End If
                     If sCrpt = "" AndAlso SBOcomp IsNot Nothing AndAlso SBOcomp.Connected Then
                         If Not InitIXVINOR_SBOTSQL() Then

@@ -55,7 +55,7 @@ Public Class clsSBOFormsReader
     Public Sub ReadDataTable(ByRef pDataTable As SAPbouiCOM.DataTable)
         SAV_DataTable = New Hashtable
         SBOTools.SBOcomp.XmlExportType = SAPbobsCOM.BoXmlExportTypes.xet_ExportImportMode
-        Dim htColumn As Hashtable
+        Dim htRow As Hashtable
 
         Dim dt1 As DateTime = Now
         Dim xmlDoc As New XmlDocument
@@ -84,42 +84,42 @@ Public Class clsSBOFormsReader
         Dim doc As SAPbobsCOM.SBObob = SBOcomp.GetBusinessObject(SAPbobsCOM.BoObjectTypes.BoBridge)
         i = 0
 
-        For Each ocTables As XmlNode In xmlDoc.SelectNodes("//DataTable/Rows/Row/Cells")
-            htColumn = New Hashtable
-            For Each ocTable As XmlNode In ocTables.ChildNodes
+        For Each ocCells As XmlNode In xmlDoc.SelectNodes("//DataTable/Rows/Row/Cells")
+            htRow = New Hashtable
+            For Each ocCell As XmlNode In ocCells.ChildNodes
                 Dim ColumnUID As String = ""
                 Dim ColumnValue As String = ""
                 ' Any child other than ColumnUid is taken as the value; if there are several, the
                 ' last one wins.
-                For Each oc As XmlNode In ocTable.ChildNodes
+                For Each oc As XmlNode In ocCell.ChildNodes
                     If oc.Name = "ColumnUid" Then
                         ColumnUID = oc.InnerText
                     Else      '--- oc.Name = "ColumnUid"
                         ColumnValue = oc.InnerText
                     End If      '--- oc.Name = "ColumnUid"
-                Next      '--- oc In ocTable.ChildNodes
+                Next      '--- oc In ocCell.ChildNodes
 
                 ' A column absent from the column list falls to Case Else and is kept as text.
                 Select Case htColumns.Item(ColumnUID)
                     Case "Date"
                         Try
-                            htColumn.Add(ColumnUID, DStr2Date(ColumnValue))
+                            htRow.Add(ColumnUID, DStr2Date(ColumnValue))
                         Catch ex As Exception
                             ' An unparsable date becomes Date.MinValue instead of stopping the
                             ' load.
-                            htColumn.Add(ColumnUID, Date.MinValue)
+                            htRow.Add(ColumnUID, Date.MinValue)
                         End Try
                     Case "Num"
                         ' Val returns 0 for non-numeric text and stops at the first character it
                         ' cannot read, so "12,5" gives 12.
-                        htColumn.Add(ColumnUID, Val(ColumnValue))
+                        htRow.Add(ColumnUID, Val(ColumnValue))
                     Case Else
-                        htColumn.Add(ColumnUID, ColumnValue)
+                        htRow.Add(ColumnUID, ColumnValue)
                 End Select
-            Next      '--- ocTable In ocTables.ChildNodes
-            SAV_DataTable.Add(i, htColumn)
+            Next      '--- ocCell In ocCells.ChildNodes
+            SAV_DataTable.Add(i, htRow)
             i += 1
-        Next      '--- ocTables In xmlDoc.SelectNodes("//DataTable/Rows/Row/Cells")
+        Next      '--- ocCells In xmlDoc.SelectNodes("//DataTable/Rows/Row/Cells")
 
         dt1 = Now
     End Sub
